@@ -1,0 +1,16 @@
+Namespace Debugging
+	''' <summary>
+	''' Deep is 0, so an unset DebugLevel means Deep.
+	''' </summary>
+	Friend Enum DebugLevel
+		
+		
+		Deep
+		
+		
+		Normal
+	
+	
+	End Enum
+	
+End Namespace

@@ -1,0 +1,83 @@
+Option Explicit On 
+Option Strict On
+
+Imports System.IO
+Imports BrivoRa.NET.Indexer.DocumentParsers.DecompressionTools
+
+Namespace Indexer.DocumentParsers.DecompressionTools.GZip
+  ''' <summary>
+  ''' This filter stream is used to compress a stream into a "GZIP" stream.
+  ''' The "GZIP" format is described in RFC 1952.
+  ''' </summary>
+  Friend Class GZipOutputStream
+    Inherits Zip.Compression.Streams.DeflaterOutputStream
+
+#Region "Instance Fields"
+    ''' <summary>
+    ''' CRC-32 value for uncompressed data
+    ''' </summary>
+    Protected crc As Checksums.Crc32
+
+#End Region
+
+    ''' <summary>
+    ''' Writes the GZIP header to the base output stream
+    ''' </summary>
+    Private Sub WriteHeader()
+      ' Ticks give back 100ns intervals
+      Dim mod_time As Integer = CInt(DateTime.Now.Ticks \ 10000L)
+      Dim gzipHeader() As Byte = {CByte(GZipConstants.GZIP_MAGIC >> 8), CByte(GZipConstants.GZIP_MAGIC), CByte(Zip.Compression.Deflater.DEFLATED), CByte(0), CByte(mod_time), CByte(mod_time >> 8), CByte(mod_time >> 16), CByte(mod_time >> 24), CByte(0), CByte(255)}
+      baseOutputStream.Write(gzipHeader, 0, gzipHeader.Length)
+    End Sub
+
+
+    ''' <summary>
+    ''' Writes uncompressed data to output apropiately compressed.
+    ''' </summary>
+    ''' <param name="buf">
+    ''' the data to write
+    ''' </param>
+    ''' <param name="off">
+    ''' the start offset of the data
+    ''' </param>
+    ''' <param name="len">
+    ''' the length of the data
+    ''' </param>
+    Public Overrides Sub Write(ByVal buf() As Byte, ByVal off As Integer, ByVal len As Integer)
+      crc.Update(buf, off, len)
+      MyBase.Write(buf, off, len)
+    End Sub
+
+    ''' <summary>
+    ''' Closes the stream, this calls Finish() and closes the stream in the base class
+    ''' </summary>
+    ''' <seealso cref="DeflaterOutputStream.Finish">DeflaterOutputStream.Finish</seealso>
+    Public Overrides Sub Close()
+      Finish()
+      baseOutputStream.Close()
+    End Sub
+
+    Public Sub SetLevel(ByVal level As Integer)
+      If level < Zip.Compression.Deflater.BEST_SPEED Then
+        Throw New ArgumentOutOfRangeException(ᙵ.vf)
+      End If
+      def.SetLevel(level)
+    End Sub
+
+    Public Function GetLevel() As Integer
+      Return def.GetLevel()
+    End Function
+
+    Public Overrides Sub Finish()
+      ' Finish the deflation
+      MyBase.Finish()
+
+      ' Write the CRC and size
+      Dim totalin As Integer = def.TotalIn
+      Dim crcval As Integer = CInt((crc.Value And 4294967295L))
+      Dim gzipFooter() As Byte = {CByte(crcval), CByte((crcval >> 8)), CByte((crcval >> 16)), CByte((crcval >> 24)), CByte(totalin), CByte((totalin >> 8)), CByte((totalin >> 16)), CByte((totalin >> 24))}
+      baseOutputStream.Write(gzipFooter, 0, gzipFooter.Length)
+    End Sub
+
+  End Class
+End Namespace

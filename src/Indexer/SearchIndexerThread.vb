@@ -1,0 +1,34 @@
+Namespace Indexer
+Class SearchIndexerThread
+    Public Delegate Sub Start(ByVal o As Object)
+
+    Public Shared Function CreateThread(ByVal start As Start, ByVal arg As Object) As System.Threading.Thread
+        Try
+            ' ThreadStart takes no argument, so the routine and its argument travel on this
+            ' object.
+            Dim oStart As New QueueStart()
+            oStart.o = arg
+            oStart.start = start
+            ' The thread is returned unstarted; the caller must call Start.
+            Return New Threading.Thread(AddressOf oStart.work)
+        Catch exp As Exception
+            Debugging.Debugger.Write("CreateThread " & exp.Message & vbCrLf & exp.StackTrace & vbCrLf & exp.Source)
+            Return Nothing
+        End Try
+    End Function
+
+    Private Class QueueStart
+        Public o As Object
+        Public start As Start
+
+        Public Sub work()
+            ' Errors are logged here rather than left unhandled on the worker thread.
+            Try
+                start(o)
+            Catch exp As Exception
+                Debugging.Debugger.Write("QueueStart " & exp.Message & vbCrLf & exp.StackTrace & vbCrLf & exp.Source)
+            End Try
+        End Sub
+    End Class
+End Class
+End Namespace
