@@ -806,7 +806,7 @@ Friend Class ConfigurationContainer
 
         Dim hoursBeforeReindex As String = GetEnvironmentVariable(Constants.SiteSearch_HoursBeforeReindex)
 
-        If hoursBeforeReindex IsNot Nothing Then _hoursBetweenAutomaticReindex = Integer.Parse(hoursBeforeReindex)
+        If hoursBeforeReindex IsNot Nothing Then _hoursBeforeReindex = Integer.Parse(hoursBeforeReindex)
 
         Dim sqlConnectionString As String = GetEnvironmentVariable(Constants.SiteSearch_SqlConnectionString)
 
@@ -818,7 +818,7 @@ Friend Class ConfigurationContainer
 
         Dim serverDomainToIndex As String = GetEnvironmentVariable(Constants.SiteSearch_ServerDomainToIndex)
 
-        If serverDomainToIndex IsNot Nothing Then _serverDomainToIndexSetting = serverDomainToIndex
+        If serverDomainToIndex IsNot Nothing Then _serverDomainToIndex = serverDomainToIndex
 
         Dim debug As String = GetEnvironmentVariable(Constants.SiteSearch_Debug)
 
@@ -1015,10 +1015,56 @@ Friend Class ConfigurationContainer
         Return System.Configuration.ConfigurationSettings.AppSettings(key)
     End Function
 
+    ''' <summary>
+    ''' The defaults of the property descriptions, then the appSettings overrides.
+    ''' </summary>
+    Friend Sub New()
+        _folderPath = System.IO.Path.DirectorySeparatorChar & "App_Data" & System.IO.Path.DirectorySeparatorChar
+        _hoursBeforeReindex = 168
+        _indexAutomatically = True
+        _indexAnchorTagText = True
+        _searchPageTitles = True
+        _searchPageText = True
+        _searchPageArea = True
+        _searchMetaKeywords = True
+        _searchMetaDescription = True
+        _generateSmartSummary = True
+        _generateRanking = True
+        _sqlTablePrefix = ""
+        _sqlSprocPrefix = ""
+        _sqlConnectionString = ""
+        _basePath = ""
+        _authenticationUser = ""
+        _authenticationPass = ""
+        _authenticationDomain = ""
+        _highlightFoundTermPrefix = ""
+        _highlightFoundTermSuffix = ""
+        _licenseCode = ""
+        _exceptionEmailAddress = ""
+        _exceptionEmailSmtpServer = ""
+        ApplyEnvironmentVariables()
+    End Sub
+
+    ''' <summary>Labels of the debug lines that Search writes.</summary>
+    Friend ReadOnly Property LocalizationSettings() As New LocalizationSettings
+
     Friend License_LicenseFor As String
     Public License_LicenseLevel As LicenseLevel
 
     Friend License_LicenseNumber As String
     Friend License_IsValid As Boolean
 
+End Class
+
+<Serializable()> _
+Friend Class LocalizationSettings
+    Friend ReadOnly Text_TermStartsAtTextEndsAtText As String = "Term starts at, ends at: "
+    Friend ReadOnly Text_FirstBreakLocationText As String = "First break at: "
+    Friend ReadOnly Text_FirstBreakPriorToText As String = "First break before: "
+    Friend ReadOnly Text_FirstBreakAfterText As String = "First break after: "
+    Friend ReadOnly Text_LastBreakAtLocationText As String = "Last break at: "
+    Friend ReadOnly Text_LastBreakAdjustedToLocationText As String = "Last break moved to: "
+    Friend ReadOnly Text_FoundPairFromLeftToText As String = "Found pair from, to: "
+    Friend ReadOnly Text_FirstBreakPriorToDetectedAtText As String = "First break moved before a term"
+    Friend ReadOnly Text_LastBreakAfterDetectedAtText As String = "Last break moved after a term"
 End Class

@@ -74,7 +74,7 @@ Namespace API
 		' Check license
 		Dim licenseEngine As New BrivoRa.NET.Licensing.LicenseEngine
 		licenseEngine.Initialise()
-		If licenseEngine.LicenseLevel = Licensing.LicenseLevels.None Then
+		If licenseEngine.LicenseLevel = Licensing.LicenseLevel.None Then
 			Throw New Exception("BrivoRa.NET needs to be licensed to make API calls.")
 		End If
 

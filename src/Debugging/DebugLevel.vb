@@ -9,6 +9,8 @@ Namespace Debugging
 		
 		
 		Normal
+		
+		None
 	
 	
 	End Enum

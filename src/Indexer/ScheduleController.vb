@@ -29,7 +29,7 @@ Namespace Indexer
                 ' IndexStatus is read through the property on each comparison, not captured once.
                 If (dusty.IndexStatus = Data.IndexStatus.RequiresReindex) OrElse _
                    (dusty.IndexStatus = Data.IndexStatus.IndexDoesntExist) OrElse _
-                   ((forceIfPossible) AndAlso (dusty.IndexStatus = Data.IndexStatus.IndexUpToDate)) Then
+                   ((forceIfPossible) AndAlso (dusty.IndexStatus = Data.IndexStatus.Okay)) Then
                     LogEvent(Constants.StartIndexing, EventLogEntryType.Information)
                     ' With no HttpContext (console use) or in debug mode, the engine runs
                     ' synchronously on the calling thread. Otherwise it runs on a new thread that
@@ -48,9 +48,9 @@ Namespace Indexer
                     End If
                     ' In the background case, this entry is written while the indexer thread may
                     ' still be running.
-                    LogEvent(Indexer.EndIndexing, EventLogEntryType.SuccessAudit)
+                    LogEvent(Constants.EndIndexing, EventLogEntryType.SuccessAudit)
                 ElseIf dusty.IndexStatus = Data.IndexStatus.ReindexInProgress Then
-                    LogMessage(Indexer.IndexAlreadyRunning)
+                    LogMessage(Constants.IndexAlreadyRunning)
                     Exit Sub
                 End If
             Catch ex As Exception

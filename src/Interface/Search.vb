@@ -14,6 +14,14 @@ Namespace [Interface]
 	Public Class Search
 
 #Region "Render Dynamic Content"
+		''' <summary>
+		''' True once a search term has been given on the page, whichever control asks; the
+		''' InformationWhenSearchNotRan control turns the answer round itself.
+		''' </summary>
+		Overloads Public Shared Function Render(ByVal control As System.Web.UI.Control, ByVal state As searchState)
+			Return CBool(Render(control, "hasterm"))
+		End Function
+
 		Overloads Public Shared Function Render(ByVal control As System.Web.UI.Control, ByVal item As String)
 			If item.ToLower.StartsWith("field:") Then
 				Dim fromField As Boolean = False

@@ -182,7 +182,7 @@ Namespace [Interface]
 
                 ' ServerDomainsToIndex must hold at least one entry; only the first is probed and
                 ' crawled.
-                Dim uriString As String = BrivoRa.NET.Indexer.IndexingTools.BuildAbsoluteUriWithPort(Configuration.Current.ServerDomainsToIndex.Item(0).ToString())
+                Dim uriString As String = BrivoRa.NET.Indexer.IndexingTools.BuildAbsoluteUriWithPort(Configuration.Current.ServerDomainsToIndex(0))
 
                 Dim thisUrlRequest As HttpWebRequest
                 If Configuration.Current.IndexAutomatically Then

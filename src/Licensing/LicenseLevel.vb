@@ -10,5 +10,8 @@ Namespace Licensing
         ProServer
         EnterpriseUrl
         EnterpriseServer
+        None
+        [Shared]
+        Express
     End Enum
 End Namespace

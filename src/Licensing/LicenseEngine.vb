@@ -1,0 +1,72 @@
+Imports System.Net
+Imports System.Web
+
+Namespace Licensing
+
+    ''' <summary>
+    ''' Sets the licence level of Configuration.Current. No licence code scheme is held here, so
+    ''' no code is accepted: development on this machine (localhost or a loopback address) gets
+    ''' the development licence with every feature, and any other host is refused.
+    ''' </summary>
+    Friend Class LicenseEngine
+
+        Private _licenseLevel As LicenseLevel = LicenseLevel.None
+
+        Friend ReadOnly Property LicenseLevel() As LicenseLevel
+            Get
+                Return _licenseLevel
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Throws LicenseException, with the message that Settings shows, for a host that is not
+        ''' this machine.
+        ''' </summary>
+        Friend Function Initialise() As LicenseLevel
+            Dim config As ConfigurationContainer = Configuration.Current
+            Dim host As String = RequestHost()
+
+            config.License_LicenseLevel = LicenseLevel.None
+            config.License_IsValid = False
+            config.License_LicenseFor = host
+            config.License_LicenseNumber = ""
+
+            If Not IsThisMachine(host) Then
+                Throw New LicenseException("BrivoRa.NET is not licensed for " & host & ". No licence code is required for development using http://localhost/.")
+            End If
+
+            _licenseLevel = LicenseLevel.EnterpriseServer
+            config.License_LicenseLevel = _licenseLevel
+            config.License_IsValid = True
+            config.License_LicenseNumber = "Development"
+            Return _licenseLevel
+        End Function
+
+        ''' <summary>The request's host, or without a request the configured server name.</summary>
+        Private Shared Function RequestHost() As String
+            Try
+                If HttpContext.Current IsNot Nothing Then Return HttpContext.Current.Request.Url.Host.ToLower()
+            Catch
+            End Try
+            Dim serverName As String = If(Configuration.Current.ServerName, "")
+            If serverName.IndexOf(":") > -1 Then serverName = serverName.Substring(0, serverName.IndexOf(":"))
+            Return serverName.ToLower()
+        End Function
+
+        Private Shared Function IsThisMachine(ByVal host As String) As Boolean
+            If host = "localhost" Then Return True
+            Dim address As IPAddress = Nothing
+            Return IPAddress.TryParse(host.Trim("["c, "]"c), address) AndAlso IPAddress.IsLoopback(address)
+        End Function
+
+    End Class
+
+    ''' <summary>The site is not licensed for the host it was reached under.</summary>
+    Public Class LicenseException
+        Inherits Exception
+        Public Sub New(ByVal message As String)
+            MyBase.New(message)
+        End Sub
+    End Class
+
+End Namespace

@@ -1,0 +1,139 @@
+Imports System.Text.RegularExpressions
+Imports BrivoRa.NET.Misc
+
+Namespace Querier
+
+    ''' <summary>
+    ''' Runs a search over the index of Data.Repository. The store narrows the rows by area and
+    ''' ResultsFilter; the terms are matched here, on the fields that Configuration.Current
+    ''' switches on, and the rows found get the result fields that the templates read.
+    ''' </summary>
+    Friend Class Engine
+
+        Private Const StemmedSuffix As String = "_PorterStemmed"
+        Private Const StemmedBreak As String = "zzzzsymbreakzzzzzz"
+
+        Public Function GetAreas() As DataView
+            Return New Data.Repository().ReadAreas()
+        End Function
+
+        Public Function GetResults(ByVal term As String, ByVal type As String, ByVal area As String, ByVal filter As String) As DataView
+            Dim config As ConfigurationContainer = Configuration.Current
+            term = Tools.CleanSearchTerm(term)
+            If term.Length > 1 AndAlso term.StartsWith(Constants.DoubleQuote) AndAlso term.EndsWith(Constants.DoubleQuote) Then
+                term = term.Replace(Constants.DoubleQuote, "")
+                type = Constants.ExactPhraseParameterValue
+            End If
+            Dim exact As Boolean = (type = Constants.ExactPhraseParameterValue)
+            Dim stemming As Boolean = config.EnableStemming AndAlso Not exact
+            Dim wholeWord As Boolean = config.MatchWholeWordOnly OrElse stemming
+
+            Dim words As New ArrayList
+            If exact Then
+                words.Add(term.ToLower)
+            Else
+                Dim stemmer As New Misc.StemmingEngine.PorterStemmer()
+                For Each word As String In term.ToLower.Split(" "c)
+                    If word.Length = 0 Then Continue For
+                    words.Add(If(stemming, stemmer.stemTerm(word), word))
+                Next
+            End If
+
+            ' Fields searched, with the weight of a match in each
+            Dim fields As New ArrayList
+            If config.SearchPageTitles Then fields.Add(New Object() {DataColumnNames.Title, 5})
+            If config.SearchMetaKeywords Then fields.Add(New Object() {DataColumnNames.Keywords, 3})
+            If config.SearchMetaDescription Then fields.Add(New Object() {DataColumnNames.Description, 3})
+            If config.SearchPageArea Then fields.Add(New Object() {DataColumnNames.Area, 2})
+            If config.SearchPageText Then
+                fields.Add(New Object() {DataColumnNames.Text, 1})
+                fields.Add(New Object() {DataColumnNames.BodyText, 1})
+            End If
+
+            ' The store narrows by area and by the site's own filter
+            Dim whereClause As String = ""
+            If Not String.IsNullOrEmpty(area) Then whereClause = "[" & DataColumnNames.Area & "] = '" & Tools.ExcapeDataColumnExpression(area) & "'"
+            If Not String.IsNullOrEmpty(filter) Then whereClause &= If(whereClause.Length > 0, " AND ", "") & "(" & filter & ")"
+            If config.DataRepository = DataRepositoryProvider.Sql Then whereClause = " WHERE " & If(whereClause.Length > 0, whereClause, "1 = 1")
+
+            Dim index As DataView = New Data.Repository().ReadIndex(whereClause)
+            Dim results As DataTable
+            If index Is Nothing Then
+                results = Data.SchemaInitialisers.InitDataSetSchema().Tables(collectionNames.Index)
+            Else
+                results = index.Table.Clone()
+            End If
+            Data.SchemaInitialisers.AddQuerierFields(results)
+            If index Is Nothing OrElse words.Count = 0 Then Return New DataView(results)
+
+            ' Score each row: matches of each word in each field, times the field's weight
+            Dim found As New ArrayList
+            Dim scores As New ArrayList
+            For Each rowView As DataRowView In index
+                Dim score As Integer = 0
+                Dim matchedWords As Integer = 0
+                For Each word As String In words
+                    Dim wordScore As Integer = 0
+                    For Each field As Object() In fields
+                        Dim name As String = CStr(field(0))
+                        If stemming AndAlso index.Table.Columns.Contains(name & StemmedSuffix) Then name &= StemmedSuffix
+                        If Not index.Table.Columns.Contains(name) Then Continue For
+                        Dim text As String = rowView(name).ToString.ToLower.Replace(StemmedBreak, " ")
+                        wordScore += CountMatches(text, word, wholeWord) * CInt(field(1))
+                    Next
+                    If wordScore > 0 Then matchedWords += 1
+                    score += wordScore
+                Next
+                Dim matches As Boolean = If(type = Constants.ParameterValueAll, matchedWords = words.Count, matchedWords > 0)
+                If matches Then
+                    found.Add(rowView.Row)
+                    scores.Add(score)
+                End If
+            Next
+
+            Dim order(found.Count - 1) As Integer
+            Dim keys(found.Count - 1) As Integer
+            Dim best As Integer = 1
+            For i As Integer = 0 To found.Count - 1
+                order(i) = i
+                keys(i) = If(config.GenerateRanking, -CInt(scores(i)), 0)
+                best = Math.Max(best, CInt(scores(i)))
+            Next
+            If config.GenerateRanking Then Array.Sort(keys, order)
+
+            For i As Integer = 0 To order.Length - 1
+                Dim row As DataRow = CType(found(order(i)), DataRow)
+                results.ImportRow(row)
+                Dim result As DataRow = results.Rows(results.Rows.Count - 1)
+                Dim text As String = row(DataColumnNames.Text).ToString
+                If text.Trim.Length = 0 Then text = row(DataColumnNames.BodyText).ToString
+                result("ItemNumber") = i + 1
+                result("Usage") = CInt(scores(order(i))) * 100 \ best
+                result("Title") = If(row(DataColumnNames.Title).ToString.Length > 0, row(DataColumnNames.Title).ToString, row(DataColumnNames.FullUrl).ToString)
+                result("Url") = row(DataColumnNames.FullUrl)
+                result("Abstract") = text
+                result("Description") = If(row(DataColumnNames.Description).ToString.Length > 0, row(DataColumnNames.Description).ToString, text.Substring(0, Math.Min(255, text.Length)))
+                result("Date") = row(DataColumnNames.IndexDate)
+                result("PageID") = row(DataColumnNames.PageId)
+            Next
+
+            Return New DataView(results)
+        End Function
+
+        ''' <summary>Times the word occurs in the text, as a whole word or anywhere.</summary>
+        Private Shared Function CountMatches(ByVal text As String, ByVal word As String, ByVal wholeWord As Boolean) As Integer
+            If wholeWord Then
+                Return Regex.Matches(text, "(?<![\p{L}\p{N}])" & Regex.Escape(word) & "(?![\p{L}\p{N}])").Count
+            End If
+            Dim count As Integer = 0
+            Dim position As Integer = text.IndexOf(word, StringComparison.Ordinal)
+            While position > -1
+                count += 1
+                position = text.IndexOf(word, position + word.Length, StringComparison.Ordinal)
+            End While
+            Return count
+        End Function
+
+    End Class
+
+End Namespace
