@@ -9,7 +9,6 @@ Friend NotInheritable Class Constants
     Friend Const HttpsPrefix As String = "https://"
     Friend Const ProtocolDeliniator As String = "http"
     Friend Const ForwardSlash As String = "/"
-    Friend Shared ReadOnly Backslash As String = System.IO.Path.DirectorySeparatorChar.ToString()
     Friend Shared ReadOnly PathSep As String = System.IO.Path.DirectorySeparatorChar.ToString()
     Friend Const Space As String = " "
     Friend Const Colon As String = ":"

@@ -8,6 +8,15 @@ Namespace Data
         Implements IRepository
 
         Private _provider As IRepository
+
+        ''' <summary>The store that Configuration.Current.DataRepository names.</summary>
+        Friend Sub New()
+            If Configuration.Current.DataRepository = DataRepositoryProvider.Sql Then
+                _provider = New SqlRepository()
+            Else
+                _provider = New XmlRepository()
+            End If
+        End Sub
         Public Function ReadIndex(ByVal whereClause As String) As System.Data.DataView Implements IRepository.ReadIndex
             Return _provider.ReadIndex(whereClause)
         End Function

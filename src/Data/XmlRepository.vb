@@ -22,6 +22,16 @@ Namespace Data
 		Private DataSetFolderPath As String
 		Private indexProgressFilename As String
 
+		''' <summary>
+		''' The data folder lies under the folder of the running page, or of the API's data folder
+		''' location, so every new repository sees a crawl in progress.
+		''' </summary>
+		Public Sub New()
+			Dim sitePath As String = If(Configuration.Current.ApiRun, Configuration.Current.ApiDataFolderLocation, Configuration.Current.ServerPathTranslated)
+			DataSetFolderPath = sitePath.Substring(0, sitePath.LastIndexOf(Path.DirectorySeparatorChar))
+			indexProgressFilename = TrackIndexProgressFilename()
+		End Sub
+
 		Private ReadOnly Property ServerNameWithoutPort() As String
 			Get
                 Dim servername As String = Configuration.Current.ServerName
@@ -148,8 +158,7 @@ Namespace Data
 
 		Public Sub TrackIndexFinish() Implements IRepository.TrackIndexFinish
 
-			' indexProgressFilename is set only by TrackIndexStart. Until then it is Nothing, and
-			' File.Exists returns False.
+			' indexProgressFilename is set when the repository is made, and again by TrackIndexStart.
 			If File.Exists(indexProgressFilename) Then
 				Try
 					' Failures are ignored. IndexStatus treats a progress file older than 240

@@ -41,6 +41,16 @@ Namespace Indexer
         ''' <summary>
         ''' "site:8080" gives "site".
         ''' </summary>
+        ''' <summary>
+        ''' Legacy-mode parsing (areas, bold text) is on until SetPageLimit turns it off for the
+        ''' Shared and Standard levels.
+        ''' </summary>
+        Friend Sub New()
+            _repository = New Repository()
+            m_NonSpideredUrlsToIndex = New System.Collections.Specialized.StringCollection()
+            m_legacyIsDllModeEnabled = True
+        End Sub
+
         Private ReadOnly Property ServerNameWithoutPort() As String
             Get
                 If Configuration.Current.ServerName.IndexOf(":") = -1 Then
@@ -536,7 +546,7 @@ Namespace Indexer
             Try
 
                 Dim folderPath = Configuration.Current.ServerPathTranslated
-                folderPath = folderPath.Substring(0, folderPath.LastIndexOf("\"))
+                folderPath = folderPath.Substring(0, folderPath.LastIndexOf(IO.Path.DirectorySeparatorChar))
 
                 Dim dstUrls As DataSet = SchemaInitialisers.InitDataSetSchema
                 AddGlobalRow(dstUrls)
@@ -1173,7 +1183,7 @@ Namespace Indexer
                 Dim bytes As Byte() = _MemoryStream.ToArray
 
                 Dim scriptPath As String = Configuration.Current.ServerPathTranslated
-                scriptPath = scriptPath.Substring(0, scriptPath.LastIndexOf("\"))
+                scriptPath = scriptPath.Substring(0, scriptPath.LastIndexOf(IO.Path.DirectorySeparatorChar))
                 Dim retrievedFilesPath = scriptPath & Configuration.Current.FolderPath
 
                 If (type = DocumentTypes.Html) OrElse (type = DocumentTypes.Text) Then
@@ -1326,7 +1336,7 @@ Namespace Indexer
                                 href = HtmlTools.FixUrlFound(strBroadScriptPath, href, ServerNameWithoutPort, Configuration.Current.AutomaticallyFixUrls, Configuration.Current.EnableHttpsIndexing)
 
                                 Dim hrefServerName As Uri = New Uri(row(DataColumnNames.FullUrl).ToString)
-                                Dim newLink As String = hrefServerName.Scheme & "://" & hrefServerName.Host & ":" & hrefServerName.Port & href
+                                Dim newLink As String = hrefServerName.Scheme & "://" & hrefServerName.Host & ":" & hrefServerName.Port & FORWARD_SLASH & href
 
                                 Dim linkOutsideIndexingList As Boolean = False
                                 If Not (IndexingTools.StartsWithHostInIndexList(newLink)) Then
@@ -1354,6 +1364,7 @@ Namespace Indexer
 
                                     Dim dr As DataRow = tableOrView.NewRow
                                     dr(DataColumnNames.FullUrl) = newLink
+                                    dr(DataColumnNames.NonWWWUrl) = newLink
                                     dr(DataColumnNames.Text) = linkText
                                     ' False queues the row for IterateUrlsInDB.
                                     dr(DataColumnNames.IndexDocument) = False

@@ -93,6 +93,7 @@ Namespace Indexer
 				End If
 				Dim url As String = BuildAbsoluteUriWithPort(uri)
 				newRow(databaseFields.URL) = url
+				newRow(DataColumnNames.NonWWWUrl) = url
                 ' New rows start as not indexed so the crawler picks them up.
                 newRow(databaseFields.Indexed) = False
 

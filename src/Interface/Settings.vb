@@ -149,6 +149,8 @@ Namespace [Interface]
 
             GetWorkingDirectory()
 
+            ClearDataIfConfigOutDated()
+
             Dim HostFile As String = GetHostFilePath()
 
             ' Setup runs in Debug, when no index exists, or while the first index is still being
@@ -764,12 +766,12 @@ Namespace [Interface]
 
         Dim ServerName As String = System.Web.HttpContext.Current.Request.ServerVariables(Constants.ServerVarUrlPhysicalPath)
         ' Cuts the path at the scripts folder if present, then drops the last segment, e.g.
-        ' C:\site\search\default.aspx gives C:\site\search. The path must contain a backslash.
+        ' /site/search/default.aspx gives /site/search. The path must contain the platform's separator.
         If ServerName.ToLower.IndexOf(Constants.ScriptsFolderLowerCase) > -1 Then ServerName = ServerName.Substring(0, ServerName.ToLower.IndexOf(Constants.ScriptsFolderLowerCase))
-        Return ServerName.Substring(0, ServerName.LastIndexOf(Constants.Backslash))
+        Return ServerName.Substring(0, ServerName.LastIndexOf(IO.Path.DirectorySeparatorChar))
     End Function
     Private Function GetWorkingDirectory() As String
-        Return GetDomainPath() & Me.FolderPath() & GetDirectoryPath() & Constants.Backslash
+        Return GetDomainPath() & Me.FolderPath() & GetDirectoryPath() & IO.Path.DirectorySeparatorChar
 
     End Function
 

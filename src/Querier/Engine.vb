@@ -13,8 +13,11 @@ Namespace Querier
         Private Const StemmedSuffix As String = "_PorterStemmed"
         Private Const StemmedBreak As String = "zzzzsymbreakzzzzzz"
 
+        ''' <summary>The areas of the index; none while there is no index yet.</summary>
         Public Function GetAreas() As DataView
-            Return New Data.Repository().ReadAreas()
+            Dim areas As DataView = New Data.Repository().ReadAreas()
+            If areas Is Nothing Then Return New DataView(New DataTable())
+            Return areas
         End Function
 
         Public Function GetResults(ByVal term As String, ByVal type As String, ByVal area As String, ByVal filter As String) As DataView

@@ -23,7 +23,7 @@ Namespace Indexer.DocumentParsers
                 documentFileName += "x"
             End If
 
-            Dim documentPath As String = tempFolderPath & "\" & documentFileName
+            Dim documentPath As String = tempFolderPath & IO.Path.DirectorySeparatorChar & documentFileName
 
             ' FileMode.Create overwrites any earlier temp file of the same name.
             Dim fileWriter As New System.IO.BinaryWriter(File.Open(documentPath, FileMode.Create))

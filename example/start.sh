@@ -1,0 +1,47 @@
+#!/bin/bash
+# Starts the example site on http://127.0.0.1:$PORT/ (8080 unless set): builds the library with
+# the PDFBox stand-in from stubs/ into example/bin, then serves the site with Debian's
+# fastcgi-mono-server4 behind nginx, both bound to 127.0.0.1. Ctrl-C stops both.
+set -e
+HERE=$(cd "$(dirname "$0")" && pwd)
+ROOT=$(dirname "$HERE")
+PORT=${PORT:-8080}
+FCGI_PORT=${FCGI_PORT:-$((PORT + 1000))}
+RUN=${RUN_DIR:-/tmp/brivora-example-$PORT}
+
+dotnet build "$ROOT/src/BrivoRaNET.vbproj" -c Release -o "$HERE/bin" -nologo -v quiet
+mkdir -p "$HERE/App_Data" "$RUN"
+cat > "$RUN/nginx.conf" <<CONF
+daemon off;
+pid $RUN/nginx.pid;
+error_log $RUN/error.log;
+events {}
+http {
+  include /etc/nginx/mime.types;
+  access_log $RUN/access.log;
+  client_body_temp_path $RUN/body;
+  fastcgi_temp_path $RUN/fastcgi;
+  proxy_temp_path $RUN/proxy;
+  uwsgi_temp_path $RUN/uwsgi;
+  scgi_temp_path $RUN/scgi;
+  server {
+    listen 127.0.0.1:$PORT;
+    server_name 127.0.0.1 localhost;
+    root $HERE;
+    index Default.aspx;
+    location ~ ^/(App_Data|bin)/ { deny all; }
+    location ~ \.aspx\$ {
+      include /etc/nginx/fastcgi_params;
+      fastcgi_param PATH_INFO "";
+      fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
+      fastcgi_pass 127.0.0.1:$FCGI_PORT;
+    }
+  }
+}
+CONF
+
+trap 'kill $(jobs -p) 2>/dev/null' EXIT
+fastcgi-mono-server4 /applications=/:"$HERE" /socket=tcp:127.0.0.1:$FCGI_PORT > "$RUN/mono.log" 2>&1 &
+nginx -c "$RUN/nginx.conf" -p "$RUN" &
+echo "Example site: http://127.0.0.1:$PORT/Search.aspx"
+wait
