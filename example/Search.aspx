@@ -16,7 +16,7 @@
   <input type="submit" value="Search" />
   <Search:AreaFieldBinder id="Areas" runat="server" SearchAreaControl="SearchArea" />
 
-  <Search:Settings id="SearchSettings" runat="server" ResultsControl="Results"
+  <Search:Settings id="SearchSettings" runat="server" Visible="true" ResultsControl="Results"
     SearchTermControl="SearchTerm" SearchTypeControl="SearchType" SearchAreaControl="SearchArea"
     FolderPath="/App_Data/" IndexPDFs="true" IndexTextFiles="true" EnablePdfTitleParsingFromMetadata="true"
     HighlightFoundTermPrefix="<b>" HighlightFoundTermSuffix="</b>"
@@ -26,7 +26,7 @@
     <p class="notran">Type a word to search the site.</p>
   </Search:InformationWhenSearchNotRan>
   <Search:InformationWhenSearchRan id="Ran" runat="server">
-    <p class="ran"><%# Search.Render(Container, "hasresults") %> results for <%# Search.Render(Container, "term") %></p>
+    <p class="ran"><%# Search.Render(Container, "hasresults") %> results for <%# Search.Render(Page, "term") %></p>
   </Search:InformationWhenSearchRan>
 
   <asp:DataGrid id="Results" runat="server" AllowPaging="true" PageSize="3" AutoGenerateColumns="false" ShowHeader="false">

@@ -8,7 +8,7 @@
   <input type="text" id="SearchTerm" runat="server" />
   <select id="SearchType" runat="server"><option value="any">Any word</option><option value="all">All words</option><option value="exact">Exact phrase</option></select>
   <input type="submit" value="Search" />
-  <Search:Settings id="SearchSettings" runat="server" ResultsControl="ResultList"
+  <Search:Settings id="SearchSettings" runat="server" Visible="true" ResultsControl="ResultList"
     SearchTermControl="SearchTerm" SearchTypeControl="SearchType" FolderPath="/App_Data/"
     IndexPDFs="true" IndexTextFiles="true" EnablePdfTitleParsingFromMetadata="true" />
   <asp:Repeater id="ResultList" runat="server">

@@ -44,13 +44,19 @@ Namespace Licensing
 
         ''' <summary>The request's host, or without a request the configured server name.</summary>
         Private Shared Function RequestHost() As String
+            Dim host As String = Nothing
             Try
-                If HttpContext.Current IsNot Nothing Then Return HttpContext.Current.Request.Url.Host.ToLower()
+                If HttpContext.Current IsNot Nothing Then host = If(HttpContext.Current.Request.ServerVariables("HTTP_HOST"), HttpContext.Current.Request.Url.Host)
             Catch
             End Try
-            Dim serverName As String = If(Configuration.Current.ServerName, "")
-            If serverName.IndexOf(":") > -1 Then serverName = serverName.Substring(0, serverName.IndexOf(":"))
-            Return serverName.ToLower()
+            If String.IsNullOrEmpty(host) Then host = If(Configuration.Current.ServerName, "")
+            ' Drop the port: "localhost:8080" gives "localhost", "[::1]:8080" gives "[::1]".
+            If host.StartsWith("[") Then
+                host = host.Substring(0, host.IndexOf("]") + 1)
+            ElseIf host.IndexOf(":") > -1 Then
+                host = host.Substring(0, host.IndexOf(":"))
+            End If
+            Return host.ToLower()
         End Function
 
         Private Shared Function IsThisMachine(ByVal host As String) As Boolean
