@@ -2,9 +2,10 @@
 # Starts the example site on http://127.0.0.1:$PORT/ (8080 unless set): builds the library with
 # the PDFBox stand-in from stubs/ into example/bin, then serves the site with Debian's
 # fastcgi-mono-server4 behind nginx, both bound to 127.0.0.1. Ctrl-C stops both.
+# An optional argument names another copy of the site folder to serve (the tests use one).
 set -e
-HERE=$(cd "$(dirname "$0")" && pwd)
-ROOT=$(dirname "$HERE")
+ROOT=$(cd "$(dirname "$0")/.." && pwd)
+HERE=$(cd "${1:-$ROOT/example}" && pwd)
 PORT=${PORT:-8080}
 FCGI_PORT=${FCGI_PORT:-$((PORT + 1000))}
 RUN=${RUN_DIR:-/tmp/brivora-example-$PORT}
@@ -40,7 +41,7 @@ http {
 }
 CONF
 
-trap 'kill $(jobs -p) 2>/dev/null' EXIT
+trap 'kill $(jobs -p) 2>/dev/null' EXIT INT TERM
 fastcgi-mono-server4 /applications=/:"$HERE" /socket=tcp:127.0.0.1:$FCGI_PORT > "$RUN/mono.log" 2>&1 &
 nginx -c "$RUN/nginx.conf" -p "$RUN" &
 echo "Example site: http://127.0.0.1:$PORT/Search.aspx"

@@ -21,6 +21,10 @@ Namespace API
             ' IndexInProgressException and leaves the settings untouched.
             CheckIfRunning(dataFolderLocation)
 
+            CheckContext()
+
+            CheckLicense()
+
             'Set the below values directly in the configuration class
             ' to avoid hitting the web config on every page load
 

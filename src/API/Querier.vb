@@ -38,6 +38,9 @@ Namespace API
 	''' </summary>
 	Public Function Query(ByVal queryText As String, ByVal type As String, ByVal area As String, ByVal searchPageTitles As Boolean, ByVal searchPageText As Boolean, ByVal searchPageArea As Boolean, ByVal searchMetaKeywords As Boolean, ByVal searchMetaDescription As Boolean, ByVal generateSmartSummary As Boolean, ByVal generateRanking As Boolean, ByVal matchWholeWordOnly As Boolean) As DataView
 
+		IsAvailable()
+		IsLicensed()
+
 		' Set config
 		Configuration.Current.GenerateSmartSummary = generateSmartSummary
 		Configuration.Current.GenerateRanking = generateRanking

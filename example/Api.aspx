@@ -1,0 +1,25 @@
+<%@ Page Language="C#" %>
+<%@ Register TagPrefix="Search" Namespace="BrivoRa.NET.Interface" Assembly="BrivoRa.NET" %>
+<script runat="server">
+  // Runs the same search through Settings.GetSearchResultsDataView and API.Querier.Query.
+  void Page_Load(object sender, EventArgs e) {
+    var view = SearchSettings.GetSearchResultsDataView();
+    var api = new BrivoRa.NET.API.Querier().Query(Request.QueryString["q"] ?? "");
+    var html = new System.Text.StringBuilder();
+    if (view != null) foreach (System.Data.DataRowView row in view) html.Append("<li class=\"view\">" + row["Url"] + "</li>");
+    foreach (System.Data.DataRowView row in api) html.Append("<li class=\"api\">" + row["Url"] + "</li>");
+    Output.Text = html.ToString();
+  }
+</script>
+<html>
+<head><title>Search from code</title></head>
+<body>
+<form id="form1" runat="server">
+  <input type="text" id="SearchTerm" runat="server" />
+  <select id="SearchType" runat="server"><option value="any">Any word</option></select>
+  <Search:Settings id="SearchSettings" runat="server" SearchTermControl="SearchTerm" SearchTypeControl="SearchType"
+    FolderPath="/App_Data/" IndexPDFs="true" IndexTextFiles="true" EnablePdfTitleParsingFromMetadata="true" />
+  <ul><asp:Literal id="Output" runat="server" /></ul>
+</form>
+</body>
+</html>

@@ -1,0 +1,124 @@
+Imports System.IO
+Imports System.IO.Compression
+Imports BrivoRa.NET.Indexer.DocumentParsers
+Imports BrivoRa.NET.Indexer.DocumentParsers.Decoders.PDF
+
+''' <summary>The parts that run without a web host.</summary>
+Public Class UnitTests
+
+    <Fact>
+    Public Sub StemmerGivesOneStemForTheFormsOfAWord()
+        Dim stemmer As New Misc.StemmingEngine.PorterStemmer()
+        For Each word As String In {"connected", "connecting", "connection", "connections"}
+            Assert.Equal("connect", stemmer.stemTerm(word))
+        Next
+        Assert.Equal("gener", stemmer.stemTerm("generalization"))
+        Assert.Equal("hope", stemmer.stemTerm("hoping"))
+        Assert.Equal("sky", stemmer.stemTerm("sky"))
+    End Sub
+
+    Private Shared Function Zlib(ByVal data As Byte(), ByVal level As CompressionLevel) As Byte()
+        Dim output As New MemoryStream()
+        output.WriteByte(&H78)
+        output.WriteByte(&H9C)
+        Using deflate As New DeflateStream(output, level, True)
+            deflate.Write(data, 0, data.Length)
+        End Using
+        Dim adler As New DecompressionTools.Checksums.Adler32()
+        adler.Reset()
+        adler.Update(data)
+        Dim value As Long = adler.Value
+        For shift As Integer = 24 To 0 Step -8
+            output.WriteByte(CByte((value >> shift) And &HFF))
+        Next
+        Return output.ToArray()
+    End Function
+
+    <Fact>
+    Public Sub FlateDecoderInflatesStoredFixedAndDynamicBlocks()
+        Dim random As New Random(7)
+        Dim words As Byte() = System.Text.Encoding.ASCII.GetBytes(String.Join(" ", Enumerable.Range(0, 20000).Select(Function(i) "word" & (i Mod 97).ToString())))
+        Dim noise(70000) As Byte
+        random.NextBytes(noise)
+        For Each data As Byte() In {System.Text.Encoding.ASCII.GetBytes("short"), words, noise}
+            For Each level As CompressionLevel In {CompressionLevel.NoCompression, CompressionLevel.Optimal}
+                Assert.Equal(data, New FlateDecoder().Decode(Zlib(data, level)))
+            Next
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub FlateDecoderRejectsABrokenChecksumAndAMissingHeader()
+        Dim packed As Byte() = Zlib(System.Text.Encoding.ASCII.GetBytes("checked data"), CompressionLevel.Optimal)
+        packed(packed.Length - 1) = CByte(packed(packed.Length - 1) Xor 1)
+        Assert.ThrowsAny(Of Exception)(Function() New FlateDecoder().Decode(packed))
+        Assert.ThrowsAny(Of Exception)(Function() New FlateDecoder().Decode(New Byte() {1, 2, 3, 4}))
+    End Sub
+
+    <Fact>
+    Public Sub RenderRefusesAnUnknownItem()
+        Dim ex As ArgumentException = Assert.Throws(Of ArgumentException)(Function() [Interface].Search.Render(New Web.UI.Control(), "nonsense"))
+        Assert.Contains("nonsense", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub HighlightMarksEveryWordWithTheTermsStem()
+        Dim result As String = [Interface].Search.HighlightSearchTerm("the shops are connected and the connection is fast", "connecting", "[", "]", False, True, False)
+        Assert.Contains("[connected]", result)
+        Assert.Contains("[connection]", result)
+        Assert.DoesNotContain("[fast]", result)
+    End Sub
+
+    Private Shared Function NewRow() As DataRow
+        Return Data.SchemaInitialisers.InitDataSetSchema().Tables(collectionNames.Index).NewRow()
+    End Function
+
+    <Fact>
+    Public Sub ParsersReadTitleMetaAreaCustomFieldsAndRobots()
+        Dim page As String = "<html><head><title>Rope winches</title><meta name=""keywords"" content=""rope, winch""><meta name=""description"" content=""All about winches""><meta name=""area"" content=""Products""><meta name=""field:author"" content=""Ada""><meta name=""robots"" content=""noindex, follow""></head><body>x</body></html>"
+        Dim row As DataRow = NewRow()
+        HtmlTools.ParseTitle(row, page, page.ToLower, Indexer.DocumentTypes.Html, "", False)
+        HtmlTools.ParseMetaInformation(row, page, page.ToLower)
+        HtmlTools.ParseAreaInformation(row, page, page.ToLower)
+        HtmlTools.ParseCustomMetaData(row, page, page.ToLower)
+        Dim index, follow As Boolean
+        HtmlTools.ParseRobotsMetaInformation(page, page.ToLower, index, follow)
+        Assert.Equal("Rope winches", row(DataColumnNames.Title))
+        Assert.Equal("rope, winch", row(DataColumnNames.Keywords))
+        Assert.Equal("All about winches", row(DataColumnNames.Description))
+        Assert.Equal("Products", row(DataColumnNames.Area))
+        Assert.Equal("Ada", row("author"))
+        Assert.False(index)
+        Assert.True(follow)
+    End Sub
+
+    <Fact>
+    Public Sub DocumentTitleComesFromMetadataOnlyWhenSwitchedOn()
+        Dim text As String = "First line" & vbCrLf & "second line"
+        Dim row As DataRow = NewRow()
+        HtmlTools.ParseTitle(row, text, text.ToLower, Indexer.DocumentTypes.PDF, "Metadata title", True)
+        Assert.Equal("Metadata title", row(DataColumnNames.Title))
+        row = NewRow()
+        HtmlTools.ParseTitle(row, text, text.ToLower, Indexer.DocumentTypes.PDF, "Metadata title", False)
+        Assert.Equal("First line", row(DataColumnNames.Title))
+    End Sub
+
+    <Fact>
+    Public Sub RelativeAndAbsoluteLinksBecomeSitePaths()
+        Assert.Equal("news/b.aspx", HtmlTools.FixUrlFound("/news/a.aspx", "b.aspx", "127.0.0.1", False, False))
+        Assert.Equal("c.aspx", HtmlTools.FixUrlFound("/news/a.aspx", "../c.aspx", "127.0.0.1", False, False))
+        Assert.Equal("d.aspx", HtmlTools.FixUrlFound("/news/a.aspx", "http://127.0.0.1:8080/d.aspx", "127.0.0.1", False, False))
+        Assert.Equal("e.aspx", HtmlTools.FixUrlFound("/a.aspx", "/e.aspx", "127.0.0.1", False, False))
+    End Sub
+
+    <Fact>
+    Public Sub PdfTextAndTitleAreRead()
+        Dim folder As String = Path.GetTempPath()
+        Dim title As String = ""
+        Dim text As String = New PDF().ExtractText(File.ReadAllBytes(Path.Combine(SiteFixture.RepositoryRoot, "example", "docs", "guide.pdf")), folder.TrimEnd(Path.DirectorySeparatorChar), Indexer.DocumentTypes.PDF, title)
+        Assert.StartsWith("Mariner winch manual" & vbCrLf, text)
+        Assert.Contains("Lubricate the ratchet", text)
+        Assert.Equal("Winch maintenance guide", title)
+    End Sub
+
+End Class
