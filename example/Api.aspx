@@ -1,5 +1,6 @@
 <%@ Page Language="C#" %>
 <%@ Register TagPrefix="Search" Namespace="BrivoRa.NET.Interface" Assembly="BrivoRa.NET" %>
+<%@ Register TagPrefix="ex" Namespace="Example" %>
 <script runat="server">
   // Runs the same search through Settings.GetSearchResultsDataView and API.Querier.Query.
   void Page_Load(object sender, EventArgs e) {
@@ -16,8 +17,9 @@
 <body>
 <form id="form1" runat="server">
   <input type="text" id="SearchTerm" runat="server" />
-  <select id="SearchType" runat="server"><option value="any">Any word</option></select>
-  <Search:Settings id="SearchSettings" runat="server" SearchTermControl="SearchTerm" SearchTypeControl="SearchType"
+  <ex:KeepItemsSelect id="SearchType" runat="server"><option value="any">Any word</option></ex:KeepItemsSelect>
+  <ex:KeepItemsSelect id="SearchArea" runat="server"><option value="">All areas</option></ex:KeepItemsSelect>
+  <Search:Settings id="SearchSettings" runat="server" ResultsControl="" SearchTermControl="SearchTerm" SearchTypeControl="SearchType" SearchAreaControl="SearchArea"
     FolderPath="/App_Data/" IndexPDFs="true" IndexTextFiles="true" EnablePdfTitleParsingFromMetadata="true" />
   <ul><asp:Literal id="Output" runat="server" /></ul>
 </form>

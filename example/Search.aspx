@@ -1,18 +1,19 @@
 <%@ Page Language="C#" %>
 <%@ Register TagPrefix="Search" Namespace="BrivoRa.NET.Interface" Assembly="BrivoRa.NET" %>
 <%@ Import Namespace="BrivoRa.NET.Interface" %>
+<%@ Register TagPrefix="ex" Namespace="Example" %>
 <html>
 <head><title>Search this site</title></head>
 <body>
 <h1>Search</h1>
 <form id="form1" runat="server">
   <input type="text" id="SearchTerm" runat="server" />
-  <select id="SearchType" runat="server">
+  <ex:KeepItemsSelect id="SearchType" runat="server">
     <option value="any">Any word</option>
     <option value="all">All words</option>
     <option value="exact">Exact phrase</option>
-  </select>
-  <select id="SearchArea" runat="server"><option value="">All areas</option></select>
+  </ex:KeepItemsSelect>
+  <ex:KeepItemsSelect id="SearchArea" runat="server"><option value="">All areas</option></ex:KeepItemsSelect>
   <input type="submit" value="Search" />
   <Search:AreaFieldBinder id="Areas" runat="server" SearchAreaControl="SearchArea" />
 

@@ -180,8 +180,9 @@ Namespace [Interface]
 		''' <param name="generateSmartSummary">Determines whether or not to generate a smart summary.</param>
 		''' <returns>Content with finalHighlightPrefix + term + finalHighlightSuffix</returns>
 		Public Shared Function HighlightSearchTerm(ByVal content As String, ByVal term As String, ByVal finalHighlightPrefix As String, ByVal finalHighlightSuffix As String, ByVal generateSmartSummary As Boolean, ByVal enableStemming As Boolean, ByVal matchWholeWordOnly As Boolean) As String
-			Dim defaultHighlightPrefix As String = ""
-			Dim defaultHighlightSuffix As String = ""
+			' Markers that no text holds; ApplyHighlighting swaps them for the final prefix and suffix.
+			Dim defaultHighlightPrefix As String = ChrW(2)
+			Dim defaultHighlightSuffix As String = ChrW(3)
 
 			If enableStemming = True Then
 				Dim ps As New BrivoRa.NET.Misc.StemmingEngine.PorterStemmer()

@@ -82,7 +82,7 @@ Public Class SiteTests
     Public Sub PostedTermIsRedirectedToAGetUrlAndTheGridPages()
         Dim first = Search("q=winch&type=any")
         Assert.Equal(3, first.Count("class=""result"""))
-        Dim pager As Match = Regex.Match(first.Body, "href=""javascript:__doPostBack\('([^']+)',''\)"">2</a>")
+        Dim pager As Match = Regex.Match(first.Body, "__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)"">2</a>")
         Assert.True(pager.Success)
         Dim second = site.Fetch("/Search.aspx?q=winch&type=any", form:=PostBack(first.Body, "__EVENTTARGET=" & HttpUtility.UrlEncode(pager.Groups(1).Value) & "&__EVENTARGUMENT=&SearchTerm=winch&SearchType=any&SearchArea="))
         Assert.Equal(1, second.Count("class=""result"""))

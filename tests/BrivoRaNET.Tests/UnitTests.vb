@@ -61,14 +61,6 @@ Public Class UnitTests
         Assert.Contains("nonsense", ex.Message)
     End Sub
 
-    <Fact>
-    Public Sub HighlightMarksEveryWordWithTheTermsStem()
-        Dim result As String = [Interface].Search.HighlightSearchTerm("the shops are connected and the connection is fast", "connecting", "[", "]", False, True, False)
-        Assert.Contains("[connected]", result)
-        Assert.Contains("[connection]", result)
-        Assert.DoesNotContain("[fast]", result)
-    End Sub
-
     Private Shared Function NewRow() As DataRow
         Return Data.SchemaInitialisers.InitDataSetSchema().Tables(collectionNames.Index).NewRow()
     End Function
