@@ -1,8 +1,9 @@
 <%@ Page Language="C#" %>
+<%@ Register TagPrefix="Search" Namespace="BrivoRa.NET.Interface" Assembly="BrivoRa.NET" %>
 <script runat="server">
   // Rebuilds the index from code: ?debug=1 crawls on this request and shows the crawl's lines.
   void Page_Load(object sender, EventArgs e) {
-    var start = "http://" + Request.ServerVariables["HTTP_HOST"] + "/";
+    var start = Request.Url.GetLeftPart(UriPartial.Authority) + "/";
     try {
       new BrivoRa.NET.API.Indexer().ReIndexSite(Request.QueryString["debug"] == "1", Server.MapPath("~/"), start);
       Output.Text = "Reindexing started.";
@@ -12,4 +13,9 @@
   }
 </script>
 <html><head><title>Reindex</title></head>
-<body><p class="status"><asp:Literal id="Output" runat="server" /></p></body></html>
+<body>
+<%-- The control only carries the search page's settings into this request's configuration. --%>
+<Search:Settings id="SearchSettings" runat="server" ResultsControl="" FolderPath="/App_Data/"
+  IndexPDFs="true" IndexTextFiles="true" EnablePdfTitleParsingFromMetadata="true" />
+<p class="status"><asp:Literal id="Output" runat="server" /></p>
+</body></html>

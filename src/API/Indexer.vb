@@ -36,6 +36,8 @@ Namespace API
 
             Configuration.Current.ApiUrlToBeginIndexingAt = urlToBeginIndexingAt
 
+            Configuration.Current.ServerDomainToIndex = urlToBeginIndexingAt
+
             If indexInDebugMode Then
 
                 Configuration.Current.Debug = True

@@ -618,6 +618,7 @@ Namespace Indexer
 
                 RemoveTablesWithSpecialChars(dtUrls)
                 AddStemmingColumn(dtUrls)
+                AddAreasTable(dtUrls)
 
                 _repository.Update(dtUrls.DataSet)
 

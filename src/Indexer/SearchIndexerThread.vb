@@ -6,6 +6,11 @@ Class SearchIndexerThread
         Try
             ' ThreadStart takes no argument, so the routine and its argument travel on this
             ' object.
+            ' The new thread has no request to read the site's address and paths from: they are
+            ' read into the configuration now, so that its clone on the thread carries them.
+            Configuration.Current.ServerName = Configuration.Current.ServerName
+            Configuration.Current.ServerDomainToIndex = Configuration.Current.ServerDomainToIndex
+            Configuration.Current.ServerPathTranslated = Configuration.Current.ServerPathTranslated
             Dim oStart As New QueueStart()
             oStart.o = arg
             oStart.start = start

@@ -26,6 +26,8 @@ Public Class SiteFixture
 
     Public Sub New()
         CopyFolder(Path.Combine(RepositoryRoot, "example"), SiteFolder)
+        Dim config As String = Path.Combine(SiteFolder, "Web.config")
+        File.WriteAllText(config, File.ReadAllText(config).Replace("<appSettings>", "<appSettings><add key=""SiteSearch_BasePath"" value=""" & Path.Combine(SiteFolder, "legacy") & """ />"))
         Dim start As New ProcessStartInfo("setsid", "bash " & Path.Combine(RepositoryRoot, "example", "start.sh") & " " & SiteFolder)
         start.UseShellExecute = False
         start.EnvironmentVariables("PORT") = Port.ToString()
@@ -97,7 +99,7 @@ Public Class SiteFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
-            Process.Start("kill", "-TERM -" & server.Id).WaitForExit()
+            Process.Start("pkill", "-f " & SiteFolder).WaitForExit()
         Catch
         End Try
     End Sub

@@ -1,0 +1,62 @@
+Imports System.IO
+
+''' <summary>Reindexing from code, by the schedule, in legacy mode and in Debug mode.</summary>
+<Collection("site")>
+Public Class ReindexTests
+
+    Private ReadOnly site As SiteFixture
+
+    Public Sub New(ByVal site As SiteFixture)
+        Me.site = site
+    End Sub
+
+    Private ReadOnly Property IndexFile() As String
+        Get
+            Return Path.Combine(site.SiteFolder, "App_Data", "SearchIndex.xml")
+        End Get
+    End Property
+
+    ''' <summary>Makes the index old, runs the action and waits for the index to be written again.</summary>
+    Private Sub AssertRebuilt(ByVal action As Action)
+        Dim old As DateTime = DateTime.Now.AddHours(-200)
+        File.SetLastWriteTime(IndexFile, old)
+        action()
+        SiteFixture.WaitFor(Function() File.GetLastWriteTime(IndexFile) > old.AddHours(100) AndAlso site.IndexSaved(), 120)
+        Assert.Contains("Winch maintenance guide", File.ReadAllText(IndexFile))
+    End Sub
+
+    <Fact>
+    Public Sub ReIndexSiteRebuildsTheIndexAndRefusesWhileACrawlHoldsTheLock()
+        Dim progress As String = Path.Combine(site.SiteFolder, "App_Data", "index.txt")
+        File.WriteAllText(progress, "Document 1 of 5")
+        Try
+            Assert.Contains("In progress", site.Fetch("/ReIndex.aspx").Body)
+        Finally
+            File.Delete(progress)
+        End Try
+        AssertRebuilt(Sub() Assert.Contains("Reindexing started.", site.Fetch("/ReIndex.aspx").Body))
+    End Sub
+
+    <Fact>
+    Public Sub SearchPageRebuildsAnIndexOlderThanHoursBeforeReindex()
+        AssertRebuilt(Sub() site.Fetch("/Search.aspx?q=anchor&type=any"))
+    End Sub
+
+    <Fact>
+    Public Sub DebugModeShowsTheCrawlInTheResponse()
+        Dim answer = site.Fetch("/ReIndex.aspx?debug=1")
+        Assert.Contains("Indexing http://127.0.0.1:" & site.Port & "/about.aspx", answer.Body)
+        Assert.Contains("robots.txt disallows", answer.Body)
+        SiteFixture.WaitFor(Function() site.IndexSaved(), 60)
+    End Sub
+
+    <Fact>
+    Public Sub LegacyModeIndexesThePagesOfTheFolderFromDisk()
+        site.Fetch("/legacy/Search.aspx")
+        SiteFixture.WaitFor(Function() File.Exists(Path.Combine(site.SiteFolder, "legacy", "App_Data", "SearchIndex.xml")), 120)
+        Dim answer = site.Fetch("/legacy/Search.aspx?q=lanterns&type=any")
+        Assert.Contains("Legacy shelf", answer.Body)
+        Assert.Contains("/legacy/Default.aspx", answer.Body)
+    End Sub
+
+End Class
