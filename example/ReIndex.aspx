@@ -1,11 +1,12 @@
 <%@ Page Language="C#" %>
 <%@ Register TagPrefix="Search" Namespace="BrivoRa.NET.Interface" Assembly="BrivoRa.NET" %>
 <script runat="server">
-  // Rebuilds the index from code: ?debug=1 crawls on this request and shows the crawl's lines.
+  // Rebuilds the index from code: ?debug=1 crawls on this request and shows the crawl's lines;
+  // ?folder= names another site folder for the index.
   void Page_Load(object sender, EventArgs e) {
     var start = Request.Url.GetLeftPart(UriPartial.Authority) + "/";
     try {
-      new BrivoRa.NET.API.Indexer().ReIndexSite(Request.QueryString["debug"] == "1", Server.MapPath("~/"), start);
+      new BrivoRa.NET.API.Indexer().ReIndexSite(Request.QueryString["debug"] == "1", Request.QueryString["folder"] ?? Server.MapPath("~/"), start);
       Output.Text = "Reindexing started.";
     } catch (BrivoRa.NET.IndexInProgressException ex) {
       Output.Text = "In progress: " + ex.Message;

@@ -27,13 +27,13 @@ Public Class SiteFixture
     Public Sub New()
         CopyFolder(Path.Combine(RepositoryRoot, "example"), SiteFolder)
         Dim config As String = Path.Combine(SiteFolder, "Web.config")
-        File.WriteAllText(config, File.ReadAllText(config).Replace("<appSettings>", "<appSettings><add key=""SiteSearch_BasePath"" value=""" & Path.Combine(SiteFolder, "legacy") & """ />"))
+        File.WriteAllText(config, File.ReadAllText(config).Replace("<appSettings>", "<appSettings><add key=""SiteSearch_BasePath"" value=""" & Path.Combine(SiteFolder, "legacy") & """ /><add key=""SiteSearch_ExceptionEmailAddress"" value=""admin@localhost"" /><add key=""SiteSearch_ExceptionEmailSmtpServer"" value=""127.0.0.1"" />"))
         Dim start As New ProcessStartInfo("setsid", "bash " & Path.Combine(RepositoryRoot, "example", "start.sh") & " " & SiteFolder)
         start.UseShellExecute = False
         start.EnvironmentVariables("PORT") = Port.ToString()
         start.EnvironmentVariables("RUN_DIR") = SiteFolder & "-run"
         server = Process.Start(start)
-        WaitFor(Function() Fetch("/robots.txt").Status = 200, 300)
+        WaitFor(Function() Fetch("/Default.aspx").Status = 200, 300)
         FirstVisit = Fetch("/Search.aspx").Body
         WaitFor(Function() IndexSaved(), 300)
     End Sub
