@@ -35,7 +35,11 @@ Public Class IntegrationTests
         smtp.RedirectStandardOutput = True
         Dim mail As New Text.StringBuilder()
         Using server As Process = Process.Start(smtp)
-            AddHandler server.OutputDataReceived, Sub(sender, e) SyncLock mail : mail.AppendLine(e.Data) : End SyncLock
+            AddHandler server.OutputDataReceived, Sub(sender, e)
+                                                      SyncLock mail
+                                                          mail.AppendLine(e.Data)
+                                                      End SyncLock
+                                                  End Sub
             server.BeginOutputReadLine()
             Threading.Thread.Sleep(1000)
             Try
