@@ -5,6 +5,12 @@
   // ?folder= names another site folder for the index.
   void Page_Load(object sender, EventArgs e) {
     var start = Request.Url.GetLeftPart(UriPartial.Authority) + "/";
+    if (Request.QueryString["request"] == "1") {
+      // Runs the schedule, as an Enterprise licence may.
+      try { new BrivoRa.NET.API.Indexer().RequestReIndex(false); Output.Text = "Schedule checked."; }
+      catch (Exception ex) { Output.Text = "Refused: " + ex.Message; }
+      return;
+    }
     try {
       new BrivoRa.NET.API.Indexer().ReIndexSite(Request.QueryString["debug"] == "1", Request.QueryString["folder"] ?? Server.MapPath("~/"), start);
       Output.Text = "Reindexing started.";

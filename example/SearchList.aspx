@@ -11,7 +11,7 @@
   <ex:KeepItemsSelect id="SearchArea" runat="server"><option value="">All areas</option></ex:KeepItemsSelect>
   <input type="submit" value="Search" />
   <Search:Settings id="SearchSettings" runat="server" Visible="true" ResultsControl="ResultList"
-    SearchTermControl="SearchTerm" SearchTypeControl="SearchType" SearchAreaControl="SearchArea" FolderPath="/App_Data/"
+    SearchTermControl="SearchTerm" SearchTypeControl="SearchType" SearchAreaControl="SearchArea" FolderPath="/App_Data/" ResultsFilter="S_MapType = 'Html'"
     IndexPDFs="true" IndexTextFiles="true" EnablePdfTitleParsingFromMetadata="true" />
   <asp:Repeater id="ResultList" runat="server">
     <ItemTemplate>

@@ -149,8 +149,6 @@ Namespace [Interface]
 
             GetWorkingDirectory()
 
-            ClearDataIfConfigOutDated()
-
             Dim HostFile As String = GetHostFilePath()
 
             ' Setup runs in Debug, when no index exists, or while the first index is still being
@@ -386,6 +384,8 @@ Namespace [Interface]
                 End If
 
             Else
+
+                ClearDataIfConfigOutDated()
 
                 DoLoadNonInitControls(ResultsControlCtrl, registeredCtrls, registeredRanCtrls)
 

@@ -13,9 +13,13 @@ Namespace Querier
         Private Const StemmedSuffix As String = "_PorterStemmed"
         Private Const StemmedBreak As String = "zzzzsymbreakzzzzzz"
 
-        ''' <summary>The areas of the index; none while there is no index yet.</summary>
+        ''' <summary>The areas of the index; none while there is no index or its folder cannot be used.</summary>
         Public Function GetAreas() As DataView
-            Dim areas As DataView = New Data.Repository().ReadAreas()
+            Dim areas As DataView = Nothing
+            Try
+                areas = New Data.Repository().ReadAreas()
+            Catch ex As Exception When TypeOf ex Is System.IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException
+            End Try
             If areas Is Nothing Then Return New DataView(New DataTable())
             Return areas
         End Function

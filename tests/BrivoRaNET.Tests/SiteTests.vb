@@ -69,6 +69,24 @@ Public Class SiteTests
     End Sub
 
     <Fact>
+    Public Sub ResultsFilterRestrictsTheRows()
+        Dim all = Search("q=winch&type=any")
+        Dim filtered = Search("q=winch&type=any", "/SearchList.aspx")
+        Assert.Contains("guide.pdf", all.Body)
+        Assert.Equal(2, filtered.Count("class=""item"""))
+        Assert.DoesNotContain("guide.pdf", filtered.Body)
+    End Sub
+
+    <Fact>
+    Public Sub FolderThatCannotBeWrittenShowsItsNote()
+        Dim page As String = File.ReadAllText(Path.Combine(site.SiteFolder, "Search.aspx")).Replace("FolderPath=""/App_Data/""", "FolderPath=""/Default.aspx/data/""")
+        File.WriteAllText(Path.Combine(site.SiteFolder, "Unwritable.aspx"), page)
+        Dim answer = site.Fetch("/Unwritable.aspx")
+        Assert.Equal(200, answer.Status)
+        Assert.Contains("cannot be written", answer.Body)
+    End Sub
+
+    <Fact>
     Public Sub NoTermShowsTheNotRanPlaceholderAndATermFoundNowhereShowsZeroResults()
         Dim none = Search("x=1")
         Assert.Contains("class=""notran""", none.Body)
@@ -108,6 +126,8 @@ Public Class SiteTests
         Assert.Equal(0, answer.Count("class=""result"""))
         Assert.Null(answer.Headers("X-SiteSearch-License"))
         Assert.Contains("not licensed", site.Fetch("/Api.aspx?q=anchor", host:="www.harbour.example").Body)
+        Assert.Contains("Refused: BrivoRa.NET is not licensed", site.Fetch("/ReIndex.aspx?request=1", host:="www.harbour.example").Body)
+        Assert.Contains("Schedule checked.", site.Fetch("/ReIndex.aspx?request=1").Body)
     End Sub
 
     <Fact>
