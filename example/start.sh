@@ -1,7 +1,7 @@
 #!/bin/bash
 # Starts the example site on http://127.0.0.1:$PORT/ (8080 unless set): builds the library with
 # the PDFBox stand-in from stubs/ into example/bin, then serves the site with Debian's
-# fastcgi-mono-server4 behind nginx, both bound to 127.0.0.1. Ctrl-C stops both.
+# fastcgi-mono-server4 behind nginx, both bound to 127.0.0.1. Ctrl-C stops them.
 # An optional argument names another copy of the site folder to serve (the tests use one).
 set -e
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
@@ -42,6 +42,13 @@ http {
 CONF
 
 trap 'kill $(jobs -p) 2>/dev/null' EXIT INT TERM
+# A site set to the SQL store gets the SQL Server stand-in from stubs/ on 127.0.0.1:$SQL_PORT,
+# the port its connection string names.
+if grep -q '"SiteSearch_DataRepositoryProvider" value="Sql"' "$HERE/Web.config"; then
+  SQL_PORT=${SQL_PORT:-14330}
+  dotnet build "$ROOT/stubs/SqlServer/SqlServer.vbproj" -c Release -o "$RUN/sqlserver" -nologo -v quiet
+  mono "$RUN/sqlserver/SqlServerStandIn.exe" $SQL_PORT "$HERE/App_Data/standin.db" "$ROOT/src/Data/SqlSchema.sql" > "$RUN/sqlserver.log" 2>&1 &
+fi
 fastcgi-mono-server4 /applications=/:"$HERE" /socket=tcp:127.0.0.1:$FCGI_PORT > "$RUN/mono.log" 2>&1 &
 nginx -c "$RUN/nginx.conf" -p "$RUN" &
 echo "Example site: http://127.0.0.1:$PORT/Search.aspx"

@@ -6,8 +6,6 @@ Friend NotInheritable Class Lang
     Friend Const Schema_ValuesTable As String = collectionNames.Index
     Friend Const Schema_AreasTable As String = searchConstants.Area
     Friend Const Schema_ConfigTable As String = collectionNames.Configuration
-    Friend Const Schema_ConfigLiveTable As String = "ConfigLive"
-    Friend Const Schema_ConfigLiveColumn As String = "ConfigLive"
     Friend Const Schema_ServerTable As String = "Server"
     Friend Const Schema_TrackingTable As String = "Tracking"
     Friend Const Schema_TitleColumn As String = DataColumnNames.Title

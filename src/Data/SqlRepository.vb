@@ -102,10 +102,10 @@ Namespace Data
         End Function
 
         ''' <summary>
-        ''' Rows with an empty title are skipped. Each child of the first metadata element gets a
-        ''' string column, flagged temporary, if the column doesn't exist yet. A value is written
-        ''' only into columns that already carry the data-bound flag, so newly created columns stay
-        ''' empty. Each parsed metadata value needs at least one metadata element.
+        ''' Rows with an empty title or no metadata are skipped. Each child of the first metadata
+        ''' element gets a string column, flagged temporary, if the column doesn't exist yet. A
+        ''' value is written only into columns that carry the data-bound flag, which is the same
+        ''' flag. Each parsed metadata value needs at least one metadata element.
         ''' </summary>
         Private Shared Sub TransformXmlColumns(ByVal table As DataTable)
 
@@ -117,7 +117,7 @@ Namespace Data
 
             For Each row As DataRow In table.Rows
 
-                If row.Item(Lang.Schema_TitleColumn).ToString.Length > 0 Then
+                If row.Item(Lang.Schema_TitleColumn).ToString.Length > 0 AndAlso row.Item(Lang.Schema_MetadataColumn).ToString.Length > 0 Then
 
                     ' apply a doc to the xml.
                     doc = New XmlDocument()
@@ -194,16 +194,11 @@ Namespace Data
 
             Loop
 
-            '' Rename tables and column names, to accomodate the prefix.
-
-            dataSet.Tables(Lang.Schema_MetadataColumn).Columns.Remove(Lang.Schema_MetadataColumn)
+            '' Rename tables, to accomodate the prefix. The metadata column stays: reading the
+            '' index turns it into the field columns.
 
             ' The prefix goes onto the table names here so engine.Create builds prefixed tables.
             dataSet.Tables(Lang.Schema_ConfigTable).TableName = Configuration.Current.SqlTablePrefix & Lang.Schema_ConfigTable
-
-            dataSet.Tables(Lang.Schema_ConfigLiveColumn).Columns.Remove(Lang.Schema_ConfigLiveColumn)
-
-            dataSet.Tables(Lang.Schema_ConfigLiveTable).TableName = Configuration.Current.SqlTablePrefix & Lang.Schema_ConfigLiveTable
 
             Dim engine As New SqlEngine(Configuration.Current.SqlConnectionString)
 
@@ -348,9 +343,13 @@ Namespace Data
 
                     End If
 
-                    Return Data.IndexStatus.ReindexInProgress
+                    ' A run before any finished one builds the first index.
+                    Return If(finish = Nothing, Data.IndexStatus.InitialIndexInProgress, Data.IndexStatus.ReindexInProgress)
 
                 End If
+
+                ' Never started: there is no index yet.
+                If start = Nothing Then Return Data.IndexStatus.IndexDoesntExist
 
                 ' check what the last reindex was and whether required to index.
 

@@ -2,7 +2,8 @@
 ' the TDS protocol that SqlClient uses (PRELOGIN without encryption, LOGIN7, SQL batches, RPC
 ' calls of sp_executesql and of stored procedures) and keeps the tables in a SQLite file.
 ' A stored procedure is kept as the statement of its CREATE PROCEDURE, run with its parameters.
-' Usage: SqlServerStandIn.exe PORT DATABASE-FILE
+' Usage: SqlServerStandIn.exe PORT DATABASE-FILE [SCHEMA-FILE]; the schema's batches (split at GO
+' lines) run when the database file is new.
 
 Imports System.IO
 Imports System.Net
@@ -17,9 +18,15 @@ Module Server
     Private ReadOnly gate As New Object()
 
     Sub Main(ByVal args As String())
+        Dim isNew As Boolean = Not File.Exists(args(1))
         database = New SqliteConnection("Data Source=" & args(1))
         database.Open()
         Run("CREATE TABLE IF NOT EXISTS StandInProcedures (Name TEXT PRIMARY KEY, Body TEXT)", Nothing)
+        If isNew AndAlso args.Length > 2 Then
+            For Each schemaBatch As String In Regex.Split(File.ReadAllText(args(2)), "^\s*GO\s*$", RegexOptions.Multiline)
+                If schemaBatch.Trim().Length > 0 Then Execute(schemaBatch, Nothing, New MemoryStream(), &HFD)
+            Next
+        End If
         Dim listener As New TcpListener(IPAddress.Loopback, Integer.Parse(args(0)))
         listener.Start()
         Console.WriteLine("SQL Server stand-in on 127.0.0.1:" & args(0))

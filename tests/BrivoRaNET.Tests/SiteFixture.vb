@@ -11,7 +11,7 @@ Public Class SiteFixture
     Implements IDisposable
 
     Public Shared ReadOnly RepositoryRoot As String = FindRoot()
-    Public ReadOnly Port As Integer = 18080
+    Public ReadOnly Port As Integer
     Public ReadOnly SiteFolder As String = Path.Combine(Path.GetTempPath(), "brivora-site-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly FirstVisit As String
     Private ReadOnly server As Process
@@ -25,17 +25,28 @@ Public Class SiteFixture
     End Function
 
     Public Sub New()
+        Me.New(18080, 0)
+    End Sub
+
+    ''' <summary>With a SQL port, the site keeps its index in the SQL Server stand-in.</summary>
+    Protected Sub New(ByVal port As Integer, ByVal sqlPort As Integer)
+        Me.Port = port
         CopyFolder(Path.Combine(RepositoryRoot, "example"), SiteFolder)
         Dim config As String = Path.Combine(SiteFolder, "Web.config")
-        File.WriteAllText(config, File.ReadAllText(config).Replace("<appSettings>", "<appSettings><add key=""SiteSearch_BasePath"" value=""" & Path.Combine(SiteFolder, "legacy") & """ /><add key=""SiteSearch_ExceptionEmailAddress"" value=""admin@localhost"" /><add key=""SiteSearch_ExceptionEmailSmtpServer"" value=""127.0.0.1"" />"))
+        File.WriteAllText(config, File.ReadAllText(config).Replace("<appSettings>", "<appSettings>" & If(sqlPort = 0, "", "<add key=""SiteSearch_DataRepositoryProvider"" value=""Sql"" /><add key=""SiteSearch_SqlConnectionString"" value=""Server=127.0.0.1," & sqlPort & ";User Id=sa;Password=standin;Database=site"" />") & "<add key=""SiteSearch_BasePath"" value=""" & Path.Combine(SiteFolder, "legacy") & """ /><add key=""SiteSearch_ExceptionEmailAddress"" value=""admin@localhost"" /><add key=""SiteSearch_ExceptionEmailSmtpServer"" value=""127.0.0.1"" />"))
         Dim start As New ProcessStartInfo("setsid", "bash " & Path.Combine(RepositoryRoot, "example", "start.sh") & " " & SiteFolder)
         start.UseShellExecute = False
         start.EnvironmentVariables("PORT") = Port.ToString()
         start.EnvironmentVariables("RUN_DIR") = SiteFolder & "-run"
+        start.EnvironmentVariables("SQL_PORT") = sqlPort.ToString()
         server = Process.Start(start)
         WaitFor(Function() Fetch("/Default.aspx").Status = 200, 300)
         FirstVisit = Fetch("/Search.aspx").Body
-        WaitFor(Function() IndexSaved(), 300)
+        If sqlPort = 0 Then
+            WaitFor(Function() IndexSaved(), 300)
+        Else
+            WaitFor(Function() Fetch("/Search.aspx?q=anchor&type=any").Count("class=""result""") > 0, 300)
+        End If
     End Sub
 
     Public Function IndexSaved() As Boolean
@@ -109,4 +120,17 @@ End Class
 <CollectionDefinition("site")>
 Public Class SiteCollection
     Implements ICollectionFixture(Of SiteFixture)
+End Class
+
+''' <summary>The example site set to the SQL store.</summary>
+Public Class SqlSiteFixture
+    Inherits SiteFixture
+    Public Sub New()
+        MyBase.New(18090, 14390)
+    End Sub
+End Class
+
+<CollectionDefinition("sqlsite")>
+Public Class SqlSiteCollection
+    Implements ICollectionFixture(Of SqlSiteFixture)
 End Class
