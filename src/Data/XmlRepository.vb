@@ -14,8 +14,8 @@ Namespace Data
 		Implements IRepository
 
 		''' <summary>
-		''' With per-domain indexing the server name is appended, so each domain gets its own cache
-		''' entry.
+		''' The index file's path is appended, so each index (per folder, and per domain with
+		''' per-domain indexing) gets its own cache entry.
 		''' </summary>
 		Private Const DataSetKey As String = "BrivoRa.NET.CachedDataSet"
 
@@ -291,7 +291,7 @@ Namespace Data
 		' Not sure why.
 
 		Private Function CacheKey() As String
-			Return DataSetKey & InstallationDirectory()
+			Return DataSetKey & FileName()
 		End Function
 
 		Private Function FileName() As String

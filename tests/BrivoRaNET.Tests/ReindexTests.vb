@@ -51,11 +51,24 @@ Public Class ReindexTests
     End Sub
 
     <Fact>
+    Public Sub DocumentsAreLeftOutWhenTheirSwitchesAreOff()
+        Dim page As String = File.ReadAllText(Path.Combine(site.SiteFolder, "ReIndex.aspx")).Replace("IndexPDFs=""true"" IndexTextFiles=""true""", "IndexPDFs=""false"" IndexTextFiles=""false""")
+        File.WriteAllText(Path.Combine(site.SiteFolder, "ReIndexPlain.aspx"), page)
+        Dim folder As String = Path.Combine(site.SiteFolder, "plain") & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(Path.Combine(folder, "App_Data"))
+        Dim answer = site.Fetch("/ReIndexPlain.aspx?debug=1&folder=" & Web.HttpUtility.UrlEncode(folder))
+        Assert.Contains("Not indexing content type application/pdf", answer.Body)
+        Dim index As String = File.ReadAllText(Path.Combine(folder, "App_Data", "SearchIndex.xml"))
+        Assert.Contains("about.aspx", index)
+        Assert.DoesNotContain("guide.pdf</S_fullurl>", index)
+        Assert.DoesNotContain("notes.txt</S_fullurl>", index)
+    End Sub
+
+    <Fact>
     Public Sub LegacyModeIndexesThePagesOfTheFolderFromDisk()
         site.Fetch("/legacy/Search.aspx")
-        SiteFixture.WaitFor(Function() File.Exists(Path.Combine(site.SiteFolder, "legacy", "App_Data", "SearchIndex.xml")), 120)
+        SiteFixture.WaitFor(Function() site.Fetch("/legacy/Search.aspx?q=lanterns&type=any").Body.Contains("Legacy shelf"), 120)
         Dim answer = site.Fetch("/legacy/Search.aspx?q=lanterns&type=any")
-        Assert.Contains("Legacy shelf", answer.Body)
         Assert.Contains("/legacy/Default.aspx", answer.Body)
     End Sub
 
