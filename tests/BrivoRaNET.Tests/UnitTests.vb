@@ -61,6 +61,18 @@ Public Class UnitTests
         Assert.Contains("nonsense", ex.Message)
     End Sub
 
+    <Fact>
+    Public Sub LicenceGoesToThisMachineOnlyWhateverTheCode()
+        Dim config As ConfigurationContainer = Configuration.Current
+        config.LicenseCode = "ABCD-1234-EFGH"
+        config.ServerName = "www.harbour.example:80"
+        Assert.Throws(Of Licensing.LicenseException)(Function() New Licensing.LicenseEngine().Initialise())
+        Assert.Equal(Licensing.LicenseLevel.None, config.License_LicenseLevel)
+        config.ServerName = "localhost:80"
+        Assert.Equal(Licensing.LicenseLevel.EnterpriseServer, New Licensing.LicenseEngine().Initialise())
+        Assert.True(config.License_IsValid)
+    End Sub
+
     Private Shared Function NewRow() As DataRow
         Return Data.SchemaInitialisers.InitDataSetSchema().Tables(collectionNames.Index).NewRow()
     End Function
