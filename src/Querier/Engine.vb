@@ -73,6 +73,14 @@ Namespace Querier
             Data.SchemaInitialisers.AddQuerierFields(results)
             If index Is Nothing OrElse words.Count = 0 Then Return New DataView(results)
 
+            ' The index's column for each field: its stemmed copy when stemming, none when absent
+            Dim columns As New ArrayList
+            For Each field As Object() In fields
+                Dim name As String = CStr(field(0))
+                If stemming AndAlso index.Table.Columns.Contains(name & StemmedSuffix) Then name &= StemmedSuffix
+                If index.Table.Columns.Contains(name) Then columns.Add(New Object() {name, field(1)})
+            Next
+
             ' Score each row: matches of each word in each field, times the field's weight
             Dim found As New ArrayList
             Dim scores As New ArrayList
@@ -81,12 +89,9 @@ Namespace Querier
                 Dim matchedWords As Integer = 0
                 For Each word As String In words
                     Dim wordScore As Integer = 0
-                    For Each field As Object() In fields
-                        Dim name As String = CStr(field(0))
-                        If stemming AndAlso index.Table.Columns.Contains(name & StemmedSuffix) Then name &= StemmedSuffix
-                        If Not index.Table.Columns.Contains(name) Then Continue For
-                        Dim text As String = rowView(name).ToString.ToLower.Replace(StemmedBreak, " ")
-                        wordScore += CountMatches(text, word, wholeWord) * CInt(field(1))
+                    For Each column As Object() In columns
+                        Dim text As String = rowView(CStr(column(0))).ToString.ToLower.Replace(StemmedBreak, " ")
+                        wordScore += CountMatches(text, word, wholeWord) * CInt(column(1))
                     Next
                     If wordScore > 0 Then matchedWords += 1
                     score += wordScore
