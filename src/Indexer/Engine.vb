@@ -39,9 +39,6 @@ Namespace Indexer
         Private _configurationContainer As ConfigurationContainer
 
         ''' <summary>
-        ''' "site:8080" gives "site".
-        ''' </summary>
-        ''' <summary>
         ''' Legacy-mode parsing (areas, bold text) is on until SetPageLimit turns it off for the
         ''' Shared and Standard levels.
         ''' </summary>
@@ -51,6 +48,9 @@ Namespace Indexer
             m_legacyIsDllModeEnabled = True
         End Sub
 
+        ''' <summary>
+        ''' "site:8080" gives "site".
+        ''' </summary>
         Private ReadOnly Property ServerNameWithoutPort() As String
             Get
                 If Configuration.Current.ServerName.IndexOf(":") = -1 Then

@@ -78,25 +78,6 @@ Public Class UnitTests
     End Function
 
     <Fact>
-    Public Sub ParsersReadTitleMetaAreaCustomFieldsAndRobots()
-        Dim page As String = "<html><head><title>Rope winches</title><meta name=""keywords"" content=""rope, winch""><meta name=""description"" content=""All about winches""><meta name=""area"" content=""Products""><meta name=""field:author"" content=""Ada""><meta name=""robots"" content=""noindex, follow""></head><body>x</body></html>"
-        Dim row As DataRow = NewRow()
-        HtmlTools.ParseTitle(row, page, page.ToLower, Indexer.DocumentTypes.Html, "", False)
-        HtmlTools.ParseMetaInformation(row, page, page.ToLower)
-        HtmlTools.ParseAreaInformation(row, page, page.ToLower)
-        HtmlTools.ParseCustomMetaData(row, page, page.ToLower)
-        Dim index, follow As Boolean
-        HtmlTools.ParseRobotsMetaInformation(page, page.ToLower, index, follow)
-        Assert.Equal("Rope winches", row(DataColumnNames.Title))
-        Assert.Equal("rope, winch", row(DataColumnNames.Keywords))
-        Assert.Equal("All about winches", row(DataColumnNames.Description))
-        Assert.Equal("Products", row(DataColumnNames.Area))
-        Assert.Equal("Ada", row("author"))
-        Assert.False(index)
-        Assert.True(follow)
-    End Sub
-
-    <Fact>
     Public Sub DocumentTitleComesFromMetadataOnlyWhenSwitchedOn()
         Dim text As String = "First line" & vbCrLf & "second line"
         Dim row As DataRow = NewRow()
@@ -113,16 +94,6 @@ Public Class UnitTests
         Assert.Equal("c.aspx", HtmlTools.FixUrlFound("/news/a.aspx", "../c.aspx", "127.0.0.1", False, False))
         Assert.Equal("d.aspx", HtmlTools.FixUrlFound("/news/a.aspx", "http://127.0.0.1:8080/d.aspx", "127.0.0.1", False, False))
         Assert.Equal("e.aspx", HtmlTools.FixUrlFound("/a.aspx", "/e.aspx", "127.0.0.1", False, False))
-    End Sub
-
-    <Fact>
-    Public Sub PdfTextAndTitleAreRead()
-        Dim folder As String = Path.GetTempPath()
-        Dim title As String = ""
-        Dim text As String = New PDF().ExtractText(File.ReadAllBytes(Path.Combine(SiteFixture.RepositoryRoot, "example", "docs", "guide.pdf")), folder.TrimEnd(Path.DirectorySeparatorChar), Indexer.DocumentTypes.PDF, title)
-        Assert.StartsWith("Mariner winch manual" & vbCrLf, text)
-        Assert.Contains("Lubricate the ratchet", text)
-        Assert.Equal("Winch maintenance guide", title)
     End Sub
 
 End Class

@@ -27,11 +27,6 @@ Namespace Indexer.DocumentParsers.DecompressionTools.Zip.Compression.Streams
             deflate.Close()
         End Sub
 
-        Public Overrides Sub Close()
-            Finish()
-            baseOutputStream.Close()
-        End Sub
-
         Public Overrides ReadOnly Property CanRead() As Boolean
             Get
                 Return False
