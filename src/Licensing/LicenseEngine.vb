@@ -5,8 +5,9 @@ Namespace Licensing
 
     ''' <summary>
     ''' Sets the licence level of Configuration.Current. No licence code scheme is held here, so
-    ''' no code is accepted: development on this machine (localhost or a loopback address) gets
-    ''' the development licence with every feature, and any other host is refused.
+    ''' no code is accepted: a request made on this machine (Request.IsLocal) to localhost or a
+    ''' loopback address gets the development licence with every feature; any other host, a
+    ''' client elsewhere, and a call without a request are refused.
     ''' </summary>
     Friend Class LicenseEngine
 
@@ -19,19 +20,24 @@ Namespace Licensing
         End Property
 
         ''' <summary>
-        ''' Throws LicenseException, with the message that Settings shows, for a host that is not
-        ''' this machine.
+        ''' Throws LicenseException, with the message that Settings shows, for a host or a client
+        ''' that is not this machine, and without a request.
         ''' </summary>
         Friend Function Initialise() As LicenseLevel
             Dim config As ConfigurationContainer = Configuration.Current
             Dim host As String = RequestHost()
+            Dim isLocal As Boolean = False
+            Try
+                isLocal = HttpContext.Current IsNot Nothing AndAlso HttpContext.Current.Request.IsLocal
+            Catch
+            End Try
 
             config.License_LicenseLevel = LicenseLevel.None
             config.License_IsValid = False
             config.License_LicenseFor = host
             config.License_LicenseNumber = ""
 
-            If Not IsThisMachine(host) Then
+            If Not isLocal OrElse Not IsThisMachine(host) Then
                 Throw New LicenseException("BrivoRa.NET is not licensed for " & host & ". No licence code is required for development using http://localhost/.")
             End If
 
@@ -42,7 +48,8 @@ Namespace Licensing
             Return _licenseLevel
         End Function
 
-        ''' <summary>The request's host, or without a request the configured server name.</summary>
+        ''' <summary>The request's host, or without a request the configured server name, which
+        ''' only names the refusal.</summary>
         Private Shared Function RequestHost() As String
             Dim host As String = Nothing
             Try

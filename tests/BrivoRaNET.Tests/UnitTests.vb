@@ -65,12 +65,12 @@ Public Class UnitTests
     Public Sub LicenceGoesToThisMachineOnlyWhateverTheCode()
         Dim config As ConfigurationContainer = Configuration.Current
         config.LicenseCode = "ABCD-1234-EFGH"
-        config.ServerName = "www.harbour.example:80"
-        Assert.Throws(Of Licensing.LicenseException)(Function() New Licensing.LicenseEngine().Initialise())
-        Assert.Equal(Licensing.LicenseLevel.None, config.License_LicenseLevel)
-        config.ServerName = "localhost:80"
-        Assert.Equal(Licensing.LicenseLevel.EnterpriseServer, New Licensing.LicenseEngine().Initialise())
-        Assert.True(config.License_IsValid)
+        For Each serverName As String In {"www.harbour.example:80", "localhost:80"}
+            config.ServerName = serverName
+            Assert.Throws(Of Licensing.LicenseException)(Function() New Licensing.LicenseEngine().Initialise())
+            Assert.Equal(Licensing.LicenseLevel.None, config.License_LicenseLevel)
+            Assert.False(config.License_IsValid)
+        Next
     End Sub
 
     Private Shared Function NewRow() As DataRow
