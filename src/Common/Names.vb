@@ -122,7 +122,7 @@ Friend NotInheritable Class ProjectVariables
     Friend Const IframeStartTag As String = "<iframe class=""sitesearch-integrator"" frameborder=""0"" src="""
     Friend Const VariableStartTag As String = "&amp;vars="
     Friend Const InfoStart As String = "integrator"
-    Friend Const IframeText As String = """>Your browser does not show frames."
+    Friend Const IframeText As String = "Your browser does not show frames."
     Friend Const IframeEndTag As String = "</iframe>"
     Friend Const InfoStyle As String = "SiteSearchIntegrator"
     Friend Const InfoScript As String = "return true;"

@@ -81,16 +81,14 @@ Namespace [Interface]
                 End If
             Catch
             End Try
-            _html += "&versionID=" & _version & ";"
+            _html += "&versionID=" & _version & ";"">"
             If (HasControls AndAlso TypeOf Controls(0) Is LiteralControl AndAlso CType(Controls(0), LiteralControl).Text.Trim.Length > 0) Then
                 _html += CType(Controls(0), LiteralControl).Text
             Else
                 _html += ProjectVariables.IframeText
             End If
 
-            If _Form Is Nothing Then
-                _html += ProjectVariables.IframeEndTag
-            End If
+            _html += ProjectVariables.IframeEndTag
 
             Dim content As New LiteralControl(_html)
 

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Text.RegularExpressions
 
 ''' <summary>Web resources, the Express integrator and the exception e-mail.</summary>
 <Collection("site")>
@@ -25,7 +26,14 @@ Public Class IntegrationTests
         Assert.Contains("ShowSiteSearch.aspx?formID=searchForm&pageUrl=", body)
         Assert.Contains("&versionID=1.0;", body)
         Assert.Contains("&formID=form1form1;", body)
-        Assert.Contains("</iframe>", body)
+        Dim page As String = File.ReadAllText(Path.Combine(site.SiteFolder, "Express.aspx")).Replace("runat=""server"" />", "runat=""server"">Frames are needed here</Search:ExpressIntegrator>")
+        File.WriteAllText(Path.Combine(site.SiteFolder, "ExpressText.aspx"), page)
+        Dim withText As String = site.Fetch("/ExpressText.aspx").Body
+        For Each markup As String In {body, withText}
+            Assert.Equal(2, Regex.Matches(markup, "<iframe ").Count)
+            Assert.Equal(2, Regex.Matches(markup, "<iframe [^>]*src=""[^""<>]*"">[^<]*</iframe>").Count)
+        Next
+        Assert.Contains(""">Frames are needed here</iframe>", withText)
     End Sub
 
     <Fact>
