@@ -364,10 +364,12 @@ Namespace [Interface]
 
                 End If
 
-                ' The crawl starts only when no index exists, so a page hit during
-                ' InitialIndexInProgress shows progress but never starts a second crawl. Without
-                ' Debug, a setup error leaves _requestSuccessful False and blocks the start.
-                If Request.UserAgent <> Constants.UserAgentForIndexerEvaluation2 AndAlso Configuration.Current.IndexAutomatically AndAlso (Configuration.Current.Debug OrElse New BrivoRa.NET.Data.Repository().IndexStatus = BrivoRa.NET.Data.IndexStatus.IndexDoesntExist) AndAlso (Me._requestSuccessful OrElse Configuration.Current.Debug) Then
+                ' The crawl starts only when no index exists (in Debug, when no crawl is in
+                ' progress), so a page hit during a crawl, the crawler's own request among them,
+                ' shows progress but never starts a second crawl. Without Debug, a setup error
+                ' leaves _requestSuccessful False and blocks the start.
+                Dim status As BrivoRa.NET.Data.IndexStatus = New BrivoRa.NET.Data.Repository().IndexStatus
+                If Request.UserAgent <> Constants.UserAgentForIndexerEvaluation2 AndAlso Configuration.Current.IndexAutomatically AndAlso If(Configuration.Current.Debug, status <> BrivoRa.NET.Data.IndexStatus.InitialIndexInProgress AndAlso status <> BrivoRa.NET.Data.IndexStatus.ReindexInProgress, status = BrivoRa.NET.Data.IndexStatus.IndexDoesntExist) AndAlso (Me._requestSuccessful OrElse Configuration.Current.Debug) Then
                     If Configuration.Current.Debug Then
                         ' In Debug the crawl runs on the request thread, so the page returns only
                         ' after the run ends.

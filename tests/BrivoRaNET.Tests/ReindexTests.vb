@@ -48,6 +48,24 @@ Public Class ReindexTests
         Assert.Contains("Indexing http://127.0.0.1:" & site.Port & "/about.aspx", answer.Body)
         Assert.Contains("robots.txt disallows", answer.Body)
         SiteFixture.WaitFor(Function() site.IndexSaved(), 60)
+
+        ' In Debug the search page crawls on its request; the crawler's own request of the search
+        ' page only renders.
+        Dim searchPage As String = Path.Combine(site.SiteFolder, "Search.aspx")
+        Dim original As String = File.ReadAllText(searchPage)
+        Dim body As String = ""
+        File.WriteAllText(searchPage, original.Replace("FolderPath=", "Debug=""true"" FolderPath="))
+        Try
+            SiteFixture.WaitFor(Function()
+                                    body = site.Fetch("/Search.aspx").Body
+                                    Return body.Contains("Licence level")
+                                End Function, 60)
+        Finally
+            File.WriteAllText(searchPage, original)
+        End Try
+        Assert.Contains("Indexing http://127.0.0.1:" & site.Port & "/Search.aspx", body)
+        Assert.Contains("Indexer finished", body)
+        Assert.True(site.IndexSaved())
     End Sub
 
     <Fact>
