@@ -43,9 +43,9 @@ http {
 CONF
 
 trap 'kill $(jobs -p) 2>/dev/null' EXIT INT TERM
-# A site set to the SQL store gets the SQL Server stand-in from stubs/ on 127.0.0.1:$SQL_PORT,
-# the port its connection string names.
-if grep -q '"SiteSearch_DataRepositoryProvider" value="Sql"' "$HERE/Web.config"; then
+# A site set to the SQL store (outside a comment) gets the SQL Server stand-in from stubs/ on
+# 127.0.0.1:$SQL_PORT, the port its connection string names.
+if perl -0777 -pe 's/<!--.*?-->//gs' "$HERE/Web.config" | grep -q '"SiteSearch_DataRepositoryProvider" value="Sql"'; then
   SQL_PORT=${SQL_PORT:-14330}
   dotnet build "$ROOT/stubs/SqlServer/SqlServer.vbproj" -c Release -o "$RUN/sqlserver" -nologo -v quiet
   mono "$RUN/sqlserver/SqlServerStandIn.exe" $SQL_PORT "$HERE/App_Data/standin.db" "$ROOT/src/Data/SqlSchema.sql" > "$RUN/sqlserver.log" 2>&1 &

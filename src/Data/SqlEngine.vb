@@ -41,14 +41,15 @@ Namespace Data
         End Function
 
         ''' <summary>
-        ''' Creates a table for each table of the data set, named with the prefix unless its name
-        ''' already carries it, and inserts its rows with parameters.
+        ''' Creates a table for each table of the data set, named with the prefix (the
+        ''' configuration table, which SqlRepository.Update has already named with it, keeps its
+        ''' name), and inserts its rows with parameters.
         ''' </summary>
         Friend Sub Create(ByVal dataSet As DataSet, ByVal prefix As String)
             Using connection As New SqlConnection(_connectionString)
                 connection.Open()
                 For Each table As DataTable In dataSet.Tables
-                    Dim name As String = If(prefix.Length > 0 AndAlso table.TableName.StartsWith(prefix), table.TableName, prefix & table.TableName)
+                    Dim name As String = If(table.TableName = prefix & Lang.Schema_ConfigTable, table.TableName, prefix & table.TableName)
                     Dim columns As New StringBuilder()
                     Dim names As New StringBuilder()
                     Dim values As New StringBuilder()

@@ -43,6 +43,7 @@ Public Class SiteTests
         Assert.Equal("Ada Lovelace", about("author"))
         Assert.Equal({"Company", "Products"}, index.Tables("Areas").Rows.Cast(Of DataRow).Select(Function(r) r("AreaName").ToString()).ToArray())
         Assert.DoesNotContain("currently being indexed", site.Fetch("/Search.aspx").Body)
+        Assert.False(File.Exists(Path.Combine(site.SiteFolder, "App_Data", "standin.db")))
     End Sub
 
     <Fact>
