@@ -2,10 +2,11 @@
 <%@ Register TagPrefix="Search" Namespace="BrivoRa.NET.Interface" Assembly="BrivoRa.NET" %>
 <%@ Register TagPrefix="ex" Namespace="Example" %>
 <script runat="server">
-  // Runs the same search through Settings.GetSearchResultsDataView and API.Querier.Query.
+  // Runs the same search through Settings.GetSearchResultsDataView and API.Querier.Query;
+  // ?area= narrows the API's search.
   void Page_Load(object sender, EventArgs e) {
     var view = SearchSettings.GetSearchResultsDataView();
-    var api = new BrivoRa.NET.API.Querier().Query(Request.QueryString["q"] ?? "");
+    var api = new BrivoRa.NET.API.Querier().Query(Request.QueryString["q"] ?? "", "", Request.QueryString["area"] ?? "", true, true);
     var html = new System.Text.StringBuilder();
     if (view != null) foreach (System.Data.DataRowView row in view) html.Append("<li class=\"view\">" + row["Url"] + "</li>");
     foreach (System.Data.DataRowView row in api) html.Append("<li class=\"api\">" + row["Url"] + "</li>");

@@ -150,7 +150,7 @@ Namespace [Interface]
 
 					If Configuration.Current.HighlightFoundTermPrefix.Length > 0 OrElse Configuration.Current.HighlightFoundTermSuffix.Length > 0 Then
 						If Not Configuration.Current.EnableStemming AndAlso Configuration.Current.MatchWholeWordOnly Then
-							term = "(?<=[^a-z]+|^)" & term & "(?=[^a-z]+|$)"
+							term = "(?<=[^a-z]+|^)" & System.Text.RegularExpressions.Regex.Escape(term.Replace(" -", "")) & "(?=[^a-z]+|$)"
 						End If
 						cleaned = HighlightSearchTerm(content, term.Replace(" -", "") & "", Configuration.Current.HighlightFoundTermPrefix, Configuration.Current.HighlightFoundTermSuffix, Configuration.Current.GenerateSmartSummary, Configuration.Current.EnableStemming, Configuration.Current.MatchWholeWordOnly)
 					Else
@@ -311,9 +311,10 @@ Namespace [Interface]
 				End If
 
 			Else
-				' Otherwise, search for literal term instead of stemming
+				' Otherwise, search for literal term instead of stemming. A whole-word term comes from
+				' Render already escaped inside its pattern; any other term is escaped here.
 
-				Dim regEx As System.Text.RegularExpressions.Regex = New System.Text.RegularExpressions.Regex("(\b" + term + "\b)", System.Text.RegularExpressions.RegexOptions.Compiled Or System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+				Dim regEx As System.Text.RegularExpressions.Regex = New System.Text.RegularExpressions.Regex("(\b" + If(matchWholeWordOnly, term, System.Text.RegularExpressions.Regex.Escape(term)) + "\b)", System.Text.RegularExpressions.RegexOptions.Compiled Or System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 				Dim x As Integer
 
 				If generateSmartSummary Then

@@ -4,9 +4,10 @@ Imports BrivoRa.NET.Misc
 Namespace Querier
 
     ''' <summary>
-    ''' Runs a search over the index of Data.Repository. The store narrows the rows by area and
-    ''' ResultsFilter; the terms are matched here, on the fields that Configuration.Current
-    ''' switches on, and the rows found get the result fields that the templates read.
+    ''' Runs a search over the index of Data.Repository. The store narrows the rows by
+    ''' ResultsFilter; the area and the terms are matched here, the terms on the fields that
+    ''' Configuration.Current switches on, and the rows found get the result fields that the
+    ''' templates read.
     ''' </summary>
     Friend Class Engine
 
@@ -27,10 +28,6 @@ Namespace Querier
         Public Function GetResults(ByVal term As String, ByVal type As String, ByVal area As String, ByVal filter As String) As DataView
             Dim config As ConfigurationContainer = Configuration.Current
             term = Tools.CleanSearchTerm(term)
-            If term.Length > 1 AndAlso term.StartsWith(Constants.DoubleQuote) AndAlso term.EndsWith(Constants.DoubleQuote) Then
-                term = term.Replace(Constants.DoubleQuote, "")
-                type = Constants.ExactPhraseParameterValue
-            End If
             Dim exact As Boolean = (type = Constants.ExactPhraseParameterValue)
             Dim stemming As Boolean = config.EnableStemming AndAlso Not exact
             Dim wholeWord As Boolean = config.MatchWholeWordOnly OrElse stemming
@@ -57,10 +54,9 @@ Namespace Querier
                 fields.Add(New Object() {DataColumnNames.BodyText, 1})
             End If
 
-            ' The store narrows by area and by the site's own filter
+            ' The store narrows by the site's own filter; the area is matched in the loop below
             Dim whereClause As String = ""
-            If Not String.IsNullOrEmpty(area) Then whereClause = "[" & DataColumnNames.Area & "] = '" & Tools.ExcapeDataColumnExpression(area) & "'"
-            If Not String.IsNullOrEmpty(filter) Then whereClause &= If(whereClause.Length > 0, " AND ", "") & "(" & filter & ")"
+            If Not String.IsNullOrEmpty(filter) Then whereClause = "(" & filter & ")"
             If config.DataRepository = DataRepositoryProvider.Sql Then whereClause = " WHERE " & If(whereClause.Length > 0, whereClause, "1 = 1")
 
             Dim index As DataView = New Data.Repository().ReadIndex(whereClause)
@@ -85,6 +81,7 @@ Namespace Querier
             Dim found As New ArrayList
             Dim scores As New ArrayList
             For Each rowView As DataRowView In index
+                If Not String.IsNullOrEmpty(area) AndAlso String.Compare(rowView(DataColumnNames.Area).ToString, area, True) <> 0 Then Continue For
                 Dim score As Integer = 0
                 Dim matchedWords As Integer = 0
                 For Each word As String In words
@@ -117,8 +114,8 @@ Namespace Querier
                 Dim row As DataRow = CType(found(order(i)), DataRow)
                 results.ImportRow(row)
                 Dim result As DataRow = results.Rows(results.Rows.Count - 1)
-                Dim text As String = row(DataColumnNames.Text).ToString
-                If text.Trim.Length = 0 Then text = row(DataColumnNames.BodyText).ToString
+                Dim text As String = row(DataColumnNames.BodyText).ToString
+                If text.Trim.Length = 0 Then text = row(DataColumnNames.Text).ToString
                 result("ItemNumber") = i + 1
                 result("Usage") = CInt(scores(order(i))) * 100 \ best
                 result("Title") = If(row(DataColumnNames.Title).ToString.Length > 0, row(DataColumnNames.Title).ToString, row(DataColumnNames.FullUrl).ToString)

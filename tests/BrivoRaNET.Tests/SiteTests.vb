@@ -55,6 +55,11 @@ Public Class SiteTests
         Assert.Contains("Ada Lovelace", answer.Body)
         Assert.Contains("3 results for anchor", answer.Body)
         Assert.Contains("Level=EnterpriseServer", answer.Headers("X-SiteSearch-License"))
+        For Each term As String In {"guide+(PDF", "c%2B%2B+winch"}
+            Dim special = Search("q=" & term & "&type=any")
+            Assert.Equal(200, special.Status)
+            Assert.True(special.Count("class=""result""") > 0)
+        Next
     End Sub
 
     <Fact>
@@ -67,6 +72,10 @@ Public Class SiteTests
         Assert.Equal(1, company.Count("class=""result"""))
         Assert.Contains("About Harbour Tools", company.Body)
         Assert.Contains("<option value=""Products"">", company.Body)
+        Assert.Equal(1, site.Fetch("/Api.aspx?q=anchor&area=Company").Count("class=""api"""))
+        Dim quoted = site.Fetch("/Api.aspx?q=anchor&area=Company%27+OR+%271%27%3D%271")
+        Assert.Equal(200, quoted.Status)
+        Assert.Equal(0, quoted.Count("class=""api"""))
     End Sub
 
     <Fact>
@@ -145,6 +154,7 @@ Public Class SiteTests
         Dim pdf = Search("q=lubricate&type=any")
         Assert.Equal(1, pdf.Count("class=""result"""))
         Assert.Contains("Winch maintenance guide", pdf.Body)
+        Assert.Contains("class=""description"">...<b>grease</b>", Search("q=grease&type=any").Body)
         Dim text = Search("q=quieter&type=any")
         Assert.Contains("Release notes for the Mariner winch", text.Body)
     End Sub
