@@ -26,8 +26,7 @@ Public Class IntegrationTests
         Assert.Contains("ShowSiteSearch.aspx?formID=searchForm&pageUrl=", body)
         Assert.Contains("&versionID=1.0;", body)
         Assert.Contains("&formID=form1form1;", body)
-        Dim page As String = File.ReadAllText(Path.Combine(site.SiteFolder, "Express.aspx")).Replace("runat=""server"" />", "runat=""server"">Frames are needed here</Search:ExpressIntegrator>")
-        File.WriteAllText(Path.Combine(site.SiteFolder, "ExpressText.aspx"), page)
+        site.CopyPage("Express.aspx", "ExpressText.aspx", "runat=""server"" />", "runat=""server"">Frames are needed here</Search:ExpressIntegrator>")
         Dim withText As String = site.Fetch("/ExpressText.aspx").Body
         For Each markup As String In {body, withText}
             Assert.Equal(2, Regex.Matches(markup, "<iframe ").Count)

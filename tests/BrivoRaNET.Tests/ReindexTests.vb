@@ -70,8 +70,7 @@ Public Class ReindexTests
 
     <Fact>
     Public Sub DocumentsAreLeftOutWhenTheirSwitchesAreOff()
-        Dim page As String = File.ReadAllText(Path.Combine(site.SiteFolder, "ReIndex.aspx")).Replace("IndexPDFs=""true"" IndexTextFiles=""true""", "IndexPDFs=""false"" IndexTextFiles=""false""")
-        File.WriteAllText(Path.Combine(site.SiteFolder, "ReIndexPlain.aspx"), page)
+        site.CopyPage("ReIndex.aspx", "ReIndexPlain.aspx", "IndexPDFs=""true"" IndexTextFiles=""true""", "IndexPDFs=""false"" IndexTextFiles=""false""")
         Dim folder As String = Path.Combine(site.SiteFolder, "plain") & Path.DirectorySeparatorChar
         Directory.CreateDirectory(Path.Combine(folder, "App_Data"))
         Dim answer = site.Fetch("/ReIndexPlain.aspx?debug=1&folder=" & Web.HttpUtility.UrlEncode(folder))

@@ -14,6 +14,7 @@ Public Class SiteFixture
     Public ReadOnly Port As Integer
     Public ReadOnly SiteFolder As String = Path.Combine(Path.GetTempPath(), "brivora-site-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly FirstVisit As String
+    Public ReadOnly SqlConnectionString As String
     Private ReadOnly server As Process
 
     Private Shared Function FindRoot() As String
@@ -31,9 +32,10 @@ Public Class SiteFixture
     ''' <summary>With a SQL port, the site keeps its index in the SQL Server stand-in.</summary>
     Protected Sub New(ByVal port As Integer, ByVal sqlPort As Integer)
         Me.Port = port
+        SqlConnectionString = "Server=127.0.0.1," & sqlPort & ";User Id=sa;Password=standin;Database=site"
         CopyFolder(Path.Combine(RepositoryRoot, "example"), SiteFolder)
         Dim config As String = Path.Combine(SiteFolder, "Web.config")
-        File.WriteAllText(config, File.ReadAllText(config).Replace("<appSettings>", "<appSettings>" & If(sqlPort = 0, "", "<add key=""SiteSearch_DataRepositoryProvider"" value=""Sql"" /><add key=""SiteSearch_SqlConnectionString"" value=""Server=127.0.0.1," & sqlPort & ";User Id=sa;Password=standin;Database=site"" />") & "<add key=""SiteSearch_BasePath"" value=""" & Path.Combine(SiteFolder, "legacy") & """ /><add key=""SiteSearch_ExceptionEmailAddress"" value=""admin@localhost"" /><add key=""SiteSearch_ExceptionEmailSmtpServer"" value=""127.0.0.1"" />"))
+        File.WriteAllText(config, File.ReadAllText(config).Replace("<appSettings>", "<appSettings>" & If(sqlPort = 0, "", "<add key=""SiteSearch_DataRepositoryProvider"" value=""Sql"" /><add key=""SiteSearch_SqlConnectionString"" value=""" & SqlConnectionString & """ />") & "<add key=""SiteSearch_BasePath"" value=""" & Path.Combine(SiteFolder, "legacy") & """ /><add key=""SiteSearch_ExceptionEmailAddress"" value=""admin@localhost"" /><add key=""SiteSearch_ExceptionEmailSmtpServer"" value=""127.0.0.1"" />"))
         Dim start As New ProcessStartInfo("setsid", "bash " & Path.Combine(RepositoryRoot, "example", "start.sh") & " " & SiteFolder)
         start.UseShellExecute = False
         start.EnvironmentVariables("PORT") = Port.ToString()
@@ -52,6 +54,11 @@ Public Class SiteFixture
     Public Function IndexSaved() As Boolean
         Return File.Exists(Path.Combine(SiteFolder, "App_Data", "SearchIndex.xml")) AndAlso Not File.Exists(Path.Combine(SiteFolder, "App_Data", "index.txt"))
     End Function
+
+    ''' <summary>Writes a copy of one of the site's pages with one piece of its markup replaced.</summary>
+    Public Sub CopyPage(ByVal source As String, ByVal target As String, ByVal find As String, ByVal replacement As String)
+        File.WriteAllText(Path.Combine(SiteFolder, target), File.ReadAllText(Path.Combine(SiteFolder, source)).Replace(find, replacement))
+    End Sub
 
     Private Shared Sub CopyFolder(ByVal source As String, ByVal target As String)
         Directory.CreateDirectory(target)

@@ -89,8 +89,7 @@ Public Class SiteTests
 
     <Fact>
     Public Sub FolderThatCannotBeWrittenShowsItsNote()
-        Dim page As String = File.ReadAllText(Path.Combine(site.SiteFolder, "Search.aspx")).Replace("FolderPath=""/App_Data/""", "FolderPath=""/Default.aspx/data/""")
-        File.WriteAllText(Path.Combine(site.SiteFolder, "Unwritable.aspx"), page)
+        site.CopyPage("Search.aspx", "Unwritable.aspx", "FolderPath=""/App_Data/""", "FolderPath=""/Default.aspx/data/""")
         Dim answer = site.Fetch("/Unwritable.aspx")
         Assert.Equal(200, answer.Status)
         Assert.Contains("cannot be written", answer.Body)

@@ -32,14 +32,13 @@ Public Class SqlStoreTests
     <Fact>
     Public Sub TablePrefixNamesEveryIndexTable()
         Dim schema As String = File.ReadAllText(Path.Combine(SiteFixture.RepositoryRoot, "src", "Data", "SqlSchema.sql"))
-        Using connection As New SqlClient.SqlConnection("Server=127.0.0.1,14390;User Id=sa;Password=standin;Database=site")
+        Using connection As New SqlClient.SqlConnection(site.SqlConnectionString)
             connection.Open()
             Using command As New SqlClient.SqlCommand(Regex.Replace(Regex.Split(schema, "^GO", RegexOptions.Multiline)(0), "\b(SearchIndex|Areas|Tracking)\b", "Search$1"), connection)
                 command.ExecuteNonQuery()
             End Using
         End Using
-        Dim page As String = File.ReadAllText(Path.Combine(site.SiteFolder, "Search.aspx")).Replace("FolderPath=", "SqlTablePrefix=""Search"" FolderPath=")
-        File.WriteAllText(Path.Combine(site.SiteFolder, "PrefixSearch.aspx"), page)
+        site.CopyPage("Search.aspx", "PrefixSearch.aspx", "FolderPath=", "SqlTablePrefix=""Search"" FolderPath=")
         site.Fetch("/PrefixSearch.aspx")
         SiteFixture.WaitFor(Function() site.Fetch("/PrefixSearch.aspx?q=anchor&type=any").Count("class=""result""") = 3, 120)
         Assert.Equal(3, site.Fetch("/Search.aspx?q=anchor&type=any").Count("class=""result"""))
