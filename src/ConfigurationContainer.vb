@@ -313,12 +313,12 @@ Friend Class ConfigurationContainer
         Get
             ' Same rule as ServerPathTranslated: Nothing or "" triggers a lookup from the
             ' current request, and failures are swallowed. The getter can therefore return
-            ' Nothing, or the value as first read if the later cut fails.
+            ' Nothing.
             If _serverScriptName = String.Empty Then
                 Try
                     _serverScriptName = HttpContext.Current.Request.ServerVariables.Item(Constants.ScriptName)
                     If _serverScriptName.ToLower.IndexOf(Constants.QuestionMark) > -1 Then
-                        _serverScriptName = _serverScriptName.Substring(0, _serverScriptName.ToLower.IndexOf(Constants.Pound))
+                        _serverScriptName = _serverScriptName.Substring(0, _serverScriptName.ToLower.IndexOf(Constants.QuestionMark))
                     End If
                 Catch
                 End Try

@@ -13,7 +13,6 @@ Friend NotInheritable Class Constants
     Friend Const Space As String = " "
     Friend Const Colon As String = ":"
     Friend Const QuestionMark As String = "?"
-    Friend Const Pound As String = "?"
     Friend Const DoubleQuote As String = """"
     Friend Const EmptyString As String = ""
     Friend Const ExclamatoryChar As String = ":"

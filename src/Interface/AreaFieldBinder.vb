@@ -18,6 +18,7 @@ Namespace [Interface]
             ' make sure we bind all our required objects.
 
             BindAreasList()
+            MyBase.OnLoad(e)
 
         End Sub
 

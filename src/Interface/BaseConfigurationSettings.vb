@@ -259,15 +259,15 @@ Namespace [Interface]
             End Set
         End Property
         ''' <summary>
-        ''' Reads and writes the same setting as HighlightFoundTermSuffix, so setting either one
+        ''' Reads and writes the same setting as HighlightFoundTermPrefix, so setting either one
         ''' replaces the value the other returns.
         ''' </summary>
         Public Property HighlightFoundTermProfix() As String
             Get
-                Return Configuration.Current.HighlightFoundTermSuffix
+                Return Configuration.Current.HighlightFoundTermPrefix
             End Get
             Set(ByVal value As String)
-                Configuration.Current.HighlightFoundTermSuffix = value
+                Configuration.Current.HighlightFoundTermPrefix = value
             End Set
         End Property
         ''' <summary>

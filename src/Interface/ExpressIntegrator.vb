@@ -58,7 +58,7 @@ Namespace [Interface]
 
             Dim s_pageUrl As String = HttpContext.Current.Request.ServerVariables("SCRIPT_NAME")
             Dim _tmp As String = ProjectVariables.Api
-            _tmp += "Net/ShowSiteSearch.aspx?formID=" & _FormID & "&pageUrl="
+            _tmp += "Net/ShowSiteSearch.aspx?formID=" & _FormID & "&pageUrl=" & s_pageUrl
             Dim _html As String = ProjectVariables.IframeStartTag & _tmp
 
             _html += ProjectVariables.VariableStartTag
@@ -66,7 +66,7 @@ Namespace [Interface]
             ' Without a form, the form ID is written into the markup; with one, a submit script is
             ' attached to the form instead.
             If _Form Is Nothing Then
-                _html += "&formID=" & _FormID & "" & _FormID & ";"
+                _html += "&formID=" & _FormID & ";"
             Else
                 Page.RegisterOnSubmitStatement(ProjectVariables.InfoStyle, ProjectVariables.InfoScript)
             End If

@@ -17,9 +17,9 @@ Namespace [Interface]
 			Dim ctrl As Control
 
 			' Children of a matching control are not searched. When several controls match, the
-			' last one found in traversal order is returned.
+			' last one found in traversal order is returned. An empty name matches no control.
 			For Each ctrl In containerControl.Controls
-				If ctrl.ID = name Then
+				If name <> "" AndAlso ctrl.ID = name Then
 					foundControl = ctrl
 				Else
 					RecursiveFindControl(name, ctrl)

@@ -48,13 +48,13 @@ Namespace [Interface]
 				End If
 
 				Dim c As Control = control
-				Do While c.GetType Is GetType(InformationWhenSearchNotRan) = False AndAlso c.GetType Is GetType(InformationWhenSearchRan) = False AndAlso c.GetType Is GetType(Page) = False
+				Do While c.GetType Is GetType(InformationWhenSearchNotRan) = False AndAlso c.GetType Is GetType(InformationWhenSearchRan) = False AndAlso Not TypeOf c Is Page
 					c = c.Parent
 				Loop
 
 				Dim resultsControl As Control = New Misc().RecursiveFindControl(CType(New Misc().RecursiveFindControl(GetType(Settings), control.Page), Settings).ResultsControl, control.Page)
 
-				If c.GetType Is GetType(Page) = False AndAlso Not String.IsNullOrEmpty(CType(control, IInformationWhenSearch).SearchSettingsControl) Then
+				If Not TypeOf c Is Page AndAlso Not String.IsNullOrEmpty(CType(c, IInformationWhenSearch).SearchSettingsControl) Then
 					Dim ss As Settings = CType(New Misc().RecursiveFindControl(CType(CType(c, IInformationWhenSearch).SearchSettingsControl, String), control.Page), Settings)
 					resultsControl = New Misc().RecursiveFindControl(ss.ResultsControl, control.Page)
 				End If
@@ -325,6 +325,11 @@ Namespace [Interface]
 						uTerm = "(?<=[^a-z]+|^)" & uTerm & "(?=[^a-z]+|$)"
 					End If
 					x = uContent.IndexOf(term.ToLower)
+					If matchWholeWordOnly Then
+						' A whole-word term is a pattern, so the pattern finds where the summary starts.
+						Dim found As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(uContent, uTerm)
+						x = If(found.Success, found.Index, -1)
+					End If
 
 					If x > (120) Then
 						x -= (50 * 2)

@@ -155,7 +155,7 @@ Namespace [Interface]
             ' built. Otherwise the search path below is taken.
             If Configuration.Current.Debug OrElse New BrivoRa.NET.Data.Repository().IndexStatus = BrivoRa.NET.Data.IndexStatus.IndexDoesntExist OrElse New BrivoRa.NET.Data.Repository().IndexStatus = BrivoRa.NET.Data.IndexStatus.InitialIndexInProgress Then
 
-                If Not ResultsControlCtrl.EnableViewState Then
+                If ResultsControlCtrl IsNot Nothing AndAlso Not ResultsControlCtrl.EnableViewState Then
                     Me.AddRenderMarker(ResultsControlCtrl, Constants.InfoBox_ViewStateDisabled)
                 End If
 
@@ -527,7 +527,7 @@ Namespace [Interface]
             ' On postback, if the typed term, the type or the area differs from the query string,
             ' the browser is redirected to a GET URL. That URL carries the form values, so results
             ' come from the query string.
-            If CTextBoxControlName.Value <> (Request.QueryString(Constants.SearchQueryParameterName) & "") OrElse ((Request.QueryString(Constants.SearchQueryTypeParameterName) & "").Length > 0 And CDropDownListControlName.Value <> (Request.QueryString(Constants.SearchQueryTypeParameterName) & "") OrElse (Not CDropDownListControlNameArea Is Nothing AndAlso CDropDownListControlNameArea.Value <> (Request.QueryString(Constants.SearchQueryAreaParameterName) & ""))) Then
+            If CTextBoxControlName.Value <> (Request.QueryString(Constants.SearchQueryParameterName) & "") OrElse ((Request.QueryString(Constants.SearchQueryTypeParameterName) & "").Length > 0 AndAlso CDropDownListControlName IsNot Nothing AndAlso CDropDownListControlName.Value <> (Request.QueryString(Constants.SearchQueryTypeParameterName) & "") OrElse (Not CDropDownListControlNameArea Is Nothing AndAlso CDropDownListControlNameArea.Value <> (Request.QueryString(Constants.SearchQueryAreaParameterName) & ""))) Then
 
 
                 qsParams = ""
@@ -555,11 +555,11 @@ Namespace [Interface]
             End If
         End If
 
-        If Not (Me.Page.Request.QueryString(Constants.SearchTypeParameterName) & "").Length = 0 Then
+        If Not (Me.Page.Request.QueryString(Constants.SearchTypeParameterName) & "").Length = 0 AndAlso CDropDownListControlName IsNot Nothing Then
             CDropDownListControlName.Value = Me.Page.Request.QueryString(Constants.SearchTypeParameterName)
         End If
 
-        InputType = CDropDownListControlName.Value
+        If CDropDownListControlName IsNot Nothing Then InputType = CDropDownListControlName.Value
 
         If Not (Me.Page.Request.QueryString(Constants.SearchQueryAreaParameterName) & "").Length = 0 AndAlso Not CDropDownListControlNameArea Is Nothing Then
             CDropDownListControlNameArea.Value = Me.Page.Request.QueryString(Constants.SearchQueryAreaParameterName)

@@ -23,9 +23,9 @@ Public Class IntegrationTests
     <Fact>
     Public Sub ExpressIntegratorWritesTheIframeInsideAndOutsideAForm()
         Dim body As String = site.Fetch("/Express.aspx").Body
-        Assert.Contains("ShowSiteSearch.aspx?formID=searchForm&pageUrl=", body)
+        Assert.Contains("ShowSiteSearch.aspx?formID=searchForm&pageUrl=/Express.aspx&amp;vars=", body)
         Assert.Contains("&versionID=1.0;", body)
-        Assert.Contains("&formID=form1form1;", body)
+        Assert.Contains("&formID=form1;&versionID", body)
         site.CopyPage("Express.aspx", "ExpressText.aspx", "runat=""server"" />", "runat=""server"">Frames are needed here</Search:ExpressIntegrator>")
         Dim withText As String = site.Fetch("/ExpressText.aspx").Body
         For Each markup As String In {body, withText}

@@ -16,12 +16,15 @@ Public Class ReindexTests
         End Get
     End Property
 
-    ''' <summary>Makes the index old, runs the action and waits for the index to be written again.</summary>
+    ''' <summary>
+    ''' Makes the index older than the site's SiteSearch_HoursBeforeReindex (24), runs the action
+    ''' and waits for the index to be written again.
+    ''' </summary>
     Private Sub AssertRebuilt(ByVal action As Action)
-        Dim old As DateTime = DateTime.Now.AddHours(-200)
+        Dim old As DateTime = DateTime.Now.AddHours(-30)
         File.SetLastWriteTime(IndexFile, old)
         action()
-        SiteFixture.WaitFor(Function() File.GetLastWriteTime(IndexFile) > old.AddHours(100) AndAlso site.IndexSaved(), 120)
+        SiteFixture.WaitFor(Function() File.GetLastWriteTime(IndexFile) > old.AddHours(20) AndAlso site.IndexSaved(), 120)
         Assert.Contains("Winch maintenance guide", File.ReadAllText(IndexFile))
     End Sub
 

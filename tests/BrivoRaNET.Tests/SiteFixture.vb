@@ -35,7 +35,7 @@ Public Class SiteFixture
         SqlConnectionString = "Server=127.0.0.1," & sqlPort & ";User Id=sa;Password=standin;Database=site"
         CopyFolder(Path.Combine(RepositoryRoot, "example"), SiteFolder)
         Dim config As String = Path.Combine(SiteFolder, "Web.config")
-        File.WriteAllText(config, File.ReadAllText(config).Replace("<appSettings>", "<appSettings>" & If(sqlPort = 0, "", "<add key=""SiteSearch_DataRepositoryProvider"" value=""Sql"" /><add key=""SiteSearch_SqlConnectionString"" value=""" & SqlConnectionString & """ />") & "<add key=""SiteSearch_BasePath"" value=""" & Path.Combine(SiteFolder, "legacy") & """ /><add key=""SiteSearch_ExceptionEmailAddress"" value=""admin@localhost"" /><add key=""SiteSearch_ExceptionEmailSmtpServer"" value=""127.0.0.1"" />"))
+        File.WriteAllText(config, File.ReadAllText(config).Replace("<appSettings>", "<appSettings>" & If(sqlPort = 0, "", "<add key=""SiteSearch_DataRepositoryProvider"" value=""Sql"" /><add key=""SiteSearch_SqlConnectionString"" value=""" & SqlConnectionString & """ />") & "<add key=""SiteSearch_BasePath"" value=""" & Path.Combine(SiteFolder, "legacy") & """ /><add key=""SiteSearch_ExceptionEmailAddress"" value=""admin@localhost"" /><add key=""SiteSearch_ExceptionEmailSmtpServer"" value=""127.0.0.1"" /><add key=""SiteSearch_HoursBeforeReindex"" value=""24"" />"))
         Dim start As New ProcessStartInfo("setsid", "bash " & Path.Combine(RepositoryRoot, "example", "start.sh") & " " & SiteFolder)
         start.UseShellExecute = False
         start.EnvironmentVariables("PORT") = Port.ToString()

@@ -60,6 +60,8 @@ Public Class SiteTests
             Assert.Equal(200, special.Status)
             Assert.True(special.Count("class=""result""") > 0)
         Next
+        site.CopyPage("Search.aspx", "WholeWord.aspx", "FolderPath=", "MatchWholeWordOnly=""true"" FolderPath=")
+        Assert.Contains("class=""description"">...<b>winch</b> pulls", Search("q=winch&type=any", "/WholeWord.aspx").Body)
     End Sub
 
     <Fact>
@@ -76,6 +78,21 @@ Public Class SiteTests
         Dim quoted = site.Fetch("/Api.aspx?q=anchor&area=Company%27+OR+%271%27%3D%271")
         Assert.Equal(200, quoted.Status)
         Assert.Equal(0, quoted.Count("class=""api"""))
+    End Sub
+
+    <Fact>
+    Public Sub PageWithoutATypeSelectOrItsResultsControlStillAnswers()
+        site.CopyPage("Search.aspx", "NoType.aspx", "SearchTypeControl=""SearchType"" ", "")
+        Assert.Equal(3, Search("q=anchor", "/NoType.aspx").Count("class=""result"""))
+        site.CopyPage("Search.aspx", "NoIndex.aspx", "FolderPath=""/App_Data/""", "FolderPath=""/App_Data/none/"" IndexAutomatically=""false""")
+        site.CopyPage("NoIndex.aspx", "NoResults.aspx", "ResultsControl=""Results""", "ResultsControl=""Nowhere""")
+        Assert.Equal(200, Search("q=anchor", "/NoResults.aspx").Status)
+    End Sub
+
+    <Fact>
+    Public Sub ResultCountRendersFromAResultRowAndFromAPanelsChild()
+        site.CopyPage("Search.aspx", "Counts.aspx", "(<%# Search.Render(Container, ""usage"") %>%)", "[<%# Search.Render(Container, ""hasresults"") %> of <%# Search.Render(Ran.Controls[0], ""hasresults"") %>]")
+        Assert.Equal(3, Search("q=anchor&type=any", "/Counts.aspx").Count("\[3 of 3\]"))
     End Sub
 
     <Fact>
