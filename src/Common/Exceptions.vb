@@ -33,5 +33,5 @@ End Class
 Friend NotInheritable Class ᙵ
     Friend Shared ReadOnly rs, ru, uk, um, uo, uq, us, uu, uw, uy, va, vc, vd, vf As String
     Friend Shared ReadOnly ឮᙄ, ឰᙄ, ឲᙄ As String
-    Friend Shared ReadOnly ᢀᙃ, ᢊᙃ, ᢎᙃ, ᢒᙃ, ᢔᙃ, ᢖᙃ, ᢘᙃ, ᢙᙃ, ᢚᙃ, ᢞᙃ, ᢠᙃ, ᢢᙃ, ᢤᙃ, ᢦᙃ, ᢨᙃ, ᢪᙃ, ᢰᙃ, ᢾᙃ As String
+    Friend Shared ReadOnly ᢊᙃ, ᢎᙃ, ᢒᙃ, ᢔᙃ, ᢘᙃ, ᢙᙃ, ᢚᙃ, ᢞᙃ, ᢠᙃ, ᢢᙃ, ᢤᙃ, ᢦᙃ, ᢨᙃ, ᢪᙃ, ᢰᙃ, ᢾᙃ As String
 End Class

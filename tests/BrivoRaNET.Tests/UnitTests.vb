@@ -56,6 +56,13 @@ Public Class UnitTests
     End Sub
 
     <Fact>
+    Public Sub Ascii85DecoderDecodesTheLastGroupWithOrWithoutTheEndMarker()
+        For Each pair As String() In {New String() {"9jqo^", "Man "}, New String() {"9jqo^Bla~>", "Man is"}, New String() {"9jqo^Bla", "Man is"}}
+            Assert.Equal(pair(1), System.Text.Encoding.ASCII.GetString(New ASCII85Decoder().Decode(System.Text.Encoding.ASCII.GetBytes(pair(0)))))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub RenderRefusesAnUnknownItem()
         Dim ex As ArgumentException = Assert.Throws(Of ArgumentException)(Function() [Interface].Search.Render(New Web.UI.Control(), "nonsense"))
         Assert.Contains("nonsense", ex.Message)

@@ -26,13 +26,14 @@ Namespace Indexer.DocumentParsers
             Dim documentPath As String = tempFolderPath & IO.Path.DirectorySeparatorChar & documentFileName
 
             ' FileMode.Create overwrites any earlier temp file of the same name.
-            Dim fileWriter As New System.IO.BinaryWriter(File.Open(documentPath, FileMode.Create))
-            fileWriter.Write(documentData)
-            fileWriter.Close()
-            Dim content As String = Decoders.Office.Parser.Parse(documentPath)
-            File.Delete(documentPath)
-
-            Return content
+            Using fileWriter As New System.IO.BinaryWriter(File.Open(documentPath, FileMode.Create))
+                fileWriter.Write(documentData)
+            End Using
+            Try
+                Return Decoders.Office.Parser.Parse(documentPath)
+            Finally
+                File.Delete(documentPath)
+            End Try
 
         End Function
 

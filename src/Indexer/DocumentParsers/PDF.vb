@@ -21,13 +21,13 @@ Namespace Indexer.DocumentParsers
             Dim FILE_NAME As String = Constants.FileName
             Dim tempFile As String = tempFolderPath & _
               Constants.PathSep & FILE_NAME
-            Dim writer As BinaryWriter = New  _
+            Using writer As BinaryWriter = New  _
               BinaryWriter(File.Open(tempFile, FileMode.Create))
-            writer.Write(pdfData)
-            writer.Close()
+                writer.Write(pdfData)
+            End Using
             Dim PDFContents As String = ""
             Try
-                Dim pdfDoc As New PDDocument
+                Dim pdfDoc As PDDocument = Nothing
                 Try
                     pdfDoc = PDDocument.load(tempFile)
                     'If the PDF File is encrypted, you must decrypt the document. 

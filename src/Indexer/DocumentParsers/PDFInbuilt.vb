@@ -52,13 +52,13 @@ Namespace Indexer.DocumentParsers
         End Try
 
         Dim hasFilterHex As Boolean = False
-        precedingString.IndexOf(ᙵ.ឲᙄ)
+        If precedingString.IndexOf(ᙵ.ឲᙄ) > -1 Then hasFilterHex = True
 
         Dim hasFilterFlate As Boolean = False
         If precedingString.IndexOf(ᙵ.uk) > -1 Then hasFilterFlate = True
 
         Dim hasFilterLZW As Boolean = False
-        precedingString.IndexOf(ᙵ.um)
+        If precedingString.IndexOf(ᙵ.um) > -1 Then hasFilterLZW = True
 
         Try
           Dim newData(textLength - 1) As Byte
@@ -125,7 +125,7 @@ Namespace Indexer.DocumentParsers
           matchedPosition += 1
         Loop While byteCompare = searchFor(comparePosition)
 
-        If matchedPosition <> searchForLength Then
+        If matchedPosition <> searchForLength OrElse byteCompare <> searchFor(comparePosition) Then
           matchedPosition = 0
           index = foundLocation + 1
           foundLocation = -1

@@ -13,7 +13,9 @@ Namespace Indexer.DocumentParsers.Decoders.Office
         End Function
 
         Friend Shared Function IsParseable(ByVal filename As String) As Boolean
-            Return (Load(filename) IsNot Nothing)
+            Dim objIFilter As IFilter = Load(filename)
+            If objIFilter IsNot Nothing Then Marshal.ReleaseComObject(objIFilter)
+            Return (objIFilter IsNot Nothing)
         End Function
 
         Friend Shared Function Parse(ByVal filename As String) As String

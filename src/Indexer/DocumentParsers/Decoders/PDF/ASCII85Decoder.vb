@@ -18,7 +18,7 @@ Namespace Indexer.DocumentParsers.Decoders.PDF
       Dim resp(length + extraZCount * 3) As Byte
       Dim tupleByteIndex As Integer = 0
 
-      For i As Integer = 0 To length - 6 Step 5
+      For i As Integer = 0 To length - 1 Step 5
         tuple = 0
 
         If data(i) = 122 Then
@@ -31,12 +31,19 @@ Namespace Indexer.DocumentParsers.Decoders.PDF
         ElseIf data(i) > 32 And data(i) < 118 Then
           tupleByteIndex = 0
 
+          ' A last group cut short by the end marker "~" or by the end of the data is padded
+          ' with "u" and gives one byte less than it has characters.
+          Dim groupLength As Integer = 0
+          Do While groupLength < 5 AndAlso i + groupLength < length AndAlso data(i + groupLength) <> 126
+            groupLength += 1
+          Loop
+
           Do While tupleByteIndex < 5
-            tuple += (data(i + tupleByteIndex) - 33) * powersOf85(tupleByteIndex)
+            tuple += (If(tupleByteIndex < groupLength, data(i + tupleByteIndex), CByte(117)) - 33) * powersOf85(tupleByteIndex)
             tupleByteIndex += 1
           Loop
 
-          For respByteIndex As Integer = 0 To 3
+          For respByteIndex As Integer = 0 To If(groupLength = 5, 3, groupLength - 2)
             resp(respLength) = CByte(((tuple \ byteDivisors(respByteIndex)) And &HFF))
             respLength += 1
           Next

@@ -22,6 +22,7 @@ Namespace Indexer.DocumentParsers.Decoders.PDF
         Throw New System.Exception(ᙵ.ᢰᙃ)
       End If
       InitializeDictionary()
+      byteStream.SetLength(0)
 
       sourceData = data
       bytePointer = 0

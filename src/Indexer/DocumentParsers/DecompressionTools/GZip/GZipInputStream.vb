@@ -16,7 +16,7 @@ Namespace Indexer.DocumentParsers.DecompressionTools.GZip
     ''' <summary>
     ''' CRC-32 value for uncompressed data
     ''' </summary>
-    Protected crc As Checksums.Crc32
+    Protected crc As New Checksums.Crc32()
 
     ''' <summary>
     ''' Indicates end of stream
@@ -82,7 +82,7 @@ Namespace Indexer.DocumentParsers.DecompressionTools.GZip
         Throw New GZipException(ᙵ.ᢾᙃ)
       End If
       headCRC.Update(flags)
-      If (flags And &HD0) <> 0 Then
+      If (flags And &HE0) <> 0 Then
         ' Bad as per gzip specification
         Throw New GZipException(ᙵ.ᢒᙃ)
       End If
@@ -99,19 +99,7 @@ Namespace Indexer.DocumentParsers.DecompressionTools.GZip
       ' 7. Read extra field
       If (flags And 4) <> 0 Then
 
-        ' 2 bytes XLEN
-        For i As Integer = 0 To 1
-          Dim readByte As Integer = baseInputStream.ReadByte()
-          If readByte < 0 Then
-            Throw New GZipException(ᙵ.ᢖᙃ)
-          End If
-          headCRC.Update(readByte)
-        Next
-        If baseInputStream.ReadByte() < 0 OrElse baseInputStream.ReadByte() < 0 Then
-          Throw New GZipException(ᙵ.ᢀᙃ)
-        End If
-
-        ' XLEN bytes extra field
+        ' 2 bytes XLEN, low byte first
         Dim len1 As Integer = baseInputStream.ReadByte()
         Dim len2 As Integer = baseInputStream.ReadByte()
         If len1 < 0 OrElse len2 < 0 Then
@@ -120,7 +108,8 @@ Namespace Indexer.DocumentParsers.DecompressionTools.GZip
         headCRC.Update(len1)
         headCRC.Update(len2)
 
-        Dim extraLen As Integer = (len1 << 8) Or len2
+        ' XLEN bytes extra field
+        Dim extraLen As Integer = len1 Or (len2 << 8)
         For i As Integer = 0 To extraLen - 1
           Dim readByte As Integer = baseInputStream.ReadByte()
           If readByte < 0 Then
@@ -176,8 +165,8 @@ Namespace Indexer.DocumentParsers.DecompressionTools.GZip
           Throw New GZipException(ᙵ.ᢤᙃ)
         End If
 
-        crcval = (crcval << 8) Or tempByte
-        If crcval <> (CInt(headCRC.Value) And &HFFFF) Then
+        crcval = (tempByte << 8) Or crcval
+        If crcval <> CInt(headCRC.Value And &HFFFFL) Then
           Throw New GZipException(ᙵ.ᢦᙃ)
         End If
       End If
@@ -205,8 +194,8 @@ Namespace Indexer.DocumentParsers.DecompressionTools.GZip
 
       Dim crcval As Integer = CInt(footer(0)) And &HFF Or (CInt(footer(1)) And &HFF) << 8 Or (CInt(footer(2)) And &HFF) << 16 Or CInt(footer(3)) << 24
       Dim totalout As Integer
-      If crcval <> CInt(crc.Value) Then
-        Throw New GZipException(ᙵ.ᢪᙃ & crcval & ᙵ.rs & CInt(crc.Value))
+      If (crcval And &HFFFFFFFFL) <> crc.Value Then
+        Throw New GZipException(ᙵ.ᢪᙃ & (crcval And &HFFFFFFFFL) & ᙵ.rs & crc.Value)
       End If
 
       totalout = CInt(footer(4)) And &HFF Or (CInt(footer(5)) And &HFF) << 8 Or (CInt(footer(6)) And &HFF) << 16 Or CInt(footer(7)) << 24

@@ -16,7 +16,12 @@ Namespace Indexer.DocumentParsers.DecompressionTools.GZip
     ''' <summary>
     ''' CRC-32 value for uncompressed data
     ''' </summary>
-    Protected crc As Checksums.Crc32
+    Protected crc As New Checksums.Crc32()
+
+    ''' <summary>
+    ''' Set once Finish has written the footer, so that Close does not write it again
+    ''' </summary>
+    Private finished As Boolean
 
 #End Region
 
@@ -24,9 +29,9 @@ Namespace Indexer.DocumentParsers.DecompressionTools.GZip
     ''' Writes the GZIP header to the base output stream
     ''' </summary>
     Private Sub WriteHeader()
-      ' Ticks give back 100ns intervals
-      Dim mod_time As Integer = CInt(DateTime.Now.Ticks \ 10000L)
-      Dim gzipHeader() As Byte = {CByte(GZipConstants.GZIP_MAGIC >> 8), CByte(GZipConstants.GZIP_MAGIC), CByte(Zip.Compression.Deflater.DEFLATED), CByte(0), CByte(mod_time), CByte(mod_time >> 8), CByte(mod_time >> 16), CByte(mod_time >> 24), CByte(0), CByte(255)}
+      ' Ticks give back 100ns intervals; the header takes seconds since 1970 (UTC)
+      Dim mod_time As Integer = CInt((DateTime.UtcNow.Ticks - New DateTime(1970, 1, 1).Ticks) \ 10000000L)
+      Dim gzipHeader() As Byte = {CByte(GZipConstants.GZIP_MAGIC >> 8), CByte(GZipConstants.GZIP_MAGIC And &HFF), CByte(Zip.Compression.Deflater.DEFLATED), CByte(0), CByte(mod_time And &HFF), CByte((mod_time >> 8) And &HFF), CByte((mod_time >> 16) And &HFF), CByte((mod_time >> 24) And &HFF), CByte(0), CByte(255)}
       baseOutputStream.Write(gzipHeader, 0, gzipHeader.Length)
     End Sub
 
@@ -53,7 +58,7 @@ Namespace Indexer.DocumentParsers.DecompressionTools.GZip
     ''' </summary>
     ''' <seealso cref="DeflaterOutputStream.Finish">DeflaterOutputStream.Finish</seealso>
     Public Overrides Sub Close()
-      Finish()
+      If Not finished Then Finish()
       baseOutputStream.Close()
     End Sub
 
@@ -71,11 +76,12 @@ Namespace Indexer.DocumentParsers.DecompressionTools.GZip
     Public Overrides Sub Finish()
       ' Finish the deflation
       MyBase.Finish()
+      finished = True
 
       ' Write the CRC and size
       Dim totalin As Integer = def.TotalIn
-      Dim crcval As Integer = CInt((crc.Value And 4294967295L))
-      Dim gzipFooter() As Byte = {CByte(crcval), CByte((crcval >> 8)), CByte((crcval >> 16)), CByte((crcval >> 24)), CByte(totalin), CByte((totalin >> 8)), CByte((totalin >> 16)), CByte((totalin >> 24))}
+      Dim crcval As Long = crc.Value And 4294967295L
+      Dim gzipFooter() As Byte = {CByte(crcval And &HFF), CByte((crcval >> 8) And &HFF), CByte((crcval >> 16) And &HFF), CByte((crcval >> 24) And &HFF), CByte(totalin And &HFF), CByte((totalin >> 8) And &HFF), CByte((totalin >> 16) And &HFF), CByte((totalin >> 24) And &HFF)}
       baseOutputStream.Write(gzipFooter, 0, gzipFooter.Length)
     End Sub
 

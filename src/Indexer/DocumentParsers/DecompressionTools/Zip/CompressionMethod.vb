@@ -7,7 +7,7 @@ Namespace Indexer.DocumentParsers.DecompressionTools.Zip
         Stored = 0
         Deflated = 8
         Deflate64 = 9
-        BZip2 = 11
+        BZip2 = 12
         WinZipAES = 99
     End Enum
 End Namespace
