@@ -55,14 +55,12 @@ Friend NotInheritable Class databaseFields
     Friend Const URL As String = DataColumnNames.FullUrl
     Friend Const Indexed As String = DataColumnNames.IndexDocument
     Friend Const Pagerank As String = "S_PageRank"
-    Friend Const Pageviews As String = "S_PageViews"
     Friend Const Indexing As String = "The script timeout could not be extended."
 End Class
 
 ''' <summary>Table names of the index data set.</summary>
 Friend NotInheritable Class collectionNames
     Friend Const Index As String = "SearchIndex"
-    Friend Const Content As String = Index
     Friend Const Configuration As String = "Global"
 End Class
 

@@ -141,16 +141,16 @@ Namespace Data
 		Public Sub Update(ByVal dataSet As DataSet) Implements IRepository.Update
 
 			' Turn off autoincrement for pagerank because it was being treated as a key and entering 0 for every row.
-            If dataSet.Tables(collectionNames.Index).Columns.Contains(databaseFields.Pagerank) Then dataSet.Tables(collectionNames.Content).Columns.Remove(databaseFields.Pageviews)
+            If dataSet.Tables(collectionNames.Index).Columns.Contains(databaseFields.Pagerank) Then dataSet.Tables(collectionNames.Index).Columns(databaseFields.Pagerank).AutoIncrement = False
 
 			CheckFolderPath()
 
             ' FileMode.Create replaces the file, and the CacheDependency then evicts the cached
             ' DataSet.
-            Dim stream As New FileStream(DataSetFolderPath & Configuration.Current.FolderPath & InstallationDirectory() & collectionNames.Index & ".xml", FileMode.Create)
-			Dim textWrite As XmlTextWriter = New XmlTextWriter(stream, System.Text.Encoding.UTF8)
-			dataSet.WriteXml(textWrite, XmlWriteMode.WriteSchema)
-			stream.Close()
+            Using stream As New FileStream(DataSetFolderPath & Configuration.Current.FolderPath & InstallationDirectory() & collectionNames.Index & ".xml", FileMode.Create)
+				Dim textWrite As XmlTextWriter = New XmlTextWriter(stream, System.Text.Encoding.UTF8)
+				dataSet.WriteXml(textWrite, XmlWriteMode.WriteSchema)
+			End Using
 
             Debugging.Debugger.Write("Index collection (" & DataSetFolderPath & Configuration.Current.FolderPath & InstallationDirectory() & collectionNames.Index & ".xml" & ") written.")
 

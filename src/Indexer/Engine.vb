@@ -273,6 +273,7 @@ Namespace Indexer
                     responseGetHeadersOnly = RequestGet.GetResponse()
                     If Not (flgGetAlreadyTriedButExcepted) Then
                         failureFlag = SetDocumentTypeIfAcceptable(responseGetHeadersOnly, failureFlag, type, strFullUrl, flgIsPdf)
+                        If failureFlag Then responseGetHeadersOnly.Close()
                     End If
                 Catch ex As WebException
                     failureFlag = True
@@ -337,7 +338,8 @@ Namespace Indexer
                             'Redirect url host is in the indexing list
                             'Process the redirected url instead
                             Debugger.Write(My.Resources.Debug_RedirURLHostFound + CStr(row(DataColumnNames.FullUrl)) + My.Resources.Debug_RedirURLHostFoundThen + responseGetHeadersOnly.ResponseUri.AbsoluteUri)
-                            strFullUrl = responseGetHeadersOnly.ResponseUri.AbsoluteUri
+                            strFullUrl = IndexingTools.BuildAbsoluteUriWithPort(responseGetHeadersOnly.ResponseUri)
+                            row(DataColumnNames.FullUrl) = strFullUrl
                         End If
                     End If
                 End If
@@ -475,7 +477,7 @@ Namespace Indexer
                     End If
                 End If
 
-                Dim fileNameOnly As String = row(DataColumnNames.FullUrlTrimmed).ToString
+                Dim fileNameOnly As String = New Uri(row(DataColumnNames.FullUrl).ToString).PathAndQuery
                 If fileNameOnly.Length > 35 Then
                     ' Paths over 35 characters keep their last 35 characters after "...", with
                     ' spaces around each "/". A 40-character path loses its first 5 characters.
@@ -538,8 +540,8 @@ Namespace Indexer
         End Sub
 
         ''' <summary>
-        ''' Reads the .aspx files in BasePath straight from disk, with no HTTP, robots rules or page
-        ''' limit. Each row URL is the script's folder plus the file name, for example "/search/"
+        ''' Reads the .aspx files in BasePath straight from disk, with no HTTP, robots.txt or page
+        ''' limit; a page whose robots meta tag says noindex is left out. Each row URL is the script's folder plus the file name, for example "/search/"
         ''' plus "about.aspx".
         ''' </summary>
         Private Sub LegacyIsDll_StandardEngine()
@@ -583,7 +585,7 @@ Namespace Indexer
                             HtmlTools.ParseMetaInformation(row, sPage, sPage.ToLower)
                             HtmlTools.ParseTitle(row, sPage, sPage.ToLower, DocumentTypes.Html, "", Configuration.Current.EnablePdfTitleParsingFromMetadata)
 
-                            Dim fileNameOnly As String = row(DataColumnNames.FullUrlTrimmed).ToString
+                            Dim fileNameOnly As String = row(DataColumnNames.FullUrl).ToString
 
                             If fileNameOnly.Length > 35 Then
                                 fileNameOnly = "..." + fileNameOnly.Substring(fileNameOnly.Length - 35)
@@ -604,7 +606,7 @@ Namespace Indexer
                             End If
 
                             row(DataColumnNames.FileSize) = fileSize
-                            row(DataColumnNames.IndexDocument) = True
+                            row(DataColumnNames.IndexDocument) = index
 
                             ' A row is added only if every step for that file succeeded. A failure
                             ' is logged and the next file is read.
@@ -903,7 +905,7 @@ Namespace Indexer
 
             For Each thisRow As DataRow In dtUrls.Rows
                 thisUri = New Uri(thisRow(DataColumnNames.FullUrl).ToString)
-                thisRow(DataColumnNames.NonWWWUrl) = thisUri.Scheme & "://" & thisUri.Host & If((thisUri.Port = 80), "", thisUri.Port.ToString)
+                thisRow(DataColumnNames.NonWWWUrl) = thisUri.Scheme & "://" & thisUri.Host & If((thisUri.Port = 80), "", ":" & thisUri.Port.ToString)
                 thisRow(DataColumnNames.FullUrlPathAndQuery) = thisUri.PathAndQuery
 
                 Try
@@ -1220,6 +1222,11 @@ Namespace Indexer
 
             Catch ex As Exception
 
+                ' A read that failed leaves the response open; closing it again is harmless.
+                Try
+                    resp.Close()
+                Catch
+                End Try
                 Debugger.Write(My.Resources.Debug_InaccessibleFile + ex.Message + My.Resources.DebugExceptionAt + ex.StackTrace + My.Resources.DebugExceptionSource + ex.Source)
                 Return My.Resources.DebugStreamReadError
 
@@ -1319,6 +1326,11 @@ Namespace Indexer
                     ' is taken as the link.
                     Do
                         prev = prev + 1
+                        ' Text that ends inside the href ends the search.
+                        If prev >= searchText.Length Then
+                            boolExitLoop = True
+                            Exit Do
+                        End If
 
                         Dim checker As String = searchText.Substring(prev, 1)
                         If (checker = " " OrElse checker = """" OrElse checker = ">" OrElse checker = "'") Then

@@ -56,7 +56,7 @@ Namespace Indexer
             Catch ex As Exception
                 Misc.Tools.SendExceptionEmail(ex)
                 Misc.Tools.GetCurrentTrustLevel()
-                Throw ex
+                Throw
             End Try
         End Sub
 
@@ -86,12 +86,12 @@ Namespace Indexer
                 ' The event log is written only under Unrestricted trust. At lower trust levels
                 ' the message goes to the console only. Any event log failure is swallowed.
                 If Misc.Tools.GetCurrentTrustLevel = AspNetHostingPermissionLevel.Unrestricted Then
-                    Dim logger As New System.Diagnostics.EventLog("Application")
-                    logger.Source = "BrivoRa.NET"
-                    ' The process name is prefixed so that entries from a console run and from a
-                    ' web worker can be told apart.
-                    logger.WriteEntry(System.Diagnostics.Process.GetCurrentProcess.ProcessName & " - " & Message, EventType)
-                    logger.Close()
+                    Using logger As New System.Diagnostics.EventLog("Application")
+                        logger.Source = "BrivoRa.NET"
+                        ' The process name is prefixed so that entries from a console run and from a
+                        ' web worker can be told apart.
+                        logger.WriteEntry(System.Diagnostics.Process.GetCurrentProcess.ProcessName & " - " & Message, EventType)
+                    End Using
                 End If
             Catch
             End Try

@@ -76,8 +76,9 @@ Namespace Misc
 
         Friend Shared Function ReadFile(ByVal filePath As String) As String
 
-            Dim reader As StreamReader = File.OpenText(filePath)
-            Return reader.ReadToEnd()
+            Using reader As StreamReader = File.OpenText(filePath)
+                Return reader.ReadToEnd()
+            End Using
 
         End Function
 

@@ -85,11 +85,28 @@ Public Class ReindexTests
     End Sub
 
     <Fact>
-    Public Sub LegacyModeIndexesThePagesOfTheFolderFromDisk()
+    Public Sub LegacyModeIndexesThePagesOfTheFolderFromDiskButNoindexOnes()
+        File.WriteAllText(Path.Combine(site.SiteFolder, "legacy", "Draft.aspx"), "<html><head><title>Draft shelf</title><meta name=""robots"" content=""noindex""></head><body><p>New lanterns.</p></body></html>")
         site.Fetch("/legacy/Search.aspx")
         SiteFixture.WaitFor(Function() site.Fetch("/legacy/Search.aspx?q=lanterns&type=any").Body.Contains("Legacy shelf"), 120)
         Dim answer = site.Fetch("/legacy/Search.aspx?q=lanterns&type=any")
         Assert.Contains("/legacy/Default.aspx", answer.Body)
+        Assert.DoesNotContain("Draft", answer.Body)
+    End Sub
+
+    <Fact>
+    Public Sub CrawlKeepsARedirectsTargetAndAPageThatEndsInsideALink()
+        File.WriteAllText(Path.Combine(site.SiteFolder, "start.html"), "<html><head><title>Crawl start</title></head><body><a href=""moved.aspx"">Moved</a> <a href=""about.aspx")
+        File.WriteAllText(Path.Combine(site.SiteFolder, "moved.aspx"), "<%@ Page Language=""C#"" %><% Response.Redirect(""renamed.html""); %>")
+        File.WriteAllText(Path.Combine(site.SiteFolder, "renamed.html"), "<html><head><title>Renamed page</title></head><body>Under its new name.</body></html>")
+        site.CopyPage("ReIndex.aspx", "ReIndexStart.aspx", "+ ""/"";", "+ ""/start.html"";")
+        Dim folder As String = Path.Combine(site.SiteFolder, "redirect") & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(Path.Combine(folder, "App_Data"))
+        site.Fetch("/ReIndexStart.aspx?debug=1&folder=" & Web.HttpUtility.UrlEncode(folder))
+        Dim index As String = File.ReadAllText(Path.Combine(folder, "App_Data", "SearchIndex.xml"))
+        Assert.Contains("/start.html</S_fullurl>", index)
+        Assert.Contains("/renamed.html</S_fullurl>", index)
+        Assert.DoesNotContain("/moved.aspx</S_fullurl>", index)
     End Sub
 
 End Class

@@ -41,6 +41,8 @@ Public Class SiteTests
         Assert.Equal("company, history, anchors", about("S_Keywords"))
         Assert.Equal("Company", about("S_Area"))
         Assert.Equal("Ada Lovelace", about("author"))
+        Assert.Equal("http://127.0.0.1:" & site.Port, about("S_NonWWWUrl"))
+        Assert.Equal("/about.aspx", about("S_FileName"))
         Assert.Equal({"Company", "Products"}, index.Tables("Areas").Rows.Cast(Of DataRow).Select(Function(r) r("AreaName").ToString()).ToArray())
         Assert.DoesNotContain("currently being indexed", site.Fetch("/Search.aspx").Body)
         Assert.False(File.Exists(Path.Combine(site.SiteFolder, "App_Data", "standin.db")))
