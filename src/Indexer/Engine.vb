@@ -1274,8 +1274,8 @@ Namespace Indexer
             End If
 
             ' Each pass finds the next marker after prev, extracts one href and leaves prev just
-            ' past it. The loop ends when IndexOf returns -1. prev and boolExitLoop are ByRef, so
-            ' the caller must reset them before each mode.
+            ' past it. The loop ends when IndexOf returns -1 or the text ends inside an href. prev
+            ' and boolExitLoop are ByRef, so the caller must reset them before each mode.
             Do
                 If (mode = "pdf") Then
                     ' Look for href in AllText field

@@ -54,7 +54,7 @@ Namespace Indexer.DocumentParsers.DecompressionTools.GZip
     End Sub
 
     ''' <summary>
-    ''' Closes the stream, this calls Finish() and closes the stream in the base class
+    ''' Closes the stream, this calls Finish() unless it ran already and closes the stream in the base class
     ''' </summary>
     ''' <seealso cref="DeflaterOutputStream.Finish">DeflaterOutputStream.Finish</seealso>
     Public Overrides Sub Close()
