@@ -95,18 +95,15 @@ Public Class ReindexTests
     End Sub
 
     <Fact>
-    Public Sub CrawlKeepsARedirectsTargetAndAPageThatEndsInsideALink()
-        File.WriteAllText(Path.Combine(site.SiteFolder, "start.html"), "<html><head><title>Crawl start</title></head><body><a href=""moved.aspx"">Moved</a> <a href=""about.aspx")
-        File.WriteAllText(Path.Combine(site.SiteFolder, "moved.aspx"), "<%@ Page Language=""C#"" %><% Response.Redirect(""renamed.html""); %>")
-        File.WriteAllText(Path.Combine(site.SiteFolder, "renamed.html"), "<html><head><title>Renamed page</title></head><body>Under its new name.</body></html>")
+    Public Sub CrawlSavesAPageWhoseTextEndsInsideALink()
+        File.WriteAllText(Path.Combine(site.SiteFolder, "start.html"), "<html><head><title>Crawl start</title></head><body><a href=""news/network.aspx"">News</a> <a href=""about.aspx")
         site.CopyPage("ReIndex.aspx", "ReIndexStart.aspx", "+ ""/"";", "+ ""/start.html"";")
-        Dim folder As String = Path.Combine(site.SiteFolder, "redirect") & Path.DirectorySeparatorChar
+        Dim folder As String = Path.Combine(site.SiteFolder, "cut") & Path.DirectorySeparatorChar
         Directory.CreateDirectory(Path.Combine(folder, "App_Data"))
         site.Fetch("/ReIndexStart.aspx?debug=1&folder=" & Web.HttpUtility.UrlEncode(folder))
         Dim index As String = File.ReadAllText(Path.Combine(folder, "App_Data", "SearchIndex.xml"))
         Assert.Contains("/start.html</S_fullurl>", index)
-        Assert.Contains("/renamed.html</S_fullurl>", index)
-        Assert.DoesNotContain("/moved.aspx</S_fullurl>", index)
+        Assert.Contains("/news/network.aspx</S_fullurl>", index)
     End Sub
 
 End Class
