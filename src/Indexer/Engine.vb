@@ -541,8 +541,8 @@ Namespace Indexer
 
         ''' <summary>
         ''' Reads the .aspx files in BasePath straight from disk, with no HTTP, robots.txt or page
-        ''' limit; a page whose robots meta tag says noindex is left out. Each row URL is the script's folder plus the file name, for example "/search/"
-        ''' plus "about.aspx".
+        ''' limit; a page whose robots meta tag says noindex is left out. Each row URL is the
+        ''' script's folder plus the file name, for example "/search/" plus "about.aspx".
         ''' </summary>
         Private Sub LegacyIsDll_StandardEngine()
             Try
