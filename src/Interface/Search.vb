@@ -324,11 +324,12 @@ Namespace [Interface]
 					If matchWholeWordOnly Then
 						uTerm = "(?<=[^a-z]+|^)" & uTerm & "(?=[^a-z]+|$)"
 					End If
-					x = uContent.IndexOf(term.ToLower)
 					If matchWholeWordOnly Then
 						' A whole-word term is a pattern, so the pattern finds where the summary starts.
 						Dim found As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(uContent, uTerm)
 						x = If(found.Success, found.Index, -1)
+					Else
+						x = uContent.IndexOf(term.ToLower)
 					End If
 
 					If x > (120) Then
