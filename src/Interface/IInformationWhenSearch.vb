@@ -3,6 +3,15 @@ Imports System.Web.UI.WebControls
 
 Namespace [Interface]
 
+	Public Interface IInformationWhenSearch
+
+		''' <summary>
+		''' Read-only; implementers only supply the value as a String.
+		''' </summary>
+		ReadOnly Property SearchSettingsControl() As String
+
+	End Interface
+
 	''' <summary>
 	''' Shown only while no search has run. InformationWhenSearchRan below covers the opposite
 	''' state.

@@ -1,6 +1,5 @@
 Imports System
 Imports System.IO
-Imports BrivoRa.NET.Indexer.DocumentParsers.Decoders.Office.Office2007
 
 Namespace Indexer.DocumentParsers
 
