@@ -37,10 +37,10 @@ Namespace [Interface]
 					Return "<div><br><div style=""padding:3px;border:3px dashed #ff0000;color:#ff0000;font-size:24px;text-align:center"">You need the Enterprise licensing features to access the field API.</div><br></div>"
 				End If
 			ElseIf item.ToLower = "hasterm" Then
-				Return CBool(CType(New Misc().RecursiveFindControl(CType(New Misc().RecursiveFindControl(GetType(Settings), control.Page), Settings).SearchTermControl, control), HtmlInputText).Value.Replace("""", "").Length > 0)
+				Return CType(New Misc().RecursiveFindControl(CType(New Misc().RecursiveFindControl(GetType(Settings), control.Page), Settings).SearchTermControl, control), HtmlInputText).Value.Replace("""", "").Length > 0
 
 			ElseIf item.ToLower = "term" Then
-				Return HttpUtility.HtmlEncode(CStr(CType(New Misc().RecursiveFindControl(CType(New Misc().RecursiveFindControl(GetType(Settings), control.Page), Settings).SearchTermControl, control), HtmlInputText).Value.Replace("?", "")))
+				Return HttpUtility.HtmlEncode(CType(New Misc().RecursiveFindControl(CType(New Misc().RecursiveFindControl(GetType(Settings), control.Page), Settings).SearchTermControl, control), HtmlInputText).Value.Replace("?", ""))
 
 			ElseIf item.ToLower = "hasresults" Then
 				If control.Parent Is Nothing Then
@@ -55,8 +55,8 @@ Namespace [Interface]
 				Dim resultsControl As Control = New Misc().RecursiveFindControl(CType(New Misc().RecursiveFindControl(GetType(Settings), control.Page), Settings).ResultsControl, control.Page)
 
 				If Not TypeOf c Is Page AndAlso Not String.IsNullOrEmpty(CType(c, IInformationWhenSearch).SearchSettingsControl) Then
-					Dim ss As Settings = CType(New Misc().RecursiveFindControl(CType(CType(c, IInformationWhenSearch).SearchSettingsControl, String), control.Page), Settings)
-					resultsControl = New Misc().RecursiveFindControl(ss.ResultsControl, control.Page)
+					Dim searchSettings As Settings = CType(New Misc().RecursiveFindControl(CType(c, IInformationWhenSearch).SearchSettingsControl, control.Page), Settings)
+					resultsControl = New Misc().RecursiveFindControl(searchSettings.ResultsControl, control.Page)
 				End If
 
 				If TypeOf resultsControl Is DataGrid Then
@@ -152,7 +152,7 @@ Namespace [Interface]
 						If Not Configuration.Current.EnableStemming AndAlso Configuration.Current.MatchWholeWordOnly Then
 							term = "(?<=[^a-z]+|^)" & System.Text.RegularExpressions.Regex.Escape(term.Replace(" -", "")) & "(?=[^a-z]+|$)"
 						End If
-						cleaned = HighlightSearchTerm(content, term.Replace(" -", "") & "", Configuration.Current.HighlightFoundTermPrefix, Configuration.Current.HighlightFoundTermSuffix, Configuration.Current.GenerateSmartSummary, Configuration.Current.EnableStemming, Configuration.Current.MatchWholeWordOnly)
+						cleaned = HighlightSearchTerm(content, term.Replace(" -", ""), Configuration.Current.HighlightFoundTermPrefix, Configuration.Current.HighlightFoundTermSuffix, Configuration.Current.GenerateSmartSummary, Configuration.Current.EnableStemming, Configuration.Current.MatchWholeWordOnly)
 					Else
 						cleaned = content.Substring(0, If(content.Length > 255, 255, content.Length))
 					End If
@@ -185,127 +185,122 @@ Namespace [Interface]
 			Dim defaultHighlightSuffix As String = ChrW(3)
 
 			If enableStemming = True Then
-				Dim ps As New BrivoRa.NET.Misc.StemmingEngine.PorterStemmer()
+				Dim stemmer As New BrivoRa.NET.Misc.StemmingEngine.PorterStemmer()
 
 				''Remove all new lines
 				content = Tools.CleanNewlinesFromText(content)
 
-				''Process each word in the stem and add a reg exp to the list.
-				Dim w As String() = term.Split(" ".ToCharArray())
-				Dim sp(w.Length - 1) As String
-				Dim q As String = "# "
-				For i As Integer = 0 To w.Length - 1
-					sp(i) = ps.stemTerm(w(i)).ToLower()
-					q &= sp(i).ToLower() & " "
+				''Stem each word of the term.
+				Dim terms As String() = term.Split(" ".ToCharArray())
+				Dim stemmedTerms(terms.Length - 1) As String
+				For i As Integer = 0 To terms.Length - 1
+					stemmedTerms(i) = stemmer.stemTerm(terms(i)).ToLower()
 				Next
 
 				''Find words that are a part of the stemmed term and highlight them
 
-				Dim ph As New System.Text.StringBuilder
-				Dim pf As New ArrayList
-				Dim pms As Integer = 0
+				Dim marked As New System.Text.StringBuilder
+				Dim termPairs As New ArrayList
 
-				For Each word As String In content.Split(CChar(" "))
+				For Each word As String In content.Split(" "c)
 					Dim found As Boolean = False
 
 					' Ignore empty words in the search
-					For i As Integer = 0 To w.Length - 1
+					For i As Integer = 0 To terms.Length - 1
 						If word.Length > 0 Then
-							Dim le As String = Nothing
-							Dim ch As String = Nothing
-							Dim tr As String = Nothing
-							Tools.ExtractWordAndPunctuation(word, le, ch, tr)
-							Dim pw As String = ps.stemTerm(ch.ToLower())
-							Dim sw As String = ch
+							Dim leading As String = Nothing
+							Dim wordOnly As String = Nothing
+							Dim trailing As String = Nothing
+							Tools.ExtractWordAndPunctuation(word, leading, wordOnly, trailing)
+							Dim stemmedWord As String = stemmer.stemTerm(wordOnly.ToLower())
 
-							If pw = sp(i) Then
-								If le IsNot Nothing Then
-									ph.Append(le)
+							If stemmedWord = stemmedTerms(i) Then
+								If leading IsNot Nothing Then
+									marked.Append(leading)
 								End If
-								Dim pr As New Web.UI.Pair
-								pr.First = ph.Length
-								Dim mh As Integer = ph.Length
-								ph.Append(defaultHighlightPrefix)
-								ph.Append(sw)
-								ph.Append(defaultHighlightSuffix)
-								Dim ma As Integer = ph.Length
-								Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_TermStartsAtTextEndsAtText & mh & " " & ma & HttpContext.Current.Server.HtmlEncode(ph.ToString.Substring(mh, ma - mh)), Debugging.DebugLevel.Deep)
-								pr.Second = ph.Length
-								pf.Add(pr)
-								If tr IsNot Nothing Then
-									ph.Append(tr)
+								Dim termPair As New Web.UI.Pair
+								termPair.First = marked.Length
+								Dim termStart As Integer = marked.Length
+								marked.Append(defaultHighlightPrefix)
+								marked.Append(wordOnly)
+								marked.Append(defaultHighlightSuffix)
+								Dim termEnd As Integer = marked.Length
+								Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_TermStartsAtTextEndsAtText & termStart & " " & termEnd & HttpContext.Current.Server.HtmlEncode(marked.ToString.Substring(termStart, termEnd - termStart)), Debugging.DebugLevel.Deep)
+								termPair.Second = marked.Length
+								termPairs.Add(termPair)
+								If trailing IsNot Nothing Then
+									marked.Append(trailing)
 								End If
 								found = True
-								pms += 1
 							End If
 						End If
 					Next
-					If found = False Then ph.Append(word)
+					If found = False Then marked.Append(word)
 
 					' Add a space back on
-					ph.Append(" ")
+					marked.Append(" ")
 				Next
 
 				If generateSmartSummary Then
-					Dim ch As String = ph.ToString
-					Dim tn As Integer = -1
-					Dim ts As Integer = ch.IndexOf(defaultHighlightSuffix & "" & defaultHighlightPrefix)
-					Dim re As Integer = ch.IndexOf(defaultHighlightPrefix)
-					If ts > -1 Then
-						tn = ts
-						Dim f1 As New String(" "c, defaultHighlightSuffix.Length)
-						Dim f2 As New String(" "c, defaultHighlightPrefix.Length)
-						ch = ch.Replace(defaultHighlightSuffix & "" & defaultHighlightPrefix, f1 & Chr(11) & f2)
-					ElseIf re > -1 Then
-						tn = re
+					Dim markedText As String = marked.ToString
+					Dim summaryStart As Integer = -1
+					Dim joinedTermsAt As Integer = markedText.IndexOf(defaultHighlightSuffix & defaultHighlightPrefix)
+					Dim firstTermAt As Integer = markedText.IndexOf(defaultHighlightPrefix)
+					If joinedTermsAt > -1 Then
+						summaryStart = joinedTermsAt
+						Dim suffixBlanks As New String(" "c, defaultHighlightSuffix.Length)
+						Dim prefixBlanks As New String(" "c, defaultHighlightPrefix.Length)
+						markedText = markedText.Replace(defaultHighlightSuffix & defaultHighlightPrefix, suffixBlanks & Chr(11) & prefixBlanks)
+					ElseIf firstTermAt > -1 Then
+						summaryStart = firstTermAt
 					End If
-					Dim di As Integer = 350
-					If tn > (di \ 2) Then
-						tn -= 100
-					ElseIf tn < (di \ 2) Then
-						tn = 0
+					Dim summaryLength As Integer = 350
+					If summaryStart > (summaryLength \ 2) Then
+						summaryStart -= 100
+					ElseIf summaryStart < (summaryLength \ 2) Then
+						summaryStart = 0
 					End If
-					Dim sm As String = ""
-					Dim tnf As Integer
-					Dim tbf As Integer
-					If tn <= 0 Then
-						tnf = 0
-						tbf = If(ch.Length > di, di, ch.Length)
-						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_FirstBreakLocationText & di, Debugging.DebugLevel.Deep)
-						Debugging.Debugger.Write(HttpContext.Current.Server.HtmlEncode(ch), Debugging.DebugLevel.Deep)
-						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_FirstBreakPriorToText & tn, Debugging.DebugLevel.Deep)
-						Dim pis As ArrayList = GetPairsInside(defaultHighlightPrefix, defaultHighlightSuffix, ph, pf, ch)
-						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_LastBreakAtLocationText & tbf, Debugging.DebugLevel.Deep)
-						GetFirstCharAndLengthVisible(pis, tnf, tbf)
-						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_FirstBreakLocationText & tnf, Debugging.DebugLevel.Deep)
-						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_LastBreakAtLocationText & tbf, Debugging.DebugLevel.Deep)
+					Dim summary As String = ""
+					Dim firstVisible As Integer
+					Dim visibleLength As Integer
+					If summaryStart <= 0 Then
+						firstVisible = 0
+						visibleLength = If(markedText.Length > summaryLength, summaryLength, markedText.Length)
+						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_FirstBreakLocationText & summaryLength, Debugging.DebugLevel.Deep)
+						Debugging.Debugger.Write(HttpContext.Current.Server.HtmlEncode(markedText), Debugging.DebugLevel.Deep)
+						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_FirstBreakPriorToText & summaryStart, Debugging.DebugLevel.Deep)
+						Dim termSpans As ArrayList = GetPairsInside(defaultHighlightPrefix, defaultHighlightSuffix, marked, termPairs, markedText)
+						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_LastBreakAtLocationText & visibleLength, Debugging.DebugLevel.Deep)
+						GetFirstCharAndLengthVisible(termSpans, firstVisible, visibleLength)
+						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_FirstBreakLocationText & firstVisible, Debugging.DebugLevel.Deep)
+						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_LastBreakAtLocationText & visibleLength, Debugging.DebugLevel.Deep)
 
-						sm = ch.Substring(tnf, tbf) & "..."
+						summary = markedText.Substring(firstVisible, visibleLength) & "..."
 					Else
-						tn += 1
-						tnf = tn
-						tbf = If(ch.Substring(tn).Length > di, di, ch.Substring(tn).Length)
-						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_FirstBreakLocationText & di, Debugging.DebugLevel.Deep)
-						Debugging.Debugger.Write(HttpContext.Current.Server.HtmlEncode(ch), Debugging.DebugLevel.Deep)
-						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_FirstBreakAfterText & tn, Debugging.DebugLevel.Deep)
-						For i As Integer = 0 To pf.Count - 1
-							Dim m As Integer = CType(pf(i), Web.UI.Pair).First
-							Dim n As Integer = CType(pf(i), Web.UI.Pair).Second
-							Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_TermStartsAtTextEndsAtText & m & " " & n & HttpContext.Current.Server.HtmlEncode(ch.Substring(m, n - m)), Debugging.DebugLevel.Deep)
+						summaryStart += 1
+						firstVisible = summaryStart
+						visibleLength = If(markedText.Substring(summaryStart).Length > summaryLength, summaryLength, markedText.Substring(summaryStart).Length)
+						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_FirstBreakLocationText & summaryLength, Debugging.DebugLevel.Deep)
+						Debugging.Debugger.Write(HttpContext.Current.Server.HtmlEncode(markedText), Debugging.DebugLevel.Deep)
+						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_FirstBreakAfterText & summaryStart, Debugging.DebugLevel.Deep)
+						For i As Integer = 0 To termPairs.Count - 1
+							Dim pairStart As Integer = CType(termPairs(i), Web.UI.Pair).First
+							Dim pairEnd As Integer = CType(termPairs(i), Web.UI.Pair).Second
+							Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_TermStartsAtTextEndsAtText & pairStart & " " & pairEnd & HttpContext.Current.Server.HtmlEncode(markedText.Substring(pairStart, pairEnd - pairStart)), Debugging.DebugLevel.Deep)
 						Next
-						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_LastBreakAtLocationText & tbf, Debugging.DebugLevel.Deep)
-						Dim pis As ArrayList = GetPairsInside(defaultHighlightPrefix, defaultHighlightSuffix, ph, pf, ch)
-						GetFirstCharAndLengthVisible(pis, tnf, tbf)
-						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_FirstBreakLocationText & tnf, Debugging.DebugLevel.Deep)
-						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_LastBreakAtLocationText & tbf, Debugging.DebugLevel.Deep)
-						If tbf > ch.Length - tnf Then
-							tbf = ch.Length - tnf
-							Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_LastBreakAdjustedToLocationText & tbf, Debugging.DebugLevel.Deep)
+						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_LastBreakAtLocationText & visibleLength, Debugging.DebugLevel.Deep)
+						Dim termSpans As ArrayList = GetPairsInside(defaultHighlightPrefix, defaultHighlightSuffix, marked, termPairs, markedText)
+						GetFirstCharAndLengthVisible(termSpans, firstVisible, visibleLength)
+						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_FirstBreakLocationText & firstVisible, Debugging.DebugLevel.Deep)
+						Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_LastBreakAtLocationText & visibleLength, Debugging.DebugLevel.Deep)
+						If visibleLength > markedText.Length - firstVisible Then
+							visibleLength = markedText.Length - firstVisible
+							Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_LastBreakAdjustedToLocationText & visibleLength, Debugging.DebugLevel.Deep)
 						End If
-						sm = If(tnf <= 1, "", "...") & ch.Substring(tnf, tbf) & "..."
+						summary = If(firstVisible <= 1, "", "...") & markedText.Substring(firstVisible, visibleLength) & "..."
 					End If
-					ApplyHighlighting(sm, defaultHighlightPrefix, defaultHighlightSuffix, finalHighlightPrefix, finalHighlightSuffix)
-					Return sm
+					ApplyHighlighting(summary, defaultHighlightPrefix, defaultHighlightSuffix, finalHighlightPrefix, finalHighlightSuffix)
+					Return summary
 				Else
 					Return content.Substring(0, If(content.Length > 255, 255, content.Length))
 				End If
@@ -315,31 +310,31 @@ Namespace [Interface]
 				' Render already escaped inside its pattern; any other term is escaped here.
 
 				Dim regEx As System.Text.RegularExpressions.Regex = New System.Text.RegularExpressions.Regex("(\b" + If(matchWholeWordOnly, term, System.Text.RegularExpressions.Regex.Escape(term)) + "\b)", System.Text.RegularExpressions.RegexOptions.Compiled Or System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-				Dim x As Integer
+				Dim summaryStart As Integer
 
 				If generateSmartSummary Then
-					Dim match As String = content.Substring(0, If(content.Length > 255, 255, content.Length))
-					Dim uTerm As String = term.ToLower
-					Dim uContent As String = content.ToLower
+					Dim summary As String = content.Substring(0, If(content.Length > 255, 255, content.Length))
+					Dim lowerTerm As String = term.ToLower
+					Dim lowerContent As String = content.ToLower
 					If matchWholeWordOnly Then
-						uTerm = "(?<=[^a-z]+|^)" & uTerm & "(?=[^a-z]+|$)"
+						lowerTerm = "(?<=[^a-z]+|^)" & lowerTerm & "(?=[^a-z]+|$)"
 					End If
 					If matchWholeWordOnly Then
 						' A whole-word term is a pattern, so the pattern finds where the summary starts.
-						Dim found As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(uContent, uTerm)
-						x = If(found.Success, found.Index, -1)
+						Dim termMatch As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(lowerContent, lowerTerm)
+						summaryStart = If(termMatch.Success, termMatch.Index, -1)
 					Else
-						x = uContent.IndexOf(term.ToLower)
+						summaryStart = lowerContent.IndexOf(term.ToLower)
 					End If
 
-					If x > (120) Then
-						x -= (50 * 2)
+					If summaryStart > 120 Then
+						summaryStart -= 100
 					End If
-					If x > -1 Then
-						match = "..." & content.Substring(x, If(content.Substring(x).Length > 255, 255, content.Substring(x).Length)) & "..."
+					If summaryStart > -1 Then
+						summary = "..." & content.Substring(summaryStart, If(content.Substring(summaryStart).Length > 255, 255, content.Substring(summaryStart).Length)) & "..."
 					End If
 
-					Return regEx.Replace(match, finalHighlightPrefix & "$1" & finalHighlightSuffix)
+					Return regEx.Replace(summary, finalHighlightPrefix & "$1" & finalHighlightSuffix)
 				Else
 					content = content.Substring(0, If(content.Length > 255, 255, content.Length))
 
@@ -348,55 +343,54 @@ Namespace [Interface]
 			End If
 		End Function
 
-		Private Shared Sub ApplyHighlighting(ByRef h As String, ByVal ctxtBluePre As String, ByVal ctxtBluePost As String, ByVal ctxtPre As String, ByVal ctxtPost As String)
-			h = h.Replace(ctxtBluePre, ctxtPre)
-			h = h.Replace(ctxtBluePost, ctxtPost)
+		Private Shared Sub ApplyHighlighting(ByRef text As String, ByVal markerPrefix As String, ByVal markerSuffix As String, ByVal finalPrefix As String, ByVal finalSuffix As String)
+			text = text.Replace(markerPrefix, finalPrefix)
+			text = text.Replace(markerSuffix, finalSuffix)
 		End Sub
 
-		Private Shared Function GetPairsInside(ByVal ctxtBluePre As String, ByVal ctxtBluePost As String, ByVal ph As System.Text.StringBuilder, ByVal pairs As ArrayList, ByVal ch As String) As ArrayList
-			Dim ipi As New ArrayList
-			Dim opi As Integer = -1
-			Dim cpi As Integer = -1
-			For bpi As Integer = 0 To pairs.Count - 1
-				Dim m As Integer = CType(pairs(bpi), Web.UI.Pair).First
-				Dim n As Integer = CType(pairs(bpi), Web.UI.Pair).Second
-				Dim s As String = ch.Substring(m, n - m)
-				If s.StartsWith(ctxtBluePre) Then
-					opi = m
+		Private Shared Function GetPairsInside(ByVal markerPrefix As String, ByVal markerSuffix As String, ByVal marked As System.Text.StringBuilder, ByVal pairs As ArrayList, ByVal markedText As String) As ArrayList
+			Dim spans As New ArrayList
+			Dim spanStart As Integer = -1
+			Dim spanEnd As Integer = -1
+			For pairIndex As Integer = 0 To pairs.Count - 1
+				Dim pairStart As Integer = CType(pairs(pairIndex), Web.UI.Pair).First
+				Dim pairEnd As Integer = CType(pairs(pairIndex), Web.UI.Pair).Second
+				Dim pairText As String = markedText.Substring(pairStart, pairEnd - pairStart)
+				If pairText.StartsWith(markerPrefix) Then
+					spanStart = pairStart
 				End If
-				If s.EndsWith(ctxtBluePost) Then
-					cpi = n
+				If pairText.EndsWith(markerSuffix) Then
+					spanEnd = pairEnd
 				End If
-				If opi > -1 AndAlso cpi > -1 Then
-					Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_FoundPairFromLeftToText & opi & " " & cpi & HttpContext.Current.Server.HtmlEncode(ph.ToString.Substring(opi, cpi - opi)), Debugging.DebugLevel.Deep)
-					Dim msp As New Web.UI.Pair(opi, cpi)
-					ipi.Add(msp)
-					opi = -1
-					cpi = -1
+				If spanStart > -1 AndAlso spanEnd > -1 Then
+					Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_FoundPairFromLeftToText & spanStart & " " & spanEnd & HttpContext.Current.Server.HtmlEncode(marked.ToString.Substring(spanStart, spanEnd - spanStart)), Debugging.DebugLevel.Deep)
+					spans.Add(New Web.UI.Pair(spanStart, spanEnd))
+					spanStart = -1
+					spanEnd = -1
 				End If
 			Next
-			Return ipi
+			Return spans
 		End Function
 
-		Private Shared Sub GetFirstCharAndLengthVisible(ByVal ipi As ArrayList, ByRef tnf As Integer, ByRef tbf As Integer)
-			Dim sbf As Boolean = False
-			Dim ebf As Integer = tnf + tbf
-			For pi As Integer = 0 To ipi.Count - 1
-				Dim lor As Integer = CType(ipi(pi), Web.UI.Pair).First
-				Dim uor As Integer = CType(ipi(pi), Web.UI.Pair).Second
-				If tnf > lor AndAlso tnf < uor AndAlso sbf = False Then
-					tnf = lor
+		Private Shared Sub GetFirstCharAndLengthVisible(ByVal spans As ArrayList, ByRef firstVisible As Integer, ByRef visibleLength As Integer)
+			Dim startMoved As Boolean = False
+			Dim visibleEnd As Integer = firstVisible + visibleLength
+			For spanIndex As Integer = 0 To spans.Count - 1
+				Dim spanStart As Integer = CType(spans(spanIndex), Web.UI.Pair).First
+				Dim spanEnd As Integer = CType(spans(spanIndex), Web.UI.Pair).Second
+				If firstVisible > spanStart AndAlso firstVisible < spanEnd AndAlso startMoved = False Then
+					firstVisible = spanStart
 					Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_FirstBreakPriorToDetectedAtText, Debugging.DebugLevel.Deep)
-					sbf = True
+					startMoved = True
 					Continue For
 				End If
-				If ebf > lor AndAlso ebf < uor Then
-					ebf = uor
+				If visibleEnd > spanStart AndAlso visibleEnd < spanEnd Then
+					visibleEnd = spanEnd
 					Debugging.Debugger.Write(Configuration.Current.LocalizationSettings.Text_LastBreakAfterDetectedAtText, Debugging.DebugLevel.Deep)
 					Exit For
 				End If
 			Next
-			tbf = ebf - tnf
+			visibleLength = visibleEnd - firstVisible
 		End Sub
 
 #Region "Utility functions"
