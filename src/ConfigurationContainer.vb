@@ -293,8 +293,8 @@ Friend Class ConfigurationContainer
             If _serverPathTranslated = String.Empty Then
                 Try
                     _serverPathTranslated = HttpContext.Current.Request.ServerVariables.Item(Constants.CurrentPhysicalPath)
-                    If _serverPathTranslated.ToLower.IndexOf(Constants.Scroll_LCHttp) > -1 Then
-                        _serverPathTranslated = _serverPathTranslated.Substring(0, _serverPathTranslated.ToLower.IndexOf(Constants.PathInfo))
+                    If _serverPathTranslated.ToLower.IndexOf(Constants.HttpScheme) > -1 Then
+                        _serverPathTranslated = _serverPathTranslated.Substring(0, _serverPathTranslated.ToLower.IndexOf(Constants.HttpScheme))
                     End If
                 Catch
                 End Try

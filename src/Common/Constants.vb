@@ -15,17 +15,14 @@ Friend NotInheritable Class Constants
     Friend Const QuestionMark As String = "?"
     Friend Const DoubleQuote As String = """"
     Friend Const EmptyString As String = ""
-    Friend Const ExclamatoryChar As String = ":"
     Friend Const SSLPortNumber As String = ":443"
-    Friend Const Scroll_LCHttp As String = "http:"
-    Friend Const PathInfo As String = "http:"
-    Friend Const No As String = "n/a"
+    Friend Const HttpScheme As String = "http:"
+    Friend Const NotAvailable As String = "n/a"
 
     ' Server variables
     Friend Const CurrentPhysicalPath As String = "PATH_TRANSLATED"
     Friend Const ServerVarUrlPhysicalPath As String = "PATH_TRANSLATED"
     Friend Const ScriptName As String = "SCRIPT_NAME"
-    Friend Const ServerVarQueryString As String = "SCRIPT_NAME"
     Friend Const ServerName As String = "SERVER_NAME"
     Friend Const ServerPort As String = "SERVER_PORT"
     Friend Const ServerVarAuthUser As String = "AUTH_USER"
@@ -39,7 +36,6 @@ Friend NotInheritable Class Constants
     Friend Const IndexingUrlParameterName As String = "sitesearchindexing"
     Friend Const ResourceIdQueryParameterName As String = "sitesearchresource"
     Friend Const StartQueryString As String = "?"
-    Friend Const TrimedSQLCharacterSeparator As String = "?"
     Friend Const QueryStringParametersSuffix As String = ""
     Friend Const QueryStringSeperatorChar As String = "&"
     Friend Const QueryStringValueSeperatorChar As String = "="
@@ -48,7 +44,7 @@ Friend NotInheritable Class Constants
     Friend Const ExactPhraseParameterValue As String = "exact"
 
     ' Files
-    Friend Const FileName As String = "temp.pdf"
+    Friend Const PdfTempFileName As String = "temp.pdf"
     Friend Const HostsFileName As String = "hosts.txt"
     Friend Const ScheduleFileName As String = "schedule.txt"
     Friend Const ScriptsFolderLowerCase As String = "/bin/"
@@ -61,19 +57,16 @@ Friend NotInheritable Class Constants
     ' Requests made by the setup probe and the crawler
     Friend Const UserAgentForSearchIndexerInBrivoRaNET As String = "SiteSearchSetup"
     Friend Const UserAgentForIndexerEvaluation As String = "SiteSearchSetupProbe"
-    Friend Const UserAgentForIndexerEvaluation2 As String = UserAgentForSearchIndexerInBrivoRaNET
-    Friend Const BrowserHijackerVariable As String = UserAgentForIndexerEvaluation
     Friend Const BrowserHijackerVariable3 As String = "Lite"
     Friend Const CustomSearchIndexerUserHeader As String = "X-SiteSearch-User"
-    Friend Const CustomSearchIndexerUserHeaderAsp As String = "X-SiteSearch-User"
     Friend Const CheckForUrlConnectivityMethod As String = "HEAD"
     Friend Const UnableToConnectExceptionText As String = "Unable to connect"
+    Friend Const InvalidUriExceptionText As String = "Invalid URI"
     Friend Const ControlCollectionFieldName As String = "_controls"
 
     ' Notes shown in the page
     Friend Const InfoBox_Start As String = "<div class=""sitesearch-note"" style=""padding:3px;border:1px solid #c00;color:#c00"">"
     Friend Const InfoBox_End As String = "</div>"
-    Friend Const InfoBox_AddUriHttp As String = "Invalid URI"
     Friend Const InfoBox_DoesntContainServerName As String = "The SQL data repository needs an Enterprise licence."
     Friend Const InfoBox_ViewStateDisabled As String = "View state is disabled on the results control; paging needs it."
     Friend Const InfoBox_ViewState As String = "View state must be disabled by hand on this framework version."

@@ -226,7 +226,7 @@ Namespace [Interface]
                         thisUrlRequest.Credentials = New NetworkCredential(Configuration.Current.AuthenticationUser, Configuration.Current.AuthenticationPass)
                     ElseIf Configuration.Current.EnableAuthentication AndAlso Not String.IsNullOrEmpty(currentUser) Then
                         headReq.Headers.Add(Constants.CustomSearchIndexerUserHeader, currentUser)
-                        thisUrlRequest.Headers.Add(Constants.CustomSearchIndexerUserHeaderAsp, currentUser)
+                        thisUrlRequest.Headers.Add(Constants.CustomSearchIndexerUserHeader, currentUser)
                     Else
                         Try
                             headReq.Credentials = CredentialCache.DefaultCredentials
@@ -246,10 +246,10 @@ Namespace [Interface]
                             headReq.Timeout = 10000
                             headResp = headReq.GetResponse()
                         Catch ex As Exception
-                            ' Only failures whose message contains InfoBox_AddUriHttp count as
+                            ' Only failures whose message contains InvalidUriExceptionText count as
                             ' errors. Any other probe failure is ignored and the full GET below
                             ' still runs.
-                            If ex.Message.IndexOf(Constants.InfoBox_AddUriHttp) > -1 Then
+                            If ex.Message.IndexOf(Constants.InvalidUriExceptionText) > -1 Then
                                 Me._systemControlsGeneratedError = True
                                 Me.AddRenderMarker(ResultsControlCtrl, Constants.InfoBox_CreateURIWebException1 & uriString & Constants.InfoBox_CreateURIWebException2)
                                 Me._requestSuccessful = False
@@ -276,7 +276,7 @@ Namespace [Interface]
                     Try
                         ' A matching user agent blocks the automatic crawl start below but adds no
                         ' note.
-                        If Request.UserAgent = Constants.BrowserHijackerVariable Then
+                        If Request.UserAgent = Constants.UserAgentForIndexerEvaluation Then
 
                             Me._requestSuccessful = False
                         End If
@@ -369,7 +369,7 @@ Namespace [Interface]
                 ' shows progress but never starts a second crawl. Without Debug, a setup error
                 ' leaves _requestSuccessful False and blocks the start.
                 Dim status As BrivoRa.NET.Data.IndexStatus = New BrivoRa.NET.Data.Repository().IndexStatus
-                If Request.UserAgent <> Constants.UserAgentForIndexerEvaluation2 AndAlso Configuration.Current.IndexAutomatically AndAlso If(Configuration.Current.Debug, status <> BrivoRa.NET.Data.IndexStatus.InitialIndexInProgress AndAlso status <> BrivoRa.NET.Data.IndexStatus.ReindexInProgress, status = BrivoRa.NET.Data.IndexStatus.IndexDoesntExist) AndAlso (Me._requestSuccessful OrElse Configuration.Current.Debug) Then
+                If Request.UserAgent <> Constants.UserAgentForSearchIndexerInBrivoRaNET AndAlso Configuration.Current.IndexAutomatically AndAlso If(Configuration.Current.Debug, status <> BrivoRa.NET.Data.IndexStatus.InitialIndexInProgress AndAlso status <> BrivoRa.NET.Data.IndexStatus.ReindexInProgress, status = BrivoRa.NET.Data.IndexStatus.IndexDoesntExist) AndAlso (Me._requestSuccessful OrElse Configuration.Current.Debug) Then
                     If Configuration.Current.Debug Then
                         ' In Debug the crawl runs on the request thread, so the page returns only
                         ' after the run ends.
@@ -543,7 +543,7 @@ Namespace [Interface]
 
                 ' Response.Redirect ends the response here, so nothing below runs on that
                 ' postback.
-                Response.Redirect(System.Web.HttpContext.Current.Request.ServerVariables(Constants.ServerVarQueryString) & (If(qsParams.Length > 0, Constants.StartQueryString & qsParams & Constants.QueryStringParametersSuffix, Constants.TrimedSQLCharacterSeparator)) & Constants.QueryStringSeperatorChar & Constants.SearchTypeParameterName & Constants.QueryStringValueSeperatorChar & Server.UrlEncode(InputType) & Constants.QueryStringSeperatorChar & Constants.SearchQueryParameterName & Constants.QueryStringValueSeperatorChar & Server.UrlEncode(CTextBoxControlName.Value) & (If((areaToSearch.Length > 0), (Constants.QueryStringSeperatorChar & Constants.SearchQueryAreaParameterName & Constants.QueryStringValueSeperatorChar & Server.UrlEncode(areaToSearch)), "")))
+                Response.Redirect(System.Web.HttpContext.Current.Request.ServerVariables(Constants.ScriptName) & (If(qsParams.Length > 0, Constants.StartQueryString & qsParams & Constants.QueryStringParametersSuffix, Constants.StartQueryString)) & Constants.QueryStringSeperatorChar & Constants.SearchTypeParameterName & Constants.QueryStringValueSeperatorChar & Server.UrlEncode(InputType) & Constants.QueryStringSeperatorChar & Constants.SearchQueryParameterName & Constants.QueryStringValueSeperatorChar & Server.UrlEncode(CTextBoxControlName.Value) & (If((areaToSearch.Length > 0), (Constants.QueryStringSeperatorChar & Constants.SearchQueryAreaParameterName & Constants.QueryStringValueSeperatorChar & Server.UrlEncode(areaToSearch)), "")))
 
             End If
         End If
@@ -793,9 +793,7 @@ Namespace [Interface]
             If configuredServerName.IndexOf(Constants.SSLPortNumber) = -1 Then
                 ServerName = configuredServerName
             Else
-                ' A server name containing the SSL port must also contain ExclamatoryChar, or
-                ' Substring gets a negative length.
-                ServerName = configuredServerName.Substring(0, configuredServerName.IndexOf(Constants.ExclamatoryChar))
+                ServerName = configuredServerName.Substring(0, configuredServerName.IndexOf(Constants.Colon))
             End If
         End If
         Return ServerName
@@ -806,7 +804,7 @@ Namespace [Interface]
         Try
             Return Assembly.GetExecutingAssembly.GetName.Version.ToString
         Catch
-            Return Constants.No
+            Return Constants.NotAvailable
 
         End Try
 

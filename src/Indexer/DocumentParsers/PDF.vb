@@ -18,9 +18,8 @@ Namespace Indexer.DocumentParsers
         ''' returned.
         ''' </summary>
         Friend Function ExtractText(ByVal pdfData() As Byte, ByVal tempFolderPath As String, ByVal documentType As DocumentTypes, ByRef extractedTitle As String) As String
-            Dim FILE_NAME As String = Constants.FileName
             Dim tempFile As String = tempFolderPath & _
-              Constants.PathSep & FILE_NAME
+              Constants.PathSep & Constants.PdfTempFileName
             Using writer As BinaryWriter = New  _
               BinaryWriter(File.Open(tempFile, FileMode.Create))
                 writer.Write(pdfData)
