@@ -770,234 +770,234 @@ Friend Class ConfigurationContainer
     ''' OverflowException above Integer.MaxValue. Any such exception escapes: overrides read
     ''' before it stay applied, and the ones after it are not applied.
     ''' </summary>
-    Private Sub ApplyEnvironmentVariables()
+    Private Sub ApplyAppSettings()
 
-        Dim apiKey As String = GetEnvironmentVariable(Constants.api_key)
+        Dim apiKey As String = GetAppSetting(Constants.api_key)
 
         If apiKey IsNot Nothing Then _licenseCode = apiKey
 
         ' When both license keys are present, this one wins because it is assigned after the
         ' first.
-        apiKey = GetEnvironmentVariable(Constants.SiteSearch_ApiKey)
+        apiKey = GetAppSetting(Constants.SiteSearch_ApiKey)
 
         If apiKey IsNot Nothing Then _licenseCode = apiKey
 
-        Dim dataRepositoryProvider As String = GetEnvironmentVariable(Constants.SiteSearch_DataRepositoryProvider)
+        Dim dataRepositoryProvider As String = GetAppSetting(Constants.SiteSearch_DataRepositoryProvider)
 
         If dataRepositoryProvider IsNot Nothing Then _dataRepository = CType([Enum].Parse(GetType(DataRepositoryProvider), dataRepositoryProvider), DataRepositoryProvider)
 
-        Dim serverName As String = GetEnvironmentVariable(Constants.SiteSearch_ServerName)
+        Dim serverName As String = GetAppSetting(Constants.SiteSearch_ServerName)
 
         ' A server name from settings gets no port appended by ServerName, and it is used
         ' as-is in the URL that ServerDomainToIndex derives.
         If serverName IsNot Nothing Then _serverName = serverName
 
-        Dim serverScriptName As String = GetEnvironmentVariable(Constants.SiteSearch_ServerScriptName)
+        Dim serverScriptName As String = GetAppSetting(Constants.SiteSearch_ServerScriptName)
 
         If serverScriptName IsNot Nothing Then _serverScriptName = serverScriptName
 
-        Dim serverPathTranslated As String = GetEnvironmentVariable(Constants.SiteSearch_ServerPathTranslated)
+        Dim serverPathTranslated As String = GetAppSetting(Constants.SiteSearch_ServerPathTranslated)
 
         If serverPathTranslated IsNot Nothing Then _serverPathTranslated = serverPathTranslated
 
-        Dim folderPath As String = GetEnvironmentVariable(Constants.SiteSearch_FolderPath)
+        Dim folderPath As String = GetAppSetting(Constants.SiteSearch_FolderPath)
 
         If folderPath IsNot Nothing Then _folderPath = folderPath
 
-        Dim hoursBeforeReindex As String = GetEnvironmentVariable(Constants.SiteSearch_HoursBeforeReindex)
+        Dim hoursBeforeReindex As String = GetAppSetting(Constants.SiteSearch_HoursBeforeReindex)
 
         If hoursBeforeReindex IsNot Nothing Then _hoursBeforeReindex = Integer.Parse(hoursBeforeReindex)
 
-        Dim sqlConnectionString As String = GetEnvironmentVariable(Constants.SiteSearch_SqlConnectionString)
+        Dim sqlConnectionString As String = GetAppSetting(Constants.SiteSearch_SqlConnectionString)
 
         If sqlConnectionString IsNot Nothing Then _sqlConnectionString = sqlConnectionString
 
-        Dim sqlSprocPrefix As String = GetEnvironmentVariable(Constants.SiteSearch_SqlSprocPrefix)
+        Dim sqlSprocPrefix As String = GetAppSetting(Constants.SiteSearch_SqlSprocPrefix)
 
         If sqlSprocPrefix IsNot Nothing Then _sqlSprocPrefix = sqlSprocPrefix
 
-        Dim serverDomainToIndex As String = GetEnvironmentVariable(Constants.SiteSearch_ServerDomainToIndex)
+        Dim serverDomainToIndex As String = GetAppSetting(Constants.SiteSearch_ServerDomainToIndex)
 
         If serverDomainToIndex IsNot Nothing Then _serverDomainToIndex = serverDomainToIndex
 
-        Dim debug As String = GetEnvironmentVariable(Constants.SiteSearch_Debug)
+        Dim debug As String = GetAppSetting(Constants.SiteSearch_Debug)
 
         If debug IsNot Nothing Then
             _debug = Boolean.Parse(debug)
         End If
 
-        Dim indexAfterHours As String = GetEnvironmentVariable(Constants.SiteSearch_IndexAfterHours)
+        Dim indexAfterHours As String = GetAppSetting(Constants.SiteSearch_IndexAfterHours)
 
         If indexAfterHours IsNot Nothing Then _hoursBeforeReindex = Integer.Parse(indexAfterHours)
 
-        Dim indexAfterHoursLegacy As String = GetEnvironmentVariable(Constants.SiteSearch_IndexAfterHoursLegacy)
+        Dim indexAfterHoursLegacy As String = GetAppSetting(Constants.SiteSearch_IndexAfterHoursLegacy)
 
         ' Both this key and the one above write the same field. When both are present, this
         ' one wins because it is assigned later, and the value shows through both
         ' HoursBeforeReindex and IndexAfterHours.
         If indexAfterHoursLegacy IsNot Nothing Then _hoursBeforeReindex = Integer.Parse(indexAfterHoursLegacy)
 
-        Dim indexDomainsIndependently As String = GetEnvironmentVariable(Constants.SiteSearch_IndexDomainsIndependently)
+        Dim indexDomainsIndependently As String = GetAppSetting(Constants.SiteSearch_IndexDomainsIndependently)
 
         If indexDomainsIndependently IsNot Nothing Then
             _indexDomainsIndependently = Boolean.Parse(indexDomainsIndependently)
         End If
 
-        Dim serverDomainToIndexAlternate As String = GetEnvironmentVariable(Constants.SiteSearch_ServerDomainToIndexAlternate)
+        Dim serverDomainToIndexAlternate As String = GetAppSetting(Constants.SiteSearch_ServerDomainToIndexAlternate)
 
         ' This key writes the field that ServerDomainToIndex reads. Any non-Nothing value
         ' except "" therefore replaces the derivation from the current request.
         If serverDomainToIndexAlternate IsNot Nothing Then _serverDomainToIndex = serverDomainToIndexAlternate
 
-        Dim sqlTablePrefix As String = GetEnvironmentVariable(Constants.SiteSearch_SqlTablePrefix)
+        Dim sqlTablePrefix As String = GetAppSetting(Constants.SiteSearch_SqlTablePrefix)
 
         If sqlTablePrefix IsNot Nothing Then _sqlTablePrefix = sqlTablePrefix
 
-        Dim enableAuthentication As String = GetEnvironmentVariable(Constants.SiteSearch_EnableAuthentication)
+        Dim enableAuthentication As String = GetAppSetting(Constants.SiteSearch_EnableAuthentication)
 
         If enableAuthentication IsNot Nothing Then
             _enableAuthentication = Boolean.Parse(enableAuthentication)
         End If
 
-        Dim automaticallyFixUrls As String = GetEnvironmentVariable(Constants.SiteSearch_AutomaticallyFixUrls)
+        Dim automaticallyFixUrls As String = GetAppSetting(Constants.SiteSearch_AutomaticallyFixUrls)
 
         If automaticallyFixUrls IsNot Nothing Then
             _automaticallyFixUrls = Boolean.Parse(automaticallyFixUrls)
         End If
 
-        Dim indexAnchorTagText As String = GetEnvironmentVariable(Constants.SiteSearch_IndexAnchorTagText)
+        Dim indexAnchorTagText As String = GetAppSetting(Constants.SiteSearch_IndexAnchorTagText)
 
         If indexAnchorTagText IsNot Nothing Then
             _indexAnchorTagText = Boolean.Parse(indexAnchorTagText)
         End If
 
-        Dim enableHttpsIndexing As String = GetEnvironmentVariable(Constants.SiteSearch_EnableHttpsIndexing)
+        Dim enableHttpsIndexing As String = GetAppSetting(Constants.SiteSearch_EnableHttpsIndexing)
 
         If enableHttpsIndexing IsNot Nothing Then _enableHttpsIndexing = Boolean.Parse(enableHttpsIndexing)
 
-        Dim enablePdfTitleParsing As String = GetEnvironmentVariable(Constants.SiteSearch_EnablePdfTitleParsing)
+        Dim enablePdfTitleParsing As String = GetAppSetting(Constants.SiteSearch_EnablePdfTitleParsing)
 
         If enablePdfTitleParsing IsNot Nothing Then
             _enablePdfTitleParsingFromMetadata = Boolean.Parse(enablePdfTitleParsing)
         End If
 
-        Dim indexPdfs As String = GetEnvironmentVariable(Constants.SiteSearch_IndexPDFs)
+        Dim indexPdfs As String = GetAppSetting(Constants.SiteSearch_IndexPDFs)
 
         If indexPdfs IsNot Nothing Then _indexPDFs = Boolean.Parse(indexPdfs)
 
-        Dim indexOfficeFiles As String = GetEnvironmentVariable(Constants.SiteSearch_IndexOfficeFiles)
+        Dim indexOfficeFiles As String = GetAppSetting(Constants.SiteSearch_IndexOfficeFiles)
 
         If indexOfficeFiles IsNot Nothing Then
             _indexOfficeFiles = Boolean.Parse(indexOfficeFiles)
         End If
 
-        Dim indexTextFiles As String = GetEnvironmentVariable(Constants.SiteSearch_IndexTextFiles)
+        Dim indexTextFiles As String = GetAppSetting(Constants.SiteSearch_IndexTextFiles)
 
         If indexTextFiles IsNot Nothing Then
             _indexTextFiles = Boolean.Parse(indexTextFiles)
         End If
 
-        Dim basePath As String = GetEnvironmentVariable(Constants.SiteSearch_BasePath)
+        Dim basePath As String = GetAppSetting(Constants.SiteSearch_BasePath)
 
         If basePath IsNot Nothing Then _basePath = basePath
 
-        Dim enableStemming As String = GetEnvironmentVariable(Constants.SiteSearch_EnableStemming)
+        Dim enableStemming As String = GetAppSetting(Constants.SiteSearch_EnableStemming)
 
         If enableStemming IsNot Nothing Then
             _enableStemming = Boolean.Parse(enableStemming)
         End If
 
-        Dim enableLegacyIndexing As String = GetEnvironmentVariable(Constants.SiteSearch_EnableLegacyIndexing)
+        Dim enableLegacyIndexing As String = GetAppSetting(Constants.SiteSearch_EnableLegacyIndexing)
 
         If enableLegacyIndexing IsNot Nothing Then
             _enableLegacyIndexing = Boolean.Parse(enableLegacyIndexing)
         End If
 
-        Dim authenticationUser As String = GetEnvironmentVariable(Constants.SiteSearch_AuthenticationUser)
+        Dim authenticationUser As String = GetAppSetting(Constants.SiteSearch_AuthenticationUser)
 
         If authenticationUser IsNot Nothing Then
             _authenticationUser = authenticationUser
         End If
 
-        Dim authenticationPassword As String = GetEnvironmentVariable(Constants.SiteSearch_AuthenticationPassword)
+        Dim authenticationPassword As String = GetAppSetting(Constants.SiteSearch_AuthenticationPassword)
 
         If authenticationPassword IsNot Nothing Then
             _authenticationPass = authenticationPassword
         End If
 
-        Dim authenticationDomain As String = GetEnvironmentVariable(Constants.SiteSearch_AuthenticationDomain)
+        Dim authenticationDomain As String = GetAppSetting(Constants.SiteSearch_AuthenticationDomain)
 
         If authenticationDomain IsNot Nothing Then
             _authenticationDomain = authenticationDomain
         End If
 
-        Dim highlightFoundTermSuffix As String = GetEnvironmentVariable(Constants.SiteSearch_HighlightFoundTermSuffix)
+        Dim highlightFoundTermSuffix As String = GetAppSetting(Constants.SiteSearch_HighlightFoundTermSuffix)
 
         If highlightFoundTermSuffix IsNot Nothing Then
             _highlightFoundTermSuffix = highlightFoundTermSuffix
         End If
 
-        Dim highlightFoundTermPrefix As String = GetEnvironmentVariable(Constants.SiteSearch_HighlightFoundTermPrefix)
+        Dim highlightFoundTermPrefix As String = GetAppSetting(Constants.SiteSearch_HighlightFoundTermPrefix)
 
         If highlightFoundTermPrefix IsNot Nothing Then
             _highlightFoundTermPrefix = highlightFoundTermPrefix
         End If
 
-        Dim ignoreRobotsTxt As String = GetEnvironmentVariable(Constants.SiteSearch_IgnoreRobotsTxt)
+        Dim ignoreRobotsTxt As String = GetAppSetting(Constants.SiteSearch_IgnoreRobotsTxt)
 
         If ignoreRobotsTxt IsNot Nothing Then
             _ignoreRobotsTxt = Boolean.Parse(ignoreRobotsTxt)
         End If
 
-        Dim generateRanking As String = GetEnvironmentVariable(Constants.SiteSearch_GenerateRanking)
+        Dim generateRanking As String = GetAppSetting(Constants.SiteSearch_GenerateRanking)
 
         If generateRanking IsNot Nothing Then
             _generateRanking = Boolean.Parse(generateRanking)
         End If
 
-        Dim enableAutoIndex As String = GetEnvironmentVariable(Constants.SiteSearch_EnableAutoIndex)
+        Dim enableAutoIndex As String = GetAppSetting(Constants.SiteSearch_EnableAutoIndex)
 
         If enableAutoIndex IsNot Nothing Then _indexAutomatically = Boolean.Parse(enableAutoIndex)
 
-        Dim generateSmartSummary As String = GetEnvironmentVariable(Constants.SiteSearch_GenerateSmartSummary)
+        Dim generateSmartSummary As String = GetAppSetting(Constants.SiteSearch_GenerateSmartSummary)
 
         If generateSmartSummary IsNot Nothing Then _generateSmartSummary = Boolean.Parse(generateSmartSummary)
 
-        Dim searchPageTitles As String = GetEnvironmentVariable(Constants.SiteSearch_SearchPageTitles)
+        Dim searchPageTitles As String = GetAppSetting(Constants.SiteSearch_SearchPageTitles)
 
         If searchPageTitles IsNot Nothing Then _searchPageTitles = Boolean.Parse(searchPageTitles)
 
-        Dim searchPageText As String = GetEnvironmentVariable(Constants.SiteSearch_SearchPageText)
+        Dim searchPageText As String = GetAppSetting(Constants.SiteSearch_SearchPageText)
 
         If searchPageText IsNot Nothing Then _searchPageText = Boolean.Parse(searchPageText)
 
-        Dim searchPageArea As String = GetEnvironmentVariable(Constants.SiteSearch_SearchPageArea)
+        Dim searchPageArea As String = GetAppSetting(Constants.SiteSearch_SearchPageArea)
 
         If searchPageArea IsNot Nothing Then _searchPageArea = Boolean.Parse(searchPageArea)
 
-        Dim searchMetaKeywords As String = GetEnvironmentVariable(Constants.SiteSearch_SearchMetaKeywords)
+        Dim searchMetaKeywords As String = GetAppSetting(Constants.SiteSearch_SearchMetaKeywords)
 
         If searchMetaKeywords IsNot Nothing Then
             _searchMetaKeywords = Boolean.Parse(searchMetaKeywords)
         End If
 
-        Dim searchMetaDescription As String = GetEnvironmentVariable(Constants.SiteSearch_SearchMetaDescription)
+        Dim searchMetaDescription As String = GetAppSetting(Constants.SiteSearch_SearchMetaDescription)
 
         If searchMetaDescription IsNot Nothing Then
             _searchMetaDescription = Boolean.Parse(searchMetaDescription)
         End If
 
-        Dim matchWholeWordOnly As String = GetEnvironmentVariable(Constants.SiteSearch_MatchWholeWordOnly)
+        Dim matchWholeWordOnly As String = GetAppSetting(Constants.SiteSearch_MatchWholeWordOnly)
 
         If matchWholeWordOnly IsNot Nothing Then
             _matchWholeWordOnlyProperty = Boolean.Parse(matchWholeWordOnly)
         End If
 
-        Dim exceptionEmailAddress As String = GetEnvironmentVariable(Constants.SiteSearch_ExceptionEmailAddress)
+        Dim exceptionEmailAddress As String = GetAppSetting(Constants.SiteSearch_ExceptionEmailAddress)
 
         If exceptionEmailAddress IsNot Nothing Then _exceptionEmailAddress = exceptionEmailAddress
 
-        Dim exceptionEmailSmtpServer As String = GetEnvironmentVariable(Constants.SiteSearch_ExceptionEmailSmtpServer)
+        Dim exceptionEmailSmtpServer As String = GetAppSetting(Constants.SiteSearch_ExceptionEmailSmtpServer)
 
         If exceptionEmailSmtpServer IsNot Nothing Then _exceptionEmailSmtpServer = exceptionEmailSmtpServer
 
@@ -1008,10 +1008,8 @@ Friend Class ConfigurationContainer
     ''' </summary>
     ''' <param name="key">the web.config key</param>
     ''' <returns>the value of the key</returns>
-    Private Shared Function GetEnvironmentVariable(ByVal key As String) As String
-        ' Despite the method name, this reads the appSettings section of the application's
-        ' configuration, not process environment variables. A missing key yields Nothing,
-        ' which every caller treats as "no override".
+    Private Shared Function GetAppSetting(ByVal key As String) As String
+        ' A missing key yields Nothing, which every caller treats as "no override".
         Return System.Configuration.ConfigurationSettings.AppSettings(key)
     End Function
 
@@ -1042,7 +1040,7 @@ Friend Class ConfigurationContainer
         _licenseCode = ""
         _exceptionEmailAddress = ""
         _exceptionEmailSmtpServer = ""
-        ApplyEnvironmentVariables()
+        ApplyAppSettings()
     End Sub
 
     ''' <summary>Labels of the debug lines that Search writes.</summary>
