@@ -24,14 +24,11 @@ Friend Module TextTokens
     Friend Const HTTP_STRING As String = "http://"
     Friend Const HTTPS_STRING As String = "https://"
     Friend Const FTP_STRING As String = "ftp://"
-    ''' <summary>The root that a relative link's folder is joined to.</summary>
-    Friend Const PROTOCOL_HTTP As String = "/"
     Friend Const FORWARD_SLASH As String = "/"
     Friend Const DOUBLE_FORWARD_SLASH As String = "//"
     Friend Const BACK_SLASH As String = "\"
     Friend Const TWO_PERIODS_AND_SLASH As String = "../"
-    Friend Const FORWARD_SLASH_TXT As String = "/default.aspx"
-    Friend Const URL_DELIMETER As String = "/"
+    Friend Const DEFAULT_PAGE_PATH As String = "/default.aspx"
 
     ' Characters and white space
     Friend Const SPACE As String = " "
@@ -41,18 +38,18 @@ Friend Module TextTokens
     Friend Const NO_CHAR As String = ""
     Friend Const SPECIAL_CODE_FOR_SPACE As String = "&#160;"
     Friend Const NBSP_CHAR As String = ChrW(160)
-    Friend Const SACUTE_EL_CHAR As String = ChrW(194) & ChrW(160)
-    Friend Const C7_N_CHAR As String = ChrW(8217)
-    Friend Const C7_S_CHAR As String = "'"
-    Friend Const ACUTE_EN_CHAR As String = ChrW(8211)
+    ''' <summary>A non-breaking space whose UTF-8 bytes were read as single characters.</summary>
+    Friend Const MISREAD_NBSP_CHARS As String = ChrW(194) & ChrW(160)
+    Friend Const RIGHT_SINGLE_QUOTE_CHAR As String = ChrW(8217)
+    Friend Const EN_DASH_CHAR As String = ChrW(8211)
     Friend Const DASH_CHAR As String = "-"
-    Friend Const R_TAG As String = ">"
+    Friend Const TAG_END As String = ">"
     Friend Const CLOSE_TAG_ANCHOR_TEXT As String = "</a"
     Friend Const QUOTE_CHAR As String = "'"
-    Friend Const QUOTE_STRING2 As String = """"
+    Friend Const DOUBLE_QUOTE_CHAR As String = """"
     Friend Const BR_TAG As String = "<br/>"
-    Friend Const RN As String = vbCrLf
-    Friend Const R As String = vbLf
+    Friend Const CARRIAGE_RETURN_LINE_FEED As String = vbCrLf
+    Friend Const LINE_FEED As String = vbLf
     Friend Const SINGLE_QUOTE As String = "'"
     Friend Const DOUBLE_SINGLE_QUOTES As String = "''"
     Friend Const HTML_ENCODED_CHAR_REF_PREFIX As String = "&#"

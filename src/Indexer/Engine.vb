@@ -310,7 +310,7 @@ Namespace Indexer
 
                     'Check whether the new redirected url already exists in the table
                     Dim myView As New DataView(dtPages)
-                    myView.RowFilter = "S_fullurl='" + ExcapeDataColumnExpression(RedirectURL) + "'"
+                    myView.RowFilter = "S_fullurl='" + EscapeDataColumnExpression(RedirectURL) + "'"
 
                     ' The redirect target is already queued, so this row keeps IndexDocument
                     ' False, is not counted, and is deleted later by RemoveTablesWithSpecialChars.
@@ -1367,7 +1367,7 @@ Namespace Indexer
                                 Dim linkText As String = HtmlTools.ExtractLinkText(searchTextLowerCase, prev)
 
                                 Dim dtView As New DataView(tableOrView)
-                                dtView.RowFilter = "S_fullurl =  '" + ExcapeDataColumnExpression(newLink) + "'"
+                                dtView.RowFilter = "S_fullurl =  '" + EscapeDataColumnExpression(newLink) + "'"
 
                                 ' New, allowed and unseen links are queued with IndexDocument
                                 ' False. For a link that is already queued, its anchor text is

@@ -161,11 +161,11 @@ Namespace Misc
             Dim cp As CompareInfo = CultureInfo.InvariantCulture.CompareInfo
 
             ' Replace all the extra white space for our info
-            Do While cp.IndexOf(text, RN, CompareOptions.Ordinal) > -1
-                text = text.Replace(RN, SINGLE_WHITE_SPACE)
+            Do While cp.IndexOf(text, CARRIAGE_RETURN_LINE_FEED, CompareOptions.Ordinal) > -1
+                text = text.Replace(CARRIAGE_RETURN_LINE_FEED, SINGLE_WHITE_SPACE)
             Loop
-            Do While cp.IndexOf(text, R, CompareOptions.Ordinal) > -1
-                text = text.Replace(R, SINGLE_WHITE_SPACE)
+            Do While cp.IndexOf(text, LINE_FEED, CompareOptions.Ordinal) > -1
+                text = text.Replace(LINE_FEED, SINGLE_WHITE_SPACE)
             Loop
             Return text.Trim()
 
@@ -188,7 +188,7 @@ Namespace Misc
         End Function
 
 
-        Friend Shared Function ExcapeDataColumnExpression(ByVal expression As String) As String
+        Friend Shared Function EscapeDataColumnExpression(ByVal expression As String) As String
 
             Dim builder As New StringBuilder(expression)
 
@@ -200,7 +200,7 @@ Namespace Misc
         End Function
 
 
-        Friend Shared Function ExcapeDataColumnExpressionForLikeQuery(ByVal expression As String) As String
+        Friend Shared Function EscapeDataColumnExpressionForLikeQuery(ByVal expression As String) As String
 
             Dim builder As New StringBuilder(expression)
 

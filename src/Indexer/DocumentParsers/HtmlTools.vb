@@ -147,7 +147,7 @@ Namespace Indexer.DocumentParsers
                 Dim returnText As New StringBuilder
 
                 ' Go through each word
-                For Each word As String In text.Split(CType(" ", Char))
+                For Each word As String In text.Split(" "c)
 
                     ' Set up our word
                     Dim bigWord As String = word
@@ -206,9 +206,7 @@ Namespace Indexer.DocumentParsers
                 Dim tagLocationEnd As Integer = loweredText.IndexOf(TitleEndSearchLocation)
                 ' The test is > 0, so a title tag at position 0 is treated as missing.
                 If tagLocationStart > 0 Then
-                    ' Offset 7 is taken as the length of TitleBeginSearchLocation; changing that
-                    ' constant means changing this number.
-                    Dim title As String = responseText.Substring(tagLocationStart + 7, tagLocationEnd - tagLocationStart - 7)
+                    Dim title As String = responseText.Substring(tagLocationStart + TitleBeginSearchLocation.Length, tagLocationEnd - tagLocationStart - TitleBeginSearchLocation.Length)
                     Try
                         ' Get rid of meta params
                         If title.IndexOf(TitleMetaParametersSearch) > -1 Then
@@ -336,9 +334,8 @@ Namespace Indexer.DocumentParsers
                 ' Remove ../ from the start of the url
                 Do While urlFound.IndexOf(TWO_PERIODS_AND_SLASH) = 0
                     ' Each leading parent marker drops one directory. For example, "docs/guide"
-                    ' with "../../x.aspx" goes to "docs", then "". Remove(0, 3) only works while
-                    ' TWO_PERIODS_AND_SLASH is three characters long.
-                    urlFound = urlFound.Remove(0, 3)
+                    ' with "../../x.aspx" goes to "docs", then "".
+                    urlFound = urlFound.Remove(0, TWO_PERIODS_AND_SLASH.Length)
                     If currentDir.Length > 1 Then
                         If currentDir.LastIndexOf(FORWARD_SLASH) > -1 Then
                             currentDir = currentDir.Substring(0, currentDir.LastIndexOf(FORWARD_SLASH))
@@ -353,7 +350,7 @@ Namespace Indexer.DocumentParsers
 
                     ' It is a relative depth link, add current path
                     ' to beginning of the links from this page
-                    urlFound = PROTOCOL_HTTP & currentDir & FORWARD_SLASH & urlFound
+                    urlFound = FORWARD_SLASH & currentDir & FORWARD_SLASH & urlFound
 
                     ' Remove any ambiquities
                     urlFound = urlFound.Replace(DOUBLE_FORWARD_SLASH, FORWARD_SLASH)
@@ -367,7 +364,7 @@ Namespace Indexer.DocumentParsers
             If automaticallyFixUrls Then
                 ' Applied only when the option is on, so sites serving a page both ways can keep
                 ' the original form.
-                urlFound = urlFound.Replace(FORWARD_SLASH_TXT & FORWARD_SLASH, URL_DELIMETER)
+                urlFound = urlFound.Replace(DEFAULT_PAGE_PATH & FORWARD_SLASH, FORWARD_SLASH)
             End If
 
             ' If encoded url found name begins with "/" then remove
@@ -455,13 +452,13 @@ Namespace Indexer.DocumentParsers
                 ' Space
                 textPageContents = textPageContents.Replace(NBSP_CHAR, SINGLE_WHITE_SPACE)
                 ' Fix common encoding issue for telling a 'space'
-                textPageContents = textPageContents.Replace(SACUTE_EL_CHAR, SINGLE_WHITE_SPACE)
+                textPageContents = textPageContents.Replace(MISREAD_NBSP_CHARS, SINGLE_WHITE_SPACE)
 
                 ' Single quote
-                textPageContents = textPageContents.Replace(C7_N_CHAR, C7_S_CHAR)
+                textPageContents = textPageContents.Replace(RIGHT_SINGLE_QUOTE_CHAR, SINGLE_QUOTE)
 
                 ' Dash
-                textPageContents = textPageContents.Replace(ACUTE_EN_CHAR, DASH_CHAR)
+                textPageContents = textPageContents.Replace(EN_DASH_CHAR, DASH_CHAR)
             Next
 
             Return textPageContents
@@ -481,7 +478,7 @@ Namespace Indexer.DocumentParsers
                 sLinkText = responseText.Substring(currentIndex)
 
                 ' First find the end of the tag
-                Dim endOfTagIndex As Integer = sLinkText.IndexOf(R_TAG)
+                Dim endOfTagIndex As Integer = sLinkText.IndexOf(TAG_END)
 
                 ' Did we find it?
                 If endOfTagIndex > -1 Then
@@ -499,7 +496,7 @@ Namespace Indexer.DocumentParsers
 
                         ' Remove anything after within link
                         Dim singleQuote As String = QUOTE_CHAR & NO_CHAR
-                        Dim doubleQuote As String = QUOTE_STRING2 & NO_CHAR
+                        Dim doubleQuote As String = DOUBLE_QUOTE_CHAR & NO_CHAR
 
                         Dim singleQuoteIndex As Integer = sLinkText.IndexOf(singleQuote)
                         Dim doubleQuoteIndex As Integer = sLinkText.IndexOf(doubleQuote)
@@ -520,7 +517,7 @@ Namespace Indexer.DocumentParsers
                         ElseIf doubleQuoteIndex > 0 Then
 
                             ' Find link
-                            Dim nextDoubleQuoteIndex As Integer = sLinkText.IndexOf(QUOTE_STRING2, doubleQuoteIndex + doubleQuote.Length)
+                            Dim nextDoubleQuoteIndex As Integer = sLinkText.IndexOf(DOUBLE_QUOTE_CHAR, doubleQuoteIndex + doubleQuote.Length)
 
                             If nextDoubleQuoteIndex <> -1 Then
 
