@@ -34,7 +34,7 @@ Namespace Indexer
         ''' <summary>
         ''' Robots.txt prefixes. A link starting with one of these is neither queued nor followed.
         ''' </summary>
-        Private m_NonSpideredUrlsToIndex As System.Collections.Specialized.StringCollection
+        Private m_RobotsDisallowedUrls As System.Collections.Specialized.StringCollection
         Private m_legacyIsDllModeEnabled As Boolean
         Private _configurationContainer As ConfigurationContainer
 
@@ -44,7 +44,7 @@ Namespace Indexer
         ''' </summary>
         Friend Sub New()
             _repository = New Repository()
-            m_NonSpideredUrlsToIndex = New System.Collections.Specialized.StringCollection()
+            m_RobotsDisallowedUrls = New System.Collections.Specialized.StringCollection()
             m_legacyIsDllModeEnabled = True
         End Sub
 
@@ -70,7 +70,7 @@ Namespace Indexer
 
             ' The legacy path skips SetPageLimit, robots.txt and the crawl.
             If (Configuration.Current.EnableLegacyIndexing) Then
-                LegacyIsDll_StandardEngine()
+                RunLegacyIndexing()
                 Exit Sub
             Else
                 IndexingTools.SetThreadPriorityLow()
@@ -103,7 +103,7 @@ Namespace Indexer
                     IterateUrlsInDB(dtPages)
 
                     'Remove the rows that are not to be indexed
-                    RemoveTablesWithSpecialChars(dtPages)
+                    RemoveRowsNotToIndex(dtPages)
 
                     'Initialise rows and values
                     ParseUrlPaths(dtPages)
@@ -152,23 +152,23 @@ Namespace Indexer
         Private Sub IterateUrlsInDB(ByVal dtPages As DataTable)
             Debugger.Write(My.Resources.Debug_IterateUrlsFromDB)
 
-            Dim ThisRow As DataRow
-            Dim maxPageCount As Integer = 0
+            Dim row As DataRow
+            Dim rowIndex As Integer = 0
             Do
                 ' Rows are read by position while Index appends newly found links to the same
                 ' table. The walk is therefore breadth-first, and it ends when it reaches the last
                 ' row or the licence limit.
-                If dtPages.Rows.Count <= maxPageCount Then
+                If dtPages.Rows.Count <= rowIndex Then
                     Exit Sub
                 End If
 
-                ThisRow = dtPages.Rows(maxPageCount)
+                row = dtPages.Rows(rowIndex)
 
-                If Not CBool(ThisRow(DataColumnNames.IndexDocument)) AndAlso CBool(ThisRow(DataColumnNames.IndexToDB)) Then
+                If Not CBool(row(DataColumnNames.IndexDocument)) AndAlso CBool(row(DataColumnNames.IndexToDB)) Then
                     ' Waits 200 ms before every fetch. A crawl of 1000 pages spends at least 200
                     ' seconds waiting here.
                     Threading.Thread.Sleep(200)
-                    Index(ThisRow, dtPages)
+                    Index(row, dtPages)
                     ' In debug mode, the crawl stops once the browser watching it disconnects.
                     If (Configuration.Current.Debug) Then
                         If (Not (HttpContext.Current Is Nothing)) Then
@@ -179,7 +179,7 @@ Namespace Indexer
                     End If
                 End If
 
-                maxPageCount = maxPageCount + 1
+                rowIndex = rowIndex + 1
             Loop While _pageCount < _pageLimit
         End Sub
 
@@ -216,19 +216,17 @@ Namespace Indexer
             RequestGet.KeepAlive = False
 
 
-            Dim resp As WebResponse = Nothing
-            Dim responseGetHeadersOnly As WebResponse = Nothing
+            Dim responseHead As WebResponse = Nothing
+            Dim responseGet As WebResponse = Nothing
 
             Dim failureFlag As Boolean = False
 
             SetCredentials(RequestGet)
             SetCredentials(RequestHead)
-            Dim flgGetAlreadyTriedButExcepted As Boolean = False
+            Dim headTypeChecked As Boolean = False
 
             Dim type As DocumentTypes = DocumentTypes.Html
-            Dim flgIsPdf As Boolean = False
-
-            Dim sb As New Text.StringBuilder
+            Dim isAlternateFormat As Boolean = False
 
             Try
 
@@ -236,18 +234,19 @@ Namespace Indexer
                 RequestHead.Method = "HEAD"
                 RequestHead.KeepAlive = False
                 RequestHead.Timeout = 20000
-                resp = RequestHead.GetResponse
-                failureFlag = SetDocumentTypeIfAcceptable(resp, failureFlag, type, strFullUrl, flgIsPdf)
+                responseHead = RequestHead.GetResponse
+                failureFlag = SetDocumentTypeIfAcceptable(responseHead, failureFlag, type, strFullUrl, isAlternateFormat)
                 ' The flag is set only when HEAD returned and its content type was checked. The
                 ' GET below repeats the type check only when HEAD failed.
-                flgGetAlreadyTriedButExcepted = True
+                headTypeChecked = True
 
             Catch ex As Exception
                 Debugger.Write(My.Resources.Debug_FirstRequestFailed + ex.Message + My.Resources.Debug_SkippingDueToError + strFullUrl)
 
                 Try
-                    ' resp is Nothing when GetResponse threw, and the empty Catch absorbs that.
-                    resp.Close()
+                    ' responseHead is Nothing when GetResponse threw, and the empty Catch absorbs
+                    ' that.
+                    responseHead.Close()
                 Catch
                 End Try
 
@@ -259,7 +258,7 @@ Namespace Indexer
                     Catch ex As Exception
                         Debugger.Write(My.Resources.Debug_Exception_HEADAbortMethod + ex.Message)
                     End Try
-                    resp.Close()
+                    responseHead.Close()
                 Catch ex As Exception
                     Debugger.Write(My.Resources.Debug_Exception_RESPClose + ex.Message)
                 End Try
@@ -270,10 +269,10 @@ Namespace Indexer
             ' type itself. A HEAD that returned a rejected type stops the page here.
             If Not (failureFlag) Then
                 Try
-                    responseGetHeadersOnly = RequestGet.GetResponse()
-                    If Not (flgGetAlreadyTriedButExcepted) Then
-                        failureFlag = SetDocumentTypeIfAcceptable(responseGetHeadersOnly, failureFlag, type, strFullUrl, flgIsPdf)
-                        If failureFlag Then responseGetHeadersOnly.Close()
+                    responseGet = RequestGet.GetResponse()
+                    If Not (headTypeChecked) Then
+                        failureFlag = SetDocumentTypeIfAcceptable(responseGet, failureFlag, type, strFullUrl, isAlternateFormat)
+                        If failureFlag Then responseGet.Close()
                     End If
                 Catch ex As WebException
                     failureFlag = True
@@ -282,7 +281,7 @@ Namespace Indexer
                     Debugger.Write(My.Resources.Debug_SecondRequestFailed + ex.Message)
 
                     Try
-                        responseGetHeadersOnly.Close()
+                        responseGet.Close()
                     Catch
 
                     End Try
@@ -293,16 +292,16 @@ Namespace Indexer
 
             If Not (failureFlag) Then
 
-                responseGetHeadersOnly.GetResponseStream()
+                responseGet.GetResponseStream()
 
-                requestContentType = responseGetHeadersOnly.ContentType
+                requestContentType = responseGet.ContentType
 
                 ' The path of the final URL is used as the base for relative links found on this
                 ' page.
-                strLink = responseGetHeadersOnly.ResponseUri.AbsolutePath
+                strLink = responseGet.ResponseUri.AbsolutePath
                 Dim uriOriginal As New Uri(row(DataColumnNames.NonWWWUrl).ToString)
 
-                Dim RedirectURL As String = IndexingTools.BuildAbsoluteUriWithPort(responseGetHeadersOnly.ResponseUri).ToLower
+                Dim RedirectURL As String = IndexingTools.BuildAbsoluteUriWithPort(responseGet.ResponseUri).ToLower
 
                 'If the url was redirected outside of the server domain, skip it
                 'If the final url is not the same as the original URL before redirection
@@ -313,32 +312,32 @@ Namespace Indexer
                     myView.RowFilter = "S_fullurl='" + EscapeDataColumnExpression(RedirectURL) + "'"
 
                     ' The redirect target is already queued, so this row keeps IndexDocument
-                    ' False, is not counted, and is deleted later by RemoveTablesWithSpecialChars.
+                    ' False, is not counted, and is deleted later by RemoveRowsNotToIndex.
                     If myView.Count > 0 Then
-                        Debugger.Write(My.Resources.DebugRedirectUrlAlreadyInProject + CStr(row("S_fullurl")) + " to " + responseGetHeadersOnly.ResponseUri.AbsoluteUri.ToLower + My.Resources.DebugRedirectUrlAlreadyInProjectEnd)
+                        Debugger.Write(My.Resources.DebugRedirectUrlAlreadyInProject + CStr(row("S_fullurl")) + " to " + responseGet.ResponseUri.AbsoluteUri.ToLower + My.Resources.DebugRedirectUrlAlreadyInProjectEnd)
                         Try
-                            responseGetHeadersOnly.Close()
+                            responseGet.Close()
                         Catch
                         End Try
                         Exit Sub
                     Else
 
 
-                        If Not (IndexingTools.HostInIndexList(responseGetHeadersOnly.ResponseUri)) Then
+                        If Not (IndexingTools.HostInIndexList(responseGet.ResponseUri)) Then
 
                             'Redirect URL host isn't in the indexing list
 
-                            Debugger.Write(My.Resources.Debug_RedirURLHostNotFound + responseGetHeadersOnly.ResponseUri.Host.ToLower + My.Resources.Debug_SkippingURLCrawling)
+                            Debugger.Write(My.Resources.Debug_RedirURLHostNotFound + responseGet.ResponseUri.Host.ToLower + My.Resources.Debug_SkippingURLCrawling)
                             Try
-                                responseGetHeadersOnly.Close()
+                                responseGet.Close()
                             Catch
                             End Try
                             Exit Sub
                         Else
                             'Redirect url host is in the indexing list
                             'Process the redirected url instead
-                            Debugger.Write(My.Resources.Debug_RedirURLHostFound + CStr(row(DataColumnNames.FullUrl)) + My.Resources.Debug_RedirURLHostFoundThen + responseGetHeadersOnly.ResponseUri.AbsoluteUri)
-                            strFullUrl = IndexingTools.BuildAbsoluteUriWithPort(responseGetHeadersOnly.ResponseUri)
+                            Debugger.Write(My.Resources.Debug_RedirURLHostFound + CStr(row(DataColumnNames.FullUrl)) + My.Resources.Debug_RedirURLHostFoundThen + responseGet.ResponseUri.AbsoluteUri)
+                            strFullUrl = IndexingTools.BuildAbsoluteUriWithPort(responseGet.ResponseUri)
                             row(DataColumnNames.FullUrl) = strFullUrl
                         End If
                     End If
@@ -350,19 +349,19 @@ Namespace Indexer
                 Debugger.Write(My.Resources.Debug_URLCount & _pageCount)
                 _repository.TrackIndexProgress(_pageCount, dtPages.Rows.Count)
 
-                Dim forTitleIsPdf As Boolean = False
+                Dim isPdf As Boolean = False
 
-                Dim extension_for_title_is_txt As String = ""
+                Dim extractedTitle As String = ""
 
-                Dim stream As String = ExtractTextUsingHttpRequest(responseGetHeadersOnly, type, forTitleIsPdf, flgIsPdf, extension_for_title_is_txt)
+                Dim pageText As String = ExtractTextUsingHttpRequest(responseGet, type, isPdf, isAlternateFormat, extractedTitle)
 
                 ' An empty extraction becomes "-", so the cleaning and parsing below always
                 ' receive at least one character.
-                If (stream.Length = 0) Then
-                    stream = "-"
+                If (pageText.Length = 0) Then
+                    pageText = "-"
                 End If
 
-                Dim requestContentLength As Long = responseGetHeadersOnly.ContentLength
+                Dim requestContentLength As Long = responseGet.ContentLength
 
                 ' Size is stored in whole kilobytes of 1000 bytes, with a minimum of 1. For
                 ' example, 2500 bytes gives 2, and 800 bytes gives 0, which becomes 1. An unknown
@@ -382,37 +381,37 @@ Namespace Indexer
                 row(DataColumnNames.ContentType) = requestContentType
                 row(DataColumnNames.MapType) = type.ToString
 
-                If stream.Length > 0 Then
+                If pageText.Length > 0 Then
 
-                    stream = HtmlTools.InitiallyCleanText(stream)
+                    pageText = HtmlTools.InitiallyCleanText(pageText)
 
                     ' initially remove <i> elements
-                    stream = RegexReplace(stream, "<i.*?>(?<term>.*?)</i>", "")
+                    pageText = RegexReplace(pageText, "<i.*?>(?<term>.*?)</i>", "")
 
                     ' convert to lowercase
-                    Dim streamLower As String = stream.ToLower
+                    Dim pageTextLower As String = pageText.ToLower
 
                     'Parse title
-                    HtmlTools.ParseTitle(row, stream, streamLower, type, extension_for_title_is_txt, Configuration.Current.EnablePdfTitleParsingFromMetadata)
+                    HtmlTools.ParseTitle(row, pageText, pageTextLower, type, extractedTitle, Configuration.Current.EnablePdfTitleParsingFromMetadata)
 
                     If type = DocumentTypes.Html Then
 
                         ' search for meta tags
-                        HtmlTools.ParseMetaInformation(row, stream, streamLower)
+                        HtmlTools.ParseMetaInformation(row, pageText, pageTextLower)
 
                         ' look for areas
                         If m_legacyIsDllModeEnabled Then
-                            HtmlTools.ParseAreaInformation(row, stream, streamLower)
+                            HtmlTools.ParseAreaInformation(row, pageText, pageTextLower)
                         End If
 
                         ' look for custom meta data
-                        HtmlTools.ParseCustomMetaData(row, stream, streamLower)
+                        HtmlTools.ParseCustomMetaData(row, pageText, pageTextLower)
 
                         ' change bool value here. they are passed byref
                         Dim isIndexed As Boolean
                         Dim followLink As Boolean
 
-                        HtmlTools.ParseRobotsMetaInformation(stream, streamLower, isIndexed, followLink)
+                        HtmlTools.ParseRobotsMetaInformation(pageText, pageTextLower, isIndexed, followLink)
 
                         SetIndexAndFollowLink(row, isIndexed, followLink)
 
@@ -426,17 +425,17 @@ Namespace Indexer
                         Dim foundMatch As Boolean = False
                         Dim prev As Integer = 0
 
-                        ParseHrefs(dtPages, row, strLink, stream, streamLower, followLink, prev, foundMatch, "pdf")
+                        ParseHrefs(dtPages, row, strLink, pageText, pageTextLower, followLink, prev, foundMatch, "pdf")
 
                         prev = 0
                         foundMatch = False
 
-                        ParseHrefs(dtPages, row, strLink, stream, streamLower, followLink, prev, foundMatch, "body")
+                        ParseHrefs(dtPages, row, strLink, pageText, pageTextLower, followLink, prev, foundMatch, "body")
 
                         prev = 0
                         foundMatch = False
 
-                        ParseHrefs(dtPages, row, strLink, stream, streamLower, followLink, prev, foundMatch, "html")
+                        ParseHrefs(dtPages, row, strLink, pageText, pageTextLower, followLink, prev, foundMatch, "html")
 
                     Else
 
@@ -447,7 +446,7 @@ Namespace Indexer
                         Dim isIndexed As Boolean
                         Dim followLink As Boolean
 
-                        HtmlTools.ParseRobotsMetaInformation(stream, streamLower, isIndexed, followLink)
+                        HtmlTools.ParseRobotsMetaInformation(pageText, pageTextLower, isIndexed, followLink)
 
                         SetIndexAndFollowLink(row, isIndexed, followLink)
 
@@ -457,23 +456,23 @@ Namespace Indexer
 
                     End If
 
-                ElseIf (stream.Length = 0) Then
+                ElseIf (pageText.Length = 0) Then
                     _pageCount -= 1
 
                 End If
 
-                'Put the stream into the text or bodytext field
+                'Put the page text into the text or bodytext field
 
                 ' check the data type
                 If ((type = DocumentTypes.Html) OrElse (type = DocumentTypes.Text)) Then
-                    row(DataColumnNames.Text) = HtmlTools.CleanText(stream, Configuration.Current.IndexAnchorTagText)
+                    row(DataColumnNames.Text) = HtmlTools.CleanText(pageText, Configuration.Current.IndexAnchorTagText)
                 Else
-                    If forTitleIsPdf Then
-                        row(DataColumnNames.BodyText) = HtmlTools.CleanText(stream, Configuration.Current.IndexAnchorTagText)
+                    If isPdf Then
+                        row(DataColumnNames.BodyText) = HtmlTools.CleanText(pageText, Configuration.Current.IndexAnchorTagText)
                     Else
                         ' here we only safeguard text for those files
                         ' where the newlines are not already cleaned out
-                        row(DataColumnNames.BodyText) = HtmlTools.SafeguardText(HtmlTools.CleanText(stream, Configuration.Current.IndexAnchorTagText))
+                        row(DataColumnNames.BodyText) = HtmlTools.SafeguardText(HtmlTools.CleanText(pageText, Configuration.Current.IndexAnchorTagText))
                     End If
                 End If
 
@@ -487,7 +486,7 @@ Namespace Indexer
                 row(DataColumnNames.FileName) = fileNameOnly
 
                 ' Marks the row as fetched so IterateUrlsInDB does not visit it again and
-                ' RemoveTablesWithSpecialChars keeps it.
+                ' RemoveRowsNotToIndex keeps it.
                 row(DataColumnNames.IndexDocument) = True
 
             End If
@@ -544,7 +543,7 @@ Namespace Indexer
         ''' limit; a page whose robots meta tag says noindex is left out. Each row URL is the
         ''' script's folder plus the file name, for example "/search/" plus "about.aspx".
         ''' </summary>
-        Private Sub LegacyIsDll_StandardEngine()
+        Private Sub RunLegacyIndexing()
             Try
 
                 Dim folderPath = Configuration.Current.ServerPathTranslated
@@ -618,7 +617,7 @@ Namespace Indexer
                     End If
                 Next
 
-                RemoveTablesWithSpecialChars(dtUrls)
+                RemoveRowsNotToIndex(dtUrls)
                 AddStemmingColumn(dtUrls)
                 AddAreasTable(dtUrls)
 
@@ -699,10 +698,10 @@ Namespace Indexer
                 SetCredentials(RequestGet)
 
                 Dim sbContent As New System.Text.StringBuilder
-                Dim responseGetHeadersOnly As WebResponse = Nothing
+                Dim responseGet As WebResponse = Nothing
                 Try
-                    responseGetHeadersOnly = RequestGet.GetResponse()
-                    Dim stream As System.IO.Stream = responseGetHeadersOnly.GetResponseStream()
+                    responseGet = RequestGet.GetResponse()
+                    Dim stream As System.IO.Stream = responseGet.GetResponseStream()
                     Dim read(511) As Byte
                     Dim count As Integer = stream.Read(read, 0, 512)
 
@@ -741,7 +740,7 @@ Namespace Indexer
                             If (userAgentFound) AndAlso (line.Substring(9).Trim.Length > 0) Then
 
                                 Dim newDisallowedUrl As String = stringDomain.Scheme & "://" & stringDomain.Host & ":" & stringDomain.Port & line.Substring(9).Trim
-                                m_NonSpideredUrlsToIndex.Add(newDisallowedUrl)
+                                m_RobotsDisallowedUrls.Add(newDisallowedUrl)
                                 Debugger.Write(My.Resources.Debug_RobotsDissallowedPattern + newDisallowedUrl)
                             End If
                         End If
@@ -751,9 +750,9 @@ Namespace Indexer
 
                 Finally
                     Try
-                        ' responseGetHeadersOnly is Nothing when the request failed, and the empty
+                        ' responseGet is Nothing when the request failed, and the empty
                         ' Catch absorbs that.
-                        responseGetHeadersOnly.Close()
+                        responseGet.Close()
                     Catch
 
                     End Try
@@ -796,12 +795,12 @@ Namespace Indexer
                 If dc.ExtendedProperties.ContainsKey(My.Resources.CoreIndexer) Then
 
                     ' They have a slightly different name
-                    Dim name_bk As String = dc.ColumnName
+                    Dim originalName As String = dc.ColumnName
 
                     dc.ColumnName = dc.ColumnName & My.Resources.IndexerLegacyer
                     dc.ExtendedProperties.Add(My.Resources.IndexerLegacyDirect, "")
 
-                    Dim ncReplacement As New DataColumn(name_bk, dc.DataType)
+                    Dim ncReplacement As New DataColumn(originalName, dc.DataType)
                     ncReplacement.ExtendedProperties.Add(My.Resources.IndexerLegacyIndirect, "")
                     dtUrls.Columns.Add(ncReplacement)
 
@@ -894,7 +893,7 @@ Namespace Indexer
         End Sub
 
         ''' <summary>
-        ''' new Uri throws for a malformed FullUrl. This runs after RemoveTablesWithSpecialChars, so
+        ''' new Uri throws for a malformed FullUrl. This runs after RemoveRowsNotToIndex, so
         ''' unfetched rows are already gone.
         ''' </summary>
         Private Sub ParseUrlPaths(ByVal dtUrls As DataTable)
@@ -926,7 +925,7 @@ Namespace Indexer
         ''' have TitleType 0. It then drops three working columns. Columns.Remove throws when a
         ''' column is absent, so this must run only once per table.
         ''' </summary>
-        Private Sub RemoveTablesWithSpecialChars(ByVal dtUrls As DataTable)
+        Private Sub RemoveRowsNotToIndex(ByVal dtUrls As DataTable)
 
             Debugger.Write(My.Resources.RemovingSpecialCharNonIndexDocRows)
 
@@ -965,12 +964,12 @@ Namespace Indexer
         End Sub
 
         ''' <summary>
-        ''' Returns True when the response is rejected. Otherwise it returns boolExceedFilesizeLimit
-        ''' unchanged. The Content-Type header is tried first, and the URL extension is used only
+        ''' Returns True when the response is rejected. Otherwise it returns rejected as
+        ''' passed in. The Content-Type header is tried first, and the URL extension is used only
         ''' when it gives no accepted type. PDF, text and Office types are accepted only when their
         ''' configuration switch is on.
         ''' </summary>
-        Private Function SetDocumentTypeIfAcceptable(ByRef resp As WebResponse, ByVal boolExceedFilesizeLimit As Boolean, ByRef type As DocumentTypes, ByVal strScriptPath As String, ByRef flgIsPdf As Boolean) As Boolean
+        Private Function SetDocumentTypeIfAcceptable(ByRef resp As WebResponse, ByVal rejected As Boolean, ByRef type As DocumentTypes, ByVal strScriptPath As String, ByRef isAlternateFormat As Boolean) As Boolean
             Dim responseType As String = resp.ContentType.ToLower
 
             Dim blnMatch As Boolean = False
@@ -1048,10 +1047,10 @@ Namespace Indexer
                                 type = DocumentTypes.Word
                                 blnMatch = True
 
-                                ' flgIsPdf is set for .rtf, .csv and .pps. It later reaches
-                                ' Office.ExtractText as isAlternateFormat.
+                                ' isAlternateFormat is set for .rtf, .csv and .pps, and is
+                                ' passed on to Office.ExtractText.
                                 If (strExtension = ".rtf") Then
-                                    flgIsPdf = True
+                                    isAlternateFormat = True
                                 End If
                             End If
                         Case ".xls", ".csv"
@@ -1060,7 +1059,7 @@ Namespace Indexer
                                 blnMatch = True
 
                                 If (strExtension = ".csv") Then
-                                    flgIsPdf = True
+                                    isAlternateFormat = True
                                 End If
 
                             End If
@@ -1071,7 +1070,7 @@ Namespace Indexer
                                 blnMatch = True
 
                                 If (strExtension = ".pps") Then
-                                    flgIsPdf = True
+                                    isAlternateFormat = True
                                 End If
                             End If
                     End Select
@@ -1081,12 +1080,12 @@ Namespace Indexer
             End If
 
             If Not (blnMatch) Then
-                boolExceedFilesizeLimit = True
+                rejected = True
 
                 Debugger.Write(My.Resources.Debug_NotIndexingBlahContent + responseType)
             End If
 
-            Return boolExceedFilesizeLimit
+            Return rejected
 
         End Function
 
@@ -1098,12 +1097,12 @@ Namespace Indexer
         ''' </summary>
         Private Sub ParseAllWords(ByVal strField As String, ByVal row As DataRow)
             Dim ocStemmer As New StemmingEngine.PorterStemmer
-            Dim strBodyText As String = CleanNewlinesFromText(row(strField).ToString.ToLower)
+            Dim fieldText As String = CleanNewlinesFromText(row(strField).ToString.ToLower)
 
             ' Create collection for entire fullword and stemmed word forms
             Dim scWordForms As New System.Collections.Specialized.StringCollection
 
-            For Each word As String In strBodyText.Split(New Char() {" "c})
+            For Each word As String In fieldText.Split(New Char() {" "c})
 
                 'Extract the word part of the word, excluding punctuation
                 Dim strFirstPunctuation As String = Nothing
@@ -1158,32 +1157,32 @@ Namespace Indexer
         ''' DebugStreamReadError resource instead of throwing, so the row is still stored with that
         ''' text.
         ''' </summary>
-        Private Function ExtractTextUsingHttpRequest(ByVal resp As WebResponse, ByVal type As DocumentTypes, ByRef forTitleIsPdf As Boolean, ByVal isAlternateFormat As Boolean, ByRef forTitlePdfExtension As String) As String
+        Private Function ExtractTextUsingHttpRequest(ByVal resp As WebResponse, ByVal type As DocumentTypes, ByRef isPdf As Boolean, ByVal isAlternateFormat As Boolean, ByRef extractedTitle As String) As String
 
             Try
 
                 'Extract the page / pdf / word / excel from the Server into a MemoryStream
                 Dim stream As IO.Stream = resp.GetResponseStream()
 
-                Dim _MemoryStream As New IO.MemoryStream
-                Dim bytesTotal(255) As Byte
-                Dim byt As Integer = stream.Read(bytesTotal, 0, 256)
+                Dim memoryStream As New IO.MemoryStream
+                Dim buffer(255) As Byte
+                Dim count As Integer = stream.Read(buffer, 0, 256)
                 ' A zero-length read writes nothing, so writing before the loop test is harmless.
-                _MemoryStream.Write(bytesTotal, 0, byt)
-                While byt > 0
-                    byt = stream.Read(bytesTotal, 0, 256)
-                    _MemoryStream.Write(bytesTotal, 0, byt)
+                memoryStream.Write(buffer, 0, count)
+                While count > 0
+                    count = stream.Read(buffer, 0, 256)
+                    memoryStream.Write(buffer, 0, count)
                 End While
 
                 Try
                     stream.Close()
                     resp.Close()
-                    _MemoryStream.Close()
+                    memoryStream.Close()
                 Catch
                 End Try
 
                 ' MemoryStream.ToArray still returns the data after Close.
-                Dim bytes As Byte() = _MemoryStream.ToArray
+                Dim bytes As Byte() = memoryStream.ToArray
 
                 Dim scriptPath As String = Configuration.Current.ServerPathTranslated
                 scriptPath = scriptPath.Substring(0, scriptPath.LastIndexOf(IO.Path.DirectorySeparatorChar))
@@ -1196,17 +1195,17 @@ Namespace Indexer
                 ElseIf (type = DocumentTypes.PDF) Then
 
                     Try
-                        forTitleIsPdf = True
-                        Return (New PDF).ExtractText(bytes, retrievedFilesPath, type, forTitlePdfExtension)
+                        isPdf = True
+                        Return (New PDF).ExtractText(bytes, retrievedFilesPath, type, extractedTitle)
                     Catch ex As Exception
 
                         ' PDFs that the primary extractor rejects with a "Version error:" message
-                        ' are passed to PDFInbuilt. forTitleIsPdf is cleared so the text is stored
+                        ' are passed to PDFInbuilt. isPdf is cleared so the text is stored
                         ' through SafeguardText. Any other PDF error falls through to the outer
                         ' handler.
                         If (ex.Message.StartsWith("Version error:")) Then
                             Debugger.Write(My.Resources.PdfVersion5CannotBeProcessed)
-                            forTitleIsPdf = False
+                            isPdf = False
                             Return (New PDFInbuilt).ExtractText(bytes, retrievedFilesPath, type)
 
                         Else
@@ -1332,8 +1331,8 @@ Namespace Indexer
                             Exit Do
                         End If
 
-                        Dim checker As String = searchText.Substring(prev, 1)
-                        If (checker = " " OrElse checker = """" OrElse checker = ">" OrElse checker = "'") Then
+                        Dim nextChar As String = searchText.Substring(prev, 1)
+                        If (nextChar = " " OrElse nextChar = """" OrElse nextChar = ">" OrElse nextChar = "'") Then
 
                             boolSpaceFound = True
 
@@ -1348,19 +1347,18 @@ Namespace Indexer
                                 ' Fix the URL 
                                 href = HtmlTools.FixUrlFound(strBroadScriptPath, href, ServerNameWithoutPort, Configuration.Current.AutomaticallyFixUrls, Configuration.Current.EnableHttpsIndexing)
 
-                                Dim hrefServerName As Uri = New Uri(row(DataColumnNames.FullUrl).ToString)
-                                Dim newLink As String = hrefServerName.Scheme & "://" & hrefServerName.Host & ":" & hrefServerName.Port & FORWARD_SLASH & href
+                                Dim pageUri As Uri = New Uri(row(DataColumnNames.FullUrl).ToString)
+                                Dim newLink As String = pageUri.Scheme & "://" & pageUri.Host & ":" & pageUri.Port & FORWARD_SLASH & href
 
                                 Dim linkOutsideIndexingList As Boolean = False
                                 If Not (IndexingTools.StartsWithHostInIndexList(newLink)) Then
                                     linkOutsideIndexingList = True
                                 End If
 
-                                Dim flgNewBool As Boolean
-                                flgNewBool = True
+                                Dim isAllowed As Boolean = True
                                 ' The same variable is passed for both ByRef flags. The result is
                                 ' False when a robots prefix matches or the link ends in ".zip".
-                                If Not (ValidateUrl(newLink, flgNewBool, flgNewBool)) Then
+                                If Not (ValidateUrl(newLink, isAllowed, isAllowed)) Then
                                     linkOutsideIndexingList = True
                                 End If
 
@@ -1393,11 +1391,11 @@ Namespace Indexer
                                 Else
 
                                     If (linkText.Length > 0) AndAlso dtView.Count > 0 Then
-                                        Dim CurrentLink As String = dtView(0).Item(DataColumnNames.Text).ToString
+                                        Dim currentLinkText As String = dtView(0).Item(DataColumnNames.Text).ToString
 
                                         ' If the link text doesn't already exist in the S_Text field
-                                        If CurrentLink.ToLower.IndexOf(linkText.ToLower) = -1 Then
-                                            dtView(0).Item(DataColumnNames.Text) = dtView(0).Item(DataColumnNames.Text).ToString + If(CurrentLink.Length > 0, " ", "") + linkText
+                                        If currentLinkText.ToLower.IndexOf(linkText.ToLower) = -1 Then
+                                            dtView(0).Item(DataColumnNames.Text) = dtView(0).Item(DataColumnNames.Text).ToString + If(currentLinkText.Length > 0, " ", "") + linkText
                                         End If
 
                                     Else
@@ -1417,27 +1415,27 @@ Namespace Indexer
 
         ''' <summary>
         ''' Only ever clears the flags and never sets them. If nothing matches, it returns
-        ''' flagNewBool as it was passed in. The prohibited prefixes are lowercase, so the link is
+        ''' allowIndex as it was passed in. The prohibited prefixes are lowercase, so the link is
         ''' lowercased before comparing.
         ''' </summary>
-        Private Function ValidateUrl(ByVal newLinkStringRep As String, ByRef flagNewBool As Boolean, ByRef flagContinueBool As Boolean) As Boolean
-            Dim uriComparison As String = newLinkStringRep.ToLower
+        Private Function ValidateUrl(ByVal url As String, ByRef allowIndex As Boolean, ByRef allowFollow As Boolean) As Boolean
+            Dim uriComparison As String = url.ToLower
 
-            For Each strProhibitedUrl As String In m_NonSpideredUrlsToIndex
-                If uriComparison.StartsWith(strProhibitedUrl) Then
-                    flagNewBool = False
-                    flagContinueBool = False
+            For Each disallowedUrl As String In m_RobotsDisallowedUrls
+                If uriComparison.StartsWith(disallowedUrl) Then
+                    allowIndex = False
+                    allowFollow = False
                 End If
             Next
 
             'Prevents the archival of compressed file documents
             If (uriComparison.EndsWith(".zip")) Then
-                flagNewBool = False
-                flagContinueBool = False
+                allowIndex = False
+                allowFollow = False
 
             End If
 
-            Return flagNewBool
+            Return allowIndex
         End Function
 
         ''' <summary>
