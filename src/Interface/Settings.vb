@@ -22,10 +22,10 @@ Namespace [Interface]
 
 #Region "Private Declarations"
     ''' <summary>
-    ''' Set by the first OnLoad; _alreadyProcessed2 does the same for OnPreRender.
+    ''' Set by the first OnLoad; _preRenderProcessed does the same for OnPreRender.
     ''' </summary>
-    Private _alreadyProcessed As Boolean = False
-    Private _alreadyProcessed2 As Boolean = False
+    Private _loadProcessed As Boolean = False
+    Private _preRenderProcessed As Boolean = False
 
     ''' <summary>
     ''' Any setup error note sets this and suppresses the indexing progress note.
@@ -98,8 +98,8 @@ Namespace [Interface]
 
         ' GetSearchResultsDataView calls OnLoad by hand, so the later page lifecycle call must not
         ' repeat the setup or the search.
-        If _alreadyProcessed = True Then Return
-        _alreadyProcessed = True
+        If _loadProcessed = True Then Return
+        _loadProcessed = True
 
         ' A request carrying the indexing parameter gets no setup and no search processing.
         Dim val As String = HttpContext.Current.Request.QueryString(Constants.IndexingUrlParameterName)
@@ -407,8 +407,8 @@ Namespace [Interface]
     Protected Overrides Sub OnPreRender(ByVal e As System.EventArgs)
 
         ' Same single-run guard as OnLoad, for the manual call from GetSearchResultsDataView.
-        If _alreadyProcessed2 = True Then Return
-        _alreadyProcessed2 = True
+        If _preRenderProcessed = True Then Return
+        _preRenderProcessed = True
 
         Dim val As String = HttpContext.Current.Request.QueryString(Constants.IndexingUrlParameterName)
         If String.IsNullOrEmpty(val) = False Then Return
@@ -461,9 +461,9 @@ Namespace [Interface]
 
     Friend Sub ProcessAreaHookup()
 
-        Dim CDropDownListControlName As HtmlSelect = CType(New Misc().RecursiveFindControl(SearchAreaControl, Me.Page), HtmlSelect)
+        Dim areaSelect As HtmlSelect = CType(New Misc().RecursiveFindControl(SearchAreaControl, Me.Page), HtmlSelect)
 
-        If CDropDownListControlName IsNot Nothing Then
+        If areaSelect IsNot Nothing Then
 
             ' Areas are loaded only on first load; postbacks keep the items the list already
             ' holds.
@@ -475,10 +475,10 @@ Namespace [Interface]
 
                     For i As Integer = 0 To areas.Count - 1
                         ' Skips areas already in the list, matched by the value in column 1.
-                        If Not CDropDownListControlName.Items.FindByValue(areas.Item(i).Item(1).ToString()) Is Nothing Then Continue For
+                        If Not areaSelect.Items.FindByValue(areas.Item(i).Item(1).ToString()) Is Nothing Then Continue For
                         Dim li As New System.Web.UI.WebControls.ListItem(areas.Item(i).Item(1).ToString())
 
-                        CDropDownListControlName.Items.Add(li)
+                        areaSelect.Items.Add(li)
 
                     Next i
 
@@ -486,7 +486,7 @@ Namespace [Interface]
 
             End If
 
-            CDropDownListControlName.DataBind()
+            areaSelect.DataBind()
         End If
     End Sub
 
@@ -494,15 +494,15 @@ Namespace [Interface]
         If Me._gotHereCorrectly = False Then Return
         CheckForValidLicenseForFeature()
 
-        Dim cControl As Control = CType(New Misc().RecursiveFindControl(ResultsControl, Me.Page), Control)
-        Dim CTextBoxControlName As HtmlInputText = CType(New Misc().RecursiveFindControl(SearchTermControl, Me.Page), HtmlInputText)
+        Dim boundControl As Control = New Misc().RecursiveFindControl(ResultsControl, Me.Page)
+        Dim termInput As HtmlInputText = CType(New Misc().RecursiveFindControl(SearchTermControl, Me.Page), HtmlInputText)
 
-        Dim CDropDownListControlName As HtmlSelect = CType(New Misc().RecursiveFindControl(SearchTypeControl, Me.Page), HtmlSelect)
-        Dim CDropDownListControlNameArea As HtmlSelect = CType(New Misc().RecursiveFindControl(SearchAreaControl, Me.Page), HtmlSelect)
+        Dim typeSelect As HtmlSelect = CType(New Misc().RecursiveFindControl(SearchTypeControl, Me.Page), HtmlSelect)
+        Dim areaSelect As HtmlSelect = CType(New Misc().RecursiveFindControl(SearchAreaControl, Me.Page), HtmlSelect)
         Dim InputType As String = Constants.ParameterValueAny
-        If CDropDownListControlName IsNot Nothing Then
-            CDropDownListControlName.DataBind()
-            InputType = CDropDownListControlName.Value
+        If typeSelect IsNot Nothing Then
+            typeSelect.DataBind()
+            InputType = typeSelect.Value
         End If
 
         Dim areaToSearch As String = ""
@@ -510,14 +510,14 @@ Namespace [Interface]
         ProcessAreaHookup()
 
 
-        If CDropDownListControlNameArea IsNot Nothing Then
+        If areaSelect IsNot Nothing Then
 
-            areaToSearch = CDropDownListControlNameArea.Value
+            areaToSearch = areaSelect.Value
 
         Else
-            Dim CDropDownListControlNameAreaHidden As HtmlInputHidden = DirectCast(New Misc().RecursiveFindControl(SearchAreaControl, Me.Page), HtmlInputHidden)
-            If CDropDownListControlNameAreaHidden IsNot Nothing Then
-                areaToSearch = CDropDownListControlNameAreaHidden.Value
+            Dim areaHidden As HtmlInputHidden = DirectCast(New Misc().RecursiveFindControl(SearchAreaControl, Me.Page), HtmlInputHidden)
+            If areaHidden IsNot Nothing Then
+                areaToSearch = areaHidden.Value
             End If
         End If
 
@@ -527,7 +527,7 @@ Namespace [Interface]
             ' On postback, if the typed term, the type or the area differs from the query string,
             ' the browser is redirected to a GET URL. That URL carries the form values, so results
             ' come from the query string.
-            If CTextBoxControlName.Value <> (Request.QueryString(Constants.SearchQueryParameterName) & "") OrElse ((Request.QueryString(Constants.SearchQueryTypeParameterName) & "").Length > 0 AndAlso CDropDownListControlName IsNot Nothing AndAlso CDropDownListControlName.Value <> (Request.QueryString(Constants.SearchQueryTypeParameterName) & "") OrElse (Not CDropDownListControlNameArea Is Nothing AndAlso CDropDownListControlNameArea.Value <> (Request.QueryString(Constants.SearchQueryAreaParameterName) & ""))) Then
+            If termInput.Value <> (Request.QueryString(Constants.SearchQueryParameterName) & "") OrElse ((Request.QueryString(Constants.SearchQueryTypeParameterName) & "").Length > 0 AndAlso typeSelect IsNot Nothing AndAlso typeSelect.Value <> (Request.QueryString(Constants.SearchQueryTypeParameterName) & "") OrElse (Not areaSelect Is Nothing AndAlso areaSelect.Value <> (Request.QueryString(Constants.SearchQueryAreaParameterName) & ""))) Then
 
 
                 qsParams = ""
@@ -543,33 +543,33 @@ Namespace [Interface]
 
                 ' Response.Redirect ends the response here, so nothing below runs on that
                 ' postback.
-                Response.Redirect(System.Web.HttpContext.Current.Request.ServerVariables(Constants.ScriptName) & (If(qsParams.Length > 0, Constants.StartQueryString & qsParams & Constants.QueryStringParametersSuffix, Constants.StartQueryString)) & Constants.QueryStringSeperatorChar & Constants.SearchTypeParameterName & Constants.QueryStringValueSeperatorChar & Server.UrlEncode(InputType) & Constants.QueryStringSeperatorChar & Constants.SearchQueryParameterName & Constants.QueryStringValueSeperatorChar & Server.UrlEncode(CTextBoxControlName.Value) & (If((areaToSearch.Length > 0), (Constants.QueryStringSeperatorChar & Constants.SearchQueryAreaParameterName & Constants.QueryStringValueSeperatorChar & Server.UrlEncode(areaToSearch)), "")))
+                Response.Redirect(System.Web.HttpContext.Current.Request.ServerVariables(Constants.ScriptName) & (If(qsParams.Length > 0, Constants.StartQueryString & qsParams & Constants.QueryStringParametersSuffix, Constants.StartQueryString)) & Constants.QueryStringSeperatorChar & Constants.SearchTypeParameterName & Constants.QueryStringValueSeperatorChar & Server.UrlEncode(InputType) & Constants.QueryStringSeperatorChar & Constants.SearchQueryParameterName & Constants.QueryStringValueSeperatorChar & Server.UrlEncode(termInput.Value) & (If((areaToSearch.Length > 0), (Constants.QueryStringSeperatorChar & Constants.SearchQueryAreaParameterName & Constants.QueryStringValueSeperatorChar & Server.UrlEncode(areaToSearch)), "")))
 
             End If
         End If
 
         ' A posted value wins; the query string fills the box only when it is empty.
-        If CTextBoxControlName.Value.Length = 0 Then
+        If termInput.Value.Length = 0 Then
             If Not (Request.QueryString(Constants.SearchQueryParameterName) & "").Length = 0 Then
-                CTextBoxControlName.Value = Request.QueryString(Constants.SearchQueryParameterName)
+                termInput.Value = Request.QueryString(Constants.SearchQueryParameterName)
             End If
         End If
 
-        If Not (Me.Page.Request.QueryString(Constants.SearchTypeParameterName) & "").Length = 0 AndAlso CDropDownListControlName IsNot Nothing Then
-            CDropDownListControlName.Value = Me.Page.Request.QueryString(Constants.SearchTypeParameterName)
+        If Not (Me.Page.Request.QueryString(Constants.SearchTypeParameterName) & "").Length = 0 AndAlso typeSelect IsNot Nothing Then
+            typeSelect.Value = Me.Page.Request.QueryString(Constants.SearchTypeParameterName)
         End If
 
-        If CDropDownListControlName IsNot Nothing Then InputType = CDropDownListControlName.Value
+        If typeSelect IsNot Nothing Then InputType = typeSelect.Value
 
-        If Not (Me.Page.Request.QueryString(Constants.SearchQueryAreaParameterName) & "").Length = 0 AndAlso Not CDropDownListControlNameArea Is Nothing Then
-            CDropDownListControlNameArea.Value = Me.Page.Request.QueryString(Constants.SearchQueryAreaParameterName)
+        If Not (Me.Page.Request.QueryString(Constants.SearchQueryAreaParameterName) & "").Length = 0 AndAlso Not areaSelect Is Nothing Then
+            areaSelect.Value = Me.Page.Request.QueryString(Constants.SearchQueryAreaParameterName)
         End If
 
-        If CDropDownListControlNameArea IsNot Nothing Then
-            areaToSearch = CDropDownListControlNameArea.Value
+        If areaSelect IsNot Nothing Then
+            areaToSearch = areaSelect.Value
         End If
 
-        Dim sQuery As String = BrivoRa.NET.Misc.Tools.CleanSearchTerm(CTextBoxControlName.Value)
+        Dim sQuery As String = BrivoRa.NET.Misc.Tools.CleanSearchTerm(termInput.Value)
 
         ' A term wrapped in double quotes becomes an exact-phrase search, and every quote is
         ' removed, not only the outer pair. "red car" becomes red car. A lone " becomes empty and
@@ -586,36 +586,36 @@ Namespace [Interface]
             _getSearchResultsDataViewData = searchResults
 
 
-            If TypeOf (cControl) Is DataGrid Then
-                CType(cControl, DataGrid).DataSource = searchResults
+            If TypeOf (boundControl) Is DataGrid Then
+                CType(boundControl, DataGrid).DataSource = searchResults
                 ' A page index left from an earlier, longer result set can fail the bind. The grid
                 ' is then reset to page 0 and bound again.
                 Try
-                    cControl.DataBind()
+                    boundControl.DataBind()
                 Catch
-                    CType(cControl, DataGrid).CurrentPageIndex = 0
-                    cControl.DataBind()
+                    CType(boundControl, DataGrid).CurrentPageIndex = 0
+                    boundControl.DataBind()
                 End Try
 
-            ElseIf TypeOf (cControl) Is DataList Then
-                CType(cControl, DataList).DataSource = searchResults
-                cControl.DataBind()
+            ElseIf TypeOf (boundControl) Is DataList Then
+                CType(boundControl, DataList).DataSource = searchResults
+                boundControl.DataBind()
 
-            ElseIf TypeOf (cControl) Is Repeater Then
-                CType(cControl, Repeater).DataSource = searchResults
-                cControl.DataBind()
+            ElseIf TypeOf (boundControl) Is Repeater Then
+                CType(boundControl, Repeater).DataSource = searchResults
+                boundControl.DataBind()
             End If
 
             ' Hides the pager when every result fits on one page, e.g. 7 results with a PageSize
             ' of 10.
-            If TypeOf (cControl) Is DataGrid AndAlso CType(cControl, DataGrid).Items.Count <= searchResults.Count AndAlso searchResults.Count <= CType(cControl, DataGrid).PageSize Then
-                CType(cControl, DataGrid).PagerStyle.Visible = False
+            If TypeOf (boundControl) Is DataGrid AndAlso CType(boundControl, DataGrid).Items.Count <= searchResults.Count AndAlso searchResults.Count <= CType(boundControl, DataGrid).PageSize Then
+                CType(boundControl, DataGrid).PagerStyle.Visible = False
             End If
 
 
         Else
             ' An empty search term also hides the pager.
-            If TypeOf (cControl) Is DataGrid Then CType(cControl, DataGrid).PagerStyle.Visible = False
+            If TypeOf (boundControl) Is DataGrid Then CType(boundControl, DataGrid).PagerStyle.Visible = False
         End If
     End Sub
 
@@ -747,30 +747,28 @@ Namespace [Interface]
     ''' Inserts the note just before ctrl in its parent. If ctrl has no parent or insertion fails,
     ''' the raw text is written to the response instead.
     ''' </summary>
-    Private Sub AddRenderMarker(ByVal ctrl As System.Web.UI.Control, ByVal markerDes As String)
+    Private Sub AddRenderMarker(ByVal ctrl As System.Web.UI.Control, ByVal message As String)
         If Me._hideRenderMarkers Then Exit Sub
 
-        Dim s As String = Constants.InfoBox_Start
-        Dim s2 As String = Constants.InfoBox_End
         If Configuration.Current.Debug Then
 
-            BrivoRa.NET.Debugging.Debugger.Write(markerDes)
+            BrivoRa.NET.Debugging.Debugger.Write(message)
         End If
         Try
-            ctrl.Parent.Controls.AddAt(ctrl.Parent.Controls.IndexOf(ctrl), New LiteralControl(s & markerDes & s2))
+            ctrl.Parent.Controls.AddAt(ctrl.Parent.Controls.IndexOf(ctrl), New LiteralControl(Constants.InfoBox_Start & message & Constants.InfoBox_End))
         Catch
-            Response.Write(markerDes)
+            Response.Write(message)
         End Try
 
     End Sub
 
     Private Function GetDomainPath() As String
 
-        Dim ServerName As String = System.Web.HttpContext.Current.Request.ServerVariables(Constants.ServerVarUrlPhysicalPath)
+        Dim physicalPath As String = System.Web.HttpContext.Current.Request.ServerVariables(Constants.ServerVarUrlPhysicalPath)
         ' Cuts the path at the scripts folder if present, then drops the last segment, e.g.
         ' /site/search/default.aspx gives /site/search. The path must contain the platform's separator.
-        If ServerName.ToLower.IndexOf(Constants.ScriptsFolderLowerCase) > -1 Then ServerName = ServerName.Substring(0, ServerName.ToLower.IndexOf(Constants.ScriptsFolderLowerCase))
-        Return ServerName.Substring(0, ServerName.LastIndexOf(IO.Path.DirectorySeparatorChar))
+        If physicalPath.ToLower.IndexOf(Constants.ScriptsFolderLowerCase) > -1 Then physicalPath = physicalPath.Substring(0, physicalPath.ToLower.IndexOf(Constants.ScriptsFolderLowerCase))
+        Return physicalPath.Substring(0, physicalPath.LastIndexOf(IO.Path.DirectorySeparatorChar))
     End Function
     Private Function GetWorkingDirectory() As String
         Return GetDomainPath() & Me.FolderPath() & GetDirectoryPath() & IO.Path.DirectorySeparatorChar
@@ -786,17 +784,17 @@ Namespace [Interface]
     End Function
 
     Private Function GetDirectoryPath() As String
-        Dim ServerName As String = ""
+        Dim directoryName As String = ""
         ' Only when domains are indexed independently; otherwise every path shares one folder.
         If Configuration.Current.IndexDomainsIndependently Then
             Dim configuredServerName As String = Configuration.Current.ServerName
             If configuredServerName.IndexOf(Constants.SSLPortNumber) = -1 Then
-                ServerName = configuredServerName
+                directoryName = configuredServerName
             Else
-                ServerName = configuredServerName.Substring(0, configuredServerName.IndexOf(Constants.Colon))
+                directoryName = configuredServerName.Substring(0, configuredServerName.IndexOf(Constants.Colon))
             End If
         End If
-        Return ServerName
+        Return directoryName
     End Function
 
     Friend Function GetReflectionVersion() As String
@@ -862,9 +860,9 @@ Namespace [Interface]
     ''' load, since it runs before postback events.
     ''' </summary>
     Protected Sub Grid_PageIndexChanged(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridPageChangedEventArgs)
-        Dim DataGridControlName As DataGrid = CType(New Misc().RecursiveFindControl(ResultsControl, Me.Page), DataGrid)
-        DataGridControlName.CurrentPageIndex = e.NewPageIndex
-        DataGridControlName.DataBind()
+        Dim grid As DataGrid = CType(New Misc().RecursiveFindControl(ResultsControl, Me.Page), DataGrid)
+        grid.CurrentPageIndex = e.NewPageIndex
+        grid.DataBind()
     End Sub
 
 End Class
