@@ -81,39 +81,34 @@ Namespace API
         End Sub
 
         Private Sub CheckIfRunning(dataFolderLocation As String)
-            Dim currentDataFolderPath As String = dataFolderLocation
             ' Plain concatenation, so any path separator must come from dataFolderLocation or the
             ' lock name.
-            Dim lockTextFileName As String = currentDataFolderPath & Lang.Indexer_Lock
+            Dim lockTextFileName As String = dataFolderLocation & Lang.Indexer_Lock
 
             If File.Exists(lockTextFileName) Then
 
-                If File.Exists(lockTextFileName) Then
+                ' 240 minutes since the lock file was last written counts as stale.
+                If File.GetLastWriteTime(lockTextFileName).AddMinutes(240D) < DateTime.Now Then
 
-                    ' 240 minutes since the lock file was last written counts as stale.
-                    If File.GetLastWriteTime(lockTextFileName).AddMinutes(240D) < DateTime.Now Then
+                    ' over four hours have gone by since last logged progress.
 
-                        ' over four hours have gone by since last logged progress.
+                    Try
 
-                        Try
+                        ' I tried just overwriting the file, when it's logged again and this never needed
+                        ' deleting but it was messy with writing to a firstly substantially larger
+                        ' file in normal circumstances then you're trying to make smaller.
 
-                            ' I tried just overwriting the file, when it's logged again and this never needed
-                            ' deleting but it was messy with writing to a firstly substantially larger
-                            ' file in normal circumstances then you're trying to make smaller.
+                        File.Delete(lockTextFileName)
 
-                            File.Delete(lockTextFileName)
+                    Catch
 
-                        Catch
+                        ' permissions error - leave the lock file in place.
 
-                            ' permissions error - leave the lock file in place.
+                    End Try
 
-                        End Try
-
-                        ' Returns even if the delete failed, so indexing proceeds with the old
-                        ' lock file still present.
-                        Return
-
-                    End If
+                    ' Returns even if the delete failed, so indexing proceeds with the old
+                    ' lock file still present.
+                    Return
 
                 End If
 

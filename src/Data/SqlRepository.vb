@@ -168,11 +168,11 @@ Namespace Data
 
             '' Remove non-serializable columns.
 
-            Dim oLen As Integer = dataSet.Tables(Lang.Schema_ValuesTable).Columns.Count
+            Dim columnCount As Integer = dataSet.Tables(Lang.Schema_ValuesTable).Columns.Count
 
             Dim n As Integer = 0
 
-            Do While n < oLen
+            Do While n < columnCount
 
                 ' fields marked with no index get killed on save.
                 Dim column As DataColumn = dataSet.Tables(Lang.Schema_ValuesTable).Columns(n)
@@ -181,7 +181,7 @@ Namespace Data
 
                     dataSet.Tables(Lang.Schema_ValuesTable).Columns.Remove(column)
 
-                    oLen = oLen - 1
+                    columnCount = columnCount - 1
 
                     ' Removing a column shifts the next one into position n. Stepping n back
                     ' re-checks that slot. Example: A, B(kill), C: B is removed at n=1, C moves to

@@ -176,7 +176,7 @@ Namespace Data
 				' CreateText overwrites, so the file holds only the latest "Document 3 of 10". Its
 				' write time acts as the heartbeat IndexStatus checks.
 				Dim indexProgressWriter As StreamWriter = File.CreateText(indexProgressFilename)
-				indexProgressWriter.Write("Document " & CType(current, String) & " of " & CType(total, String))
+				indexProgressWriter.Write("Document " & current & " of " & total)
 				indexProgressWriter.Close()
 			Catch
 			End Try

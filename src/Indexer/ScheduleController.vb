@@ -25,19 +25,19 @@ Namespace Indexer
             ' message is written. Any other status does nothing. Exceptions are emailed and then
             ' rethrown.
             Try
-                Dim dusty As New Data.Repository()
+                Dim repository As New Data.Repository()
                 ' IndexStatus is read through the property on each comparison, not captured once.
-                If (dusty.IndexStatus = Data.IndexStatus.RequiresReindex) OrElse _
-                   (dusty.IndexStatus = Data.IndexStatus.IndexDoesntExist) OrElse _
-                   ((forceIfPossible) AndAlso (dusty.IndexStatus = Data.IndexStatus.Okay)) Then
+                If (repository.IndexStatus = Data.IndexStatus.RequiresReindex) OrElse _
+                   (repository.IndexStatus = Data.IndexStatus.IndexDoesntExist) OrElse _
+                   ((forceIfPossible) AndAlso (repository.IndexStatus = Data.IndexStatus.Okay)) Then
                     LogEvent(Constants.StartIndexing, EventLogEntryType.Information)
                     ' With no HttpContext (console use) or in debug mode, the engine runs
                     ' synchronously on the calling thread. Otherwise it runs on a new thread that
                     ' is given the current HttpContext.
                     If Configuration.Current.Debug OrElse HttpContext.Current Is Nothing Then
                         ' skip shortcut parser for debug/consoleapp use
-                        Dim daKeymaster As New Engine
-                        daKeymaster.Run()
+                        Dim indexer As New Engine
+                        indexer.Run()
                     Else
                         Dim thread As Threading.Thread = _
                             SearchIndexerThread.CreateThread(AddressOf Engine.ShortcutParserRun, HttpContext.Current)
@@ -49,7 +49,7 @@ Namespace Indexer
                     ' In the background case, this entry is written while the indexer thread may
                     ' still be running.
                     LogEvent(Constants.EndIndexing, EventLogEntryType.SuccessAudit)
-                ElseIf dusty.IndexStatus = Data.IndexStatus.ReindexInProgress Then
+                ElseIf repository.IndexStatus = Data.IndexStatus.ReindexInProgress Then
                     LogMessage(Constants.IndexAlreadyRunning)
                     Exit Sub
                 End If

@@ -1,6 +1,6 @@
 Namespace Indexer
 Class SearchIndexerThread
-    Public Delegate Sub Start(ByVal o As Object)
+    Public Delegate Sub Start(ByVal argument As Object)
 
     Public Shared Function CreateThread(ByVal start As Start, ByVal arg As Object) As System.Threading.Thread
         Try
@@ -11,11 +11,11 @@ Class SearchIndexerThread
             Configuration.Current.ServerName = Configuration.Current.ServerName
             Configuration.Current.ServerDomainToIndex = Configuration.Current.ServerDomainToIndex
             Configuration.Current.ServerPathTranslated = Configuration.Current.ServerPathTranslated
-            Dim oStart As New QueueStart()
-            oStart.o = arg
-            oStart.start = start
+            Dim queueStart As New QueueStart()
+            queueStart.argument = arg
+            queueStart.start = start
             ' The thread is returned unstarted; the caller must call Start.
-            Return New Threading.Thread(AddressOf oStart.work)
+            Return New Threading.Thread(AddressOf queueStart.work)
         Catch exp As Exception
             Debugging.Debugger.Write("CreateThread " & exp.Message & vbCrLf & exp.StackTrace & vbCrLf & exp.Source)
             Return Nothing
@@ -23,13 +23,13 @@ Class SearchIndexerThread
     End Function
 
     Private Class QueueStart
-        Public o As Object
+        Public argument As Object
         Public start As Start
 
         Public Sub work()
             ' Errors are logged here rather than left unhandled on the worker thread.
             Try
-                start(o)
+                start(argument)
             Catch exp As Exception
                 Debugging.Debugger.Write("QueueStart " & exp.Message & vbCrLf & exp.StackTrace & vbCrLf & exp.Source)
             End Try

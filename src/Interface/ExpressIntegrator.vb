@@ -34,63 +34,63 @@ Namespace [Interface]
         ''' the control.
         ''' </summary>
         Private Function GetParentForm(ByVal aControl As Control) As Control
-            Dim _Parent As Control = aControl.Parent
+            Dim parent As Control = aControl.Parent
             Do
-                If TypeOf _Parent Is HtmlForm Then
-                    GetParentForm = _Parent
+                If TypeOf parent Is HtmlForm Then
+                    GetParentForm = parent
                     Exit Function
                 End If
-                _Parent = _Parent.Parent
-            Loop While Not (_Parent Is Nothing)
+                parent = parent.Parent
+            Loop While Not (parent Is Nothing)
             GetParentForm = Nothing
         End Function
 
 
         Private Sub RenderIntegrator()
-            Dim _Form As Control = GetParentForm(Me)
-            Dim _FormID As String = ""
+            Dim form As Control = GetParentForm(Me)
+            Dim formId As String = ""
             ' Without an enclosing form, the configured form ID is used instead.
-            If _Form Is Nothing Then
-                _FormID = ProjectVariables.FormID
+            If form Is Nothing Then
+                formId = ProjectVariables.FormID
             Else
-                _FormID = CType(_Form, HtmlForm).ClientID
+                formId = CType(form, HtmlForm).ClientID
             End If
 
-            Dim s_pageUrl As String = HttpContext.Current.Request.ServerVariables("SCRIPT_NAME")
-            Dim _tmp As String = ProjectVariables.Api
-            _tmp += "Net/ShowSiteSearch.aspx?formID=" & _FormID & "&pageUrl=" & s_pageUrl
-            Dim _html As String = ProjectVariables.IframeStartTag & _tmp
+            Dim pageUrl As String = HttpContext.Current.Request.ServerVariables("SCRIPT_NAME")
+            Dim iframeUrl As String = ProjectVariables.Api
+            iframeUrl += "Net/ShowSiteSearch.aspx?formID=" & formId & "&pageUrl=" & pageUrl
+            Dim html As String = ProjectVariables.IframeStartTag & iframeUrl
 
-            _html += ProjectVariables.VariableStartTag
-            _html += ProjectVariables.InfoStart
+            html += ProjectVariables.VariableStartTag
+            html += ProjectVariables.InfoStart
             ' Without a form, the form ID is written into the markup; with one, a submit script is
             ' attached to the form instead.
-            If _Form Is Nothing Then
-                _html += "&formID=" & _FormID & ";"
+            If form Is Nothing Then
+                html += "&formID=" & formId & ";"
             Else
                 Page.RegisterOnSubmitStatement(ProjectVariables.InfoStyle, ProjectVariables.InfoScript)
             End If
 
-            Dim _version As String = ProjectVariables.ProductVersion
+            Dim version As String = ProjectVariables.ProductVersion
             ' A missing app setting comes back as Nothing, so Length throws and the catch keeps
             ' the product version.
             Try
-                Dim wc_version As String = ConfigurationSettings.AppSettings(ProjectVariables.ExpressVer)
-                If wc_version.Length > 0 Then
-                    _version = wc_version
+                Dim configuredVersion As String = ConfigurationSettings.AppSettings(ProjectVariables.ExpressVer)
+                If configuredVersion.Length > 0 Then
+                    version = configuredVersion
                 End If
             Catch
             End Try
-            _html += "&versionID=" & _version & ";"">"
+            html += "&versionID=" & version & ";"">"
             If (HasControls AndAlso TypeOf Controls(0) Is LiteralControl AndAlso CType(Controls(0), LiteralControl).Text.Trim.Length > 0) Then
-                _html += CType(Controls(0), LiteralControl).Text
+                html += CType(Controls(0), LiteralControl).Text
             Else
-                _html += ProjectVariables.IframeText
+                html += ProjectVariables.IframeText
             End If
 
-            _html += ProjectVariables.IframeEndTag
+            html += ProjectVariables.IframeEndTag
 
-            Dim content As New LiteralControl(_html)
+            Dim content As New LiteralControl(html)
 
             ' Removing the original inner literal leaves only the built markup, so the inner text
             ' is not rendered twice.

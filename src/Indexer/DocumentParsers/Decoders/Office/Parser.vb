@@ -65,10 +65,9 @@ Namespace Indexer.DocumentParsers.Decoders.Office
 
             Finally
                 If Not objIFilter Is Nothing Then
-                    Dim inst As Object = objIFilter
                     ' Releases the COM filter now instead of at garbage collection. This also runs
                     ' when parsing throws.
-                    Marshal.ReleaseComObject(inst)
+                    Marshal.ReleaseComObject(objIFilter)
                 End If
             End Try
 
