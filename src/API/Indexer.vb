@@ -124,7 +124,7 @@ Namespace API
 
             ' We must have an HttpContext to bind against.
             If HttpContext.Current Is Nothing Then _
-                Throw New Exception(Lang.Errors_NeedsHttps)
+                Throw New Exception(Lang.Errors_NeedsHttpContext)
 
         End Sub
 

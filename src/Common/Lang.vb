@@ -31,7 +31,7 @@ Friend NotInheritable Class Lang
     Friend Const Sql_ProgressColumn As String = "Progress"
     Friend Const Sql_CurrentColumn As String = "Current"
     Friend Const Sql_TotalColumn As String = "Total"
-    Friend Const DateTime_ACCustomDateTime As String = "yyyy-MM-ddTHH:mm:ss"
+    Friend Const DateTime_SortableFormat As String = "yyyy-MM-ddTHH:mm:ss"
     Friend Const Init_Zero As String = "0"
     Friend Const Init_NegativeOne As String = "-1"
     Friend Const Init_DashTrimmed As String = "-"
@@ -40,8 +40,8 @@ Friend NotInheritable Class Lang
 
     Friend Const Errors_ReadConfiguration As String = "The SQL store keeps no configuration table."
     Friend Const Errors_DeleteFromDatabase As String = "The SQL store cannot be deleted from here."
-    Friend Const Errors_PrimaryKey As String = "A where clause is needed to read the SQL index."
+    Friend Const Errors_NeedsWhereClause As String = "A where clause is needed to read the SQL index."
     Friend Const Errors_ApiEnt As String = "Requesting a reindex needs an Enterprise licence."
-    Friend Const Errors_NeedsHttps As String = "The indexer API needs an HttpContext."
+    Friend Const Errors_NeedsHttpContext As String = "The indexer API needs an HttpContext."
     Friend Const Errors_NoLicense As String = "The indexer API needs a licence."
 End Class

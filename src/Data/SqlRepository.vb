@@ -43,7 +43,7 @@ Namespace Data
             If String.IsNullOrEmpty(whereClause) Then
 
                 ' Rejects a null or empty where clause before any connection is opened.
-                Throw New Exception(Lang.Errors_PrimaryKey)
+                Throw New Exception(Lang.Errors_NeedsWhereClause)
 
             End If
 
@@ -256,7 +256,7 @@ Namespace Data
             engine.Execute(String.Format(
                 Lang.Sql_IndexingProgress,
                 Configuration.Current.SqlTablePrefix & Lang.Schema_TrackingTable,
-                DateTime.Now.ToString(Lang.DateTime_ACCustomDateTime),
+                DateTime.Now.ToString(Lang.DateTime_SortableFormat),
                 current,
                 total))
 
@@ -271,7 +271,7 @@ Namespace Data
 
             engine.Execute(String.Format(Lang.Sql_IndexingStarted,
                                   Configuration.Current.SqlTablePrefix & Lang.Schema_TrackingTable,
-                                  DateTime.Now.ToString(Lang.DateTime_ACCustomDateTime),
+                                  DateTime.Now.ToString(Lang.DateTime_SortableFormat),
                                   Lang.Init_Zero))
 
         End Sub
@@ -283,7 +283,7 @@ Namespace Data
 
             engine.Execute(String.Format(Lang.Sql_IndexingFinished,
                           Configuration.Current.SqlTablePrefix & Lang.Schema_TrackingTable,
-                          DateTime.Now.ToString(Lang.DateTime_ACCustomDateTime),
+                          DateTime.Now.ToString(Lang.DateTime_SortableFormat),
                           Lang.Init_NegativeOne))
 
         End Sub

@@ -88,7 +88,7 @@ Namespace Indexer
                     _repository.TrackIndexStart()
 
                     'Initialise the Schema
-                    Dim dtPages As DataTable = InitDataSetSchema.Tables(My.Resources.Table_SS)
+                    Dim dtPages As DataTable = InitDataSetSchema.Tables(My.Resources.Table_Index)
 
                     'Add a row to the Global table to record the License Code
                     AddGlobalRow(dtPages.DataSet)
@@ -551,7 +551,7 @@ Namespace Indexer
 
                 Dim dstUrls As DataSet = SchemaInitialisers.InitDataSetSchema
                 AddGlobalRow(dstUrls)
-                Dim dtUrls As DataTable = dstUrls.Tables(My.Resources.Table_UrlData)
+                Dim dtUrls As DataTable = dstUrls.Tables(My.Resources.Table_Index)
                 ' "/search/default.aspx" gives "/search/".
                 Dim urlBase As String = Configuration.Current.ServerScriptName.Substring(0, Configuration.Current.ServerScriptName.LastIndexOf("/")) & "/"
 
@@ -741,7 +741,7 @@ Namespace Indexer
 
                                 Dim newDisallowedUrl As String = stringDomain.Scheme & "://" & stringDomain.Host & ":" & stringDomain.Port & line.Substring(9).Trim
                                 m_RobotsDisallowedUrls.Add(newDisallowedUrl)
-                                Debugger.Write(My.Resources.Debug_RobotsDissallowedPattern + newDisallowedUrl)
+                                Debugger.Write(My.Resources.Debug_RobotsDisallowedPattern + newDisallowedUrl)
                             End If
                         End If
                     Next
@@ -797,7 +797,7 @@ Namespace Indexer
                     ' They have a slightly different name
                     Dim originalName As String = dc.ColumnName
 
-                    dc.ColumnName = dc.ColumnName & My.Resources.IndexerLegacyer
+                    dc.ColumnName = dc.ColumnName & My.Resources.IndexerLegacySuffix
                     dc.ExtendedProperties.Add(My.Resources.IndexerLegacyDirect, "")
 
                     Dim ncReplacement As New DataColumn(originalName, dc.DataType)
@@ -927,7 +927,7 @@ Namespace Indexer
         ''' </summary>
         Private Sub RemoveRowsNotToIndex(ByVal dtUrls As DataTable)
 
-            Debugger.Write(My.Resources.RemovingSpecialCharNonIndexDocRows)
+            Debugger.Write(My.Resources.Debug_RemovingNonIndexDocRows)
 
             Dim rowcount As Integer = 0
             Do While rowcount < dtUrls.Rows.Count
@@ -1082,7 +1082,7 @@ Namespace Indexer
             If Not (blnMatch) Then
                 rejected = True
 
-                Debugger.Write(My.Resources.Debug_NotIndexingBlahContent + responseType)
+                Debugger.Write(My.Resources.Debug_NotIndexingContentType + responseType)
             End If
 
             Return rejected
@@ -1226,7 +1226,7 @@ Namespace Indexer
                     resp.Close()
                 Catch
                 End Try
-                Debugger.Write(My.Resources.Debug_InaccessibleFile + ex.Message + My.Resources.DebugExceptionAt + ex.StackTrace + My.Resources.DebugExceptionSource + ex.Source)
+                Debugger.Write(My.Resources.Debug_InaccessibleFile + ex.Message + My.Resources.Debug_Exception_At + ex.StackTrace + My.Resources.Debug_Exception_Source + ex.Source)
                 Return My.Resources.DebugStreamReadError
 
             End Try

@@ -6,14 +6,13 @@ Namespace My.Resources
     Friend Module Resources
 
         ' Tables of the index data set
-        Friend Const Table_SS As String = collectionNames.Index
-        Friend Const Table_UrlData As String = collectionNames.Index
+        Friend Const Table_Index As String = collectionNames.Index
         Friend Const Table_Global As String = collectionNames.Configuration
         Friend Const Table_Areas As String = searchConstants.Area
 
         ' Column flags
         Friend Const CoreIndexer As String = "CoreIndexer"
-        Friend Const IndexerLegacyer As String = "_Legacy"
+        Friend Const IndexerLegacySuffix As String = "_Legacy"
         Friend Const IndexerLegacyDirect As String = "IndexerLegacyDirect"
         Friend Const IndexerLegacyIndirect As String = "IndexerLegacyIndirect"
         Friend Const SiteSearchRemoveCol As String = "SiteSearchRemoveCol"
@@ -30,8 +29,6 @@ Namespace My.Resources
         Friend Const Debug_Exception As String = "Exception: "
         Friend Const Debug_Exception_At As String = " at "
         Friend Const Debug_Exception_Source As String = " source "
-        Friend Const DebugExceptionAt As String = " at "
-        Friend Const DebugExceptionSource As String = " source "
         Friend Const Debug_Exiting As String = "Indexer finished"
         Friend Const Debug_IterateUrlsFromDB As String = "Crawling the queued addresses"
         Friend Const Debug_AttemptToIndex As String = "Indexing "
@@ -50,17 +47,17 @@ Namespace My.Resources
         Friend Const Debug_IsDLL_FileFound As String = "Legacy indexing file "
         Friend Const EngineExceptionWhenParsingFiles As String = "Legacy indexing failed on a file: "
         Friend Const Debug_RobotsFound As String = "Reading "
-        Friend Const Debug_RobotsDissallowedPattern As String = "robots.txt disallows "
+        Friend Const Debug_RobotsDisallowedPattern As String = "robots.txt disallows "
         Friend Const Debug_AddingStemming As String = "Adding stemmed columns"
         Friend Const Debug_StemmingException As String = "Stemming failed: "
         Friend Const Debug_StemmingExceptionEnd As String = ""
         Friend Const Debug_StemmingComplete As String = "Stemming complete"
         Friend Const Debug_PopulatingURIFields As String = "Filling the address fields"
         Friend Const Debug_UniqueURI As String = "Address could not be shortened: "
-        Friend Const RemovingSpecialCharNonIndexDocRows As String = "Removing rows that are not indexed"
+        Friend Const Debug_RemovingNonIndexDocRows As String = "Removing rows that are not indexed"
         Friend Const Debug_DeletingNonIndexDocRows As String = "Removing "
         Friend Const Debug_DeletingNonIndexToDBRows As String = "Removing excluded page "
-        Friend Const Debug_NotIndexingBlahContent As String = "Not indexing content type "
+        Friend Const Debug_NotIndexingContentType As String = "Not indexing content type "
         Friend Const PdfVersion5CannotBeProcessed As String = "PDF version not supported, using the inbuilt reader"
         Friend Const Debug_InaccessibleFile As String = "Document could not be read: "
         Friend Const Debug_SiteSearchConfigFieldAuthCookie As String = "Sending the AUTH_COOKIE header"
