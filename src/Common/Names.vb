@@ -55,7 +55,6 @@ Friend NotInheritable Class databaseFields
     Friend Const URL As String = DataColumnNames.FullUrl
     Friend Const Indexed As String = DataColumnNames.IndexDocument
     Friend Const Pagerank As String = "S_PageRank"
-    Friend Const Indexing As String = "The script timeout could not be extended."
 End Class
 
 ''' <summary>Table names of the index data set.</summary>
@@ -84,6 +83,7 @@ End Class
 Friend NotInheritable Class ErrorMessages
     Friend Const ENCRYPTED As String = "The document is encrypted."
     Friend Const IMAGE_ONLY As String = "The document holds images only."
+    Friend Const SCRIPT_TIMEOUT_NOT_EXTENDED As String = "The script timeout could not be extended."
 End Class
 
 Friend NotInheritable Class FollowIndexTokens
@@ -122,8 +122,8 @@ Friend NotInheritable Class ProjectVariables
     Friend Const InfoStart As String = "integrator"
     Friend Const IframeText As String = "Your browser does not show frames."
     Friend Const IframeEndTag As String = "</iframe>"
-    Friend Const InfoStyle As String = "SiteSearchIntegrator"
-    Friend Const InfoScript As String = "return true;"
+    Friend Const SubmitStatementKey As String = "SiteSearchIntegrator"
+    Friend Const SubmitStatement As String = "return true;"
     Friend Const ExpressVer As String = "SiteSearch_ExpressVersion"
     Friend Const ProductVersion As String = "1.0"
 End Class

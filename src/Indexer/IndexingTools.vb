@@ -110,7 +110,7 @@ Namespace Indexer
 				' ScriptTimeout is in seconds: 1080 * 60 = 64,800 s, i.e. 18 hours.
 				If Not HttpContext.Current Is Nothing Then HttpContext.Current.Server.ScriptTimeout = 1080 * 60
             Catch
-                Debugging.Debugger.Write(databaseFields.Indexing)
+                Debugging.Debugger.Write(ErrorMessages.SCRIPT_TIMEOUT_NOT_EXTENDED)
             End Try
 		End Sub
 

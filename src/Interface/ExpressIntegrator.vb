@@ -68,7 +68,7 @@ Namespace [Interface]
             If form Is Nothing Then
                 html += "&formID=" & formId & ";"
             Else
-                Page.RegisterOnSubmitStatement(ProjectVariables.InfoStyle, ProjectVariables.InfoScript)
+                Page.RegisterOnSubmitStatement(ProjectVariables.SubmitStatementKey, ProjectVariables.SubmitStatement)
             End If
 
             Dim version As String = ProjectVariables.ProductVersion
