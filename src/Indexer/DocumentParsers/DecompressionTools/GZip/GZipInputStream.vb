@@ -69,9 +69,9 @@ Namespace Indexer.DocumentParsers.DecompressionTools.GZip
       End If
       headCRC.Update(magic)
 
-      ' 2. Check the compression type (must be 8)
+      ' 2. Check the compression type (must be deflate)
       Dim compressionType As Integer = baseInputStream.ReadByte()
-      If compressionType <> 8 Then
+      If compressionType <> Zip.Compression.Deflater.DEFLATED Then
         Throw New GZipException(ᙵ.ᢎᙃ)
       End If
       headCRC.Update(compressionType)
