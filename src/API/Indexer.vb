@@ -43,11 +43,11 @@ Namespace API
                 Configuration.Current.Debug = True
 
                 ' Debug mode indexes synchronously on the request thread.
-                Engine.ShortcutParserRun(HttpContext.Current)
+                Engine.RunWithRequestConfiguration(HttpContext.Current)
 
             Else
 
-                Dim pageThread As Threading.Thread = SearchIndexerThread.CreateThread(AddressOf Engine.ShortcutParserRun, HttpContext.Current)
+                Dim pageThread As Threading.Thread = SearchIndexerThread.CreateThread(AddressOf Engine.RunWithRequestConfiguration, HttpContext.Current)
 
                 pageThread.Start()
 

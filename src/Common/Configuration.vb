@@ -2,7 +2,7 @@ Imports System.Web
 
 ''' <summary>
 ''' Gives the ConfigurationContainer of the current request, or of the current thread for the
-''' crawler thread, which gets a clone of its request's container (Engine.ShortcutParserRun).
+''' crawler thread, which gets a clone of its request's container (Engine.RunWithRequestConfiguration).
 ''' The first read creates it with its defaults and the appSettings overrides.
 ''' </summary>
 Friend NotInheritable Class Configuration

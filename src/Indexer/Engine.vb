@@ -287,7 +287,7 @@ Namespace Indexer
                     End Try
                 End Try
             End If
-            Dim strLink As String = ""
+            Dim pagePath As String = ""
             Dim requestContentType As String = ""
 
             If Not (failureFlag) Then
@@ -298,7 +298,7 @@ Namespace Indexer
 
                 ' The path of the final URL is used as the base for relative links found on this
                 ' page.
-                strLink = responseGet.ResponseUri.AbsolutePath
+                pagePath = responseGet.ResponseUri.AbsolutePath
                 Dim uriOriginal As New Uri(row(DataColumnNames.NonWWWUrl).ToString)
 
                 Dim RedirectURL As String = IndexingTools.BuildAbsoluteUriWithPort(responseGet.ResponseUri).ToLower
@@ -425,17 +425,17 @@ Namespace Indexer
                         Dim foundMatch As Boolean = False
                         Dim prev As Integer = 0
 
-                        ParseHrefs(dtPages, row, strLink, pageText, pageTextLower, followLink, prev, foundMatch, "pdf")
+                        ParseHrefs(dtPages, row, pagePath, pageText, pageTextLower, followLink, prev, foundMatch, "pdf")
 
                         prev = 0
                         foundMatch = False
 
-                        ParseHrefs(dtPages, row, strLink, pageText, pageTextLower, followLink, prev, foundMatch, "body")
+                        ParseHrefs(dtPages, row, pagePath, pageText, pageTextLower, followLink, prev, foundMatch, "body")
 
                         prev = 0
                         foundMatch = False
 
-                        ParseHrefs(dtPages, row, strLink, pageText, pageTextLower, followLink, prev, foundMatch, "html")
+                        ParseHrefs(dtPages, row, pagePath, pageText, pageTextLower, followLink, prev, foundMatch, "html")
 
                     Else
 
@@ -499,7 +499,7 @@ Namespace Indexer
         ''' into the thread store and the current context only when each lacks one. Each step has
         ''' its own handler, so Run is still attempted after a failure.
         ''' </summary>
-        Friend Shared Sub ShortcutParserRun(ByVal httpContext As Object)
+        Friend Shared Sub RunWithRequestConfiguration(ByVal httpContext As Object)
 
             ' Copy the configuration of the calling request into the thread store
             ' and into the current context, so that the engine uses it
@@ -1266,7 +1266,7 @@ Namespace Indexer
 
         End Sub
 
-        Private Sub ParseHrefs(ByVal tableOrView As DataTable, ByVal row As DataRow, ByVal strBroadScriptPath As String, ByVal searchText As String, ByVal searchTextLowerCase As String, ByVal followLink As Boolean, ByRef prev As Integer, ByRef boolExitLoop As Boolean, ByVal mode As String)
+        Private Sub ParseHrefs(ByVal tableOrView As DataTable, ByVal row As DataRow, ByVal pagePath As String, ByVal searchText As String, ByVal searchTextLowerCase As String, ByVal followLink As Boolean, ByRef prev As Integer, ByRef boolExitLoop As Boolean, ByVal mode As String)
 
             If Not (followLink) Then
                 Exit Sub
@@ -1345,7 +1345,7 @@ Namespace Indexer
 
 
                                 ' Fix the URL 
-                                href = HtmlTools.FixUrlFound(strBroadScriptPath, href, ServerNameWithoutPort, Configuration.Current.AutomaticallyFixUrls, Configuration.Current.EnableHttpsIndexing)
+                                href = HtmlTools.FixUrlFound(pagePath, href, ServerNameWithoutPort, Configuration.Current.AutomaticallyFixUrls, Configuration.Current.EnableHttpsIndexing)
 
                                 Dim pageUri As Uri = New Uri(row(DataColumnNames.FullUrl).ToString)
                                 Dim newLink As String = pageUri.Scheme & "://" & pageUri.Host & ":" & pageUri.Port & FORWARD_SLASH & href

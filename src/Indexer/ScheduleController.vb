@@ -35,12 +35,12 @@ Namespace Indexer
                     ' synchronously on the calling thread. Otherwise it runs on a new thread that
                     ' is given the current HttpContext.
                     If Configuration.Current.Debug OrElse HttpContext.Current Is Nothing Then
-                        ' skip shortcut parser for debug/consoleapp use
+                        ' skip RunWithRequestConfiguration for debug/consoleapp use
                         Dim indexer As New Engine
                         indexer.Run()
                     Else
                         Dim thread As Threading.Thread = _
-                            SearchIndexerThread.CreateThread(AddressOf Engine.ShortcutParserRun, HttpContext.Current)
+                            SearchIndexerThread.CreateThread(AddressOf Engine.RunWithRequestConfiguration, HttpContext.Current)
                         thread.Start()
                         ' The calling thread waits two seconds and then returns while the indexer
                         ' thread keeps running.

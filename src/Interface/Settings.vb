@@ -373,10 +373,10 @@ Namespace [Interface]
                     If Configuration.Current.Debug Then
                         ' In Debug the crawl runs on the request thread, so the page returns only
                         ' after the run ends.
-                        BrivoRa.NET.Indexer.Engine.ShortcutParserRun(Me.Context)
+                        BrivoRa.NET.Indexer.Engine.RunWithRequestConfiguration(Me.Context)
                     Else
                         BrivoRa.NET.Debugging.Debugger.Write(Constants.Debug_IndexerThreadStarting)
-                        Dim indexerThread As Thread = BrivoRa.NET.Indexer.SearchIndexerThread.CreateThread(New BrivoRa.NET.Indexer.SearchIndexerThread.Start(AddressOf BrivoRa.NET.Indexer.Engine.ShortcutParserRun), HttpContext.Current)
+                        Dim indexerThread As Thread = BrivoRa.NET.Indexer.SearchIndexerThread.CreateThread(New BrivoRa.NET.Indexer.SearchIndexerThread.Start(AddressOf BrivoRa.NET.Indexer.Engine.RunWithRequestConfiguration), HttpContext.Current)
                         indexerThread.Start()
                         BrivoRa.NET.Debugging.Debugger.Write(Constants.Debug_IndexerThreadStarted)
                         ' Holds the response for 2000 ms (2 s), giving the new indexer thread a
