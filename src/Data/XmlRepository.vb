@@ -147,12 +147,12 @@ Namespace Data
 
             ' FileMode.Create replaces the file, and the CacheDependency then evicts the cached
             ' DataSet.
-            Using stream As New FileStream(DataSetFolderPath & Configuration.Current.FolderPath & InstallationDirectory() & collectionNames.Index & ".xml", FileMode.Create)
+            Using stream As New FileStream(FileName(), FileMode.Create)
 				Dim textWrite As XmlTextWriter = New XmlTextWriter(stream, System.Text.Encoding.UTF8)
 				dataSet.WriteXml(textWrite, XmlWriteMode.WriteSchema)
 			End Using
 
-            Debugging.Debugger.Write("Index collection (" & DataSetFolderPath & Configuration.Current.FolderPath & InstallationDirectory() & collectionNames.Index & ".xml" & ") written.")
+            Debugging.Debugger.Write("Index collection (" & FileName() & ") written.")
 
         End Sub
 
@@ -186,7 +186,7 @@ Namespace Data
 		Public Sub TrackIndexStart() Implements IRepository.TrackIndexStart
 
 			' Must run before the other tracking members, since it sets the path they use.
-			indexProgressFilename = DataSetFolderPath & Configuration.Current.FolderPath & InstallationDirectory() & "index.txt"
+			indexProgressFilename = TrackIndexProgressFilename()
 			' An empty file marks indexing as started before any document is counted.
 			File.Create(indexProgressFilename).Close()
 
